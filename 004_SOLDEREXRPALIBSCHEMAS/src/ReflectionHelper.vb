@@ -1,0 +1,150 @@
+Imports System.Reflection
+
+Public Class ReflectionHelper
+
+#Region " Propertyes "
+
+    Public Shared Property RuntimeTypes As New List(Of Type)
+
+#End Region
+
+#Region " Methods "
+
+    Public Shared Function GetAssembly(type As xTypeInfo) As Assembly
+        If type Is Nothing Then
+            Return Nothing
+        End If
+        Dim asm As Assembly = AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) assembly.FullName.Equals(type.Assembly))
+        If asm IsNot Nothing Then
+            Return asm
+        End If
+        Dim AsmName As String = type.Assembly.Substring(0, type.Assembly.IndexOf(","))
+        asm = AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) (assembly.GetName.Name.Equals(AsmName)))
+        If asm Is Nothing Then
+            Logger.Write("Error trying to load type '" & type.Name & "'. Assembly '" & type.Assembly & "' could not be loaded.", LogMsgType.Error, False)
+            Return Nothing
+        End If
+        Return asm
+    End Function
+
+    Public Shared Function FindAssembly(FullName As String) As Assembly
+        Dim asm As Assembly = AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) assembly.GetName.FullName.Equals(FullName))
+        Return asm
+    End Function
+
+    Public Shared Function LoadAssembly(strFilePath As String) As Assembly
+        If My.Computer.FileSystem.FileExists(strFilePath) Then
+            Dim asmName As AssemblyName = AssemblyName.GetAssemblyName(strFilePath)
+            If asmName Is Nothing Then Return Nothing
+            Return Assembly.Load(asmName)
+        End If
+        Logger.Write("An error loading assembly '" & strFilePath & "'. File does not exists.", LogMsgType.Error, False)
+        Return Nothing
+    End Function
+
+    Public Shared Function FindDerivedTypes(assembly As Assembly, ParamArray baseType() As Type) As List(Of Type)
+        Dim list As New List(Of Type)
+        For Each item In baseType
+            Dim collection = From t In assembly.GetTypes
+                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(item)
+            If collection IsNot Nothing AndAlso collection.Count > 0 Then
+                For Each _type As Type In collection
+                    If Not list.Contains(_type) Then
+                        list.Add(_type)
+                    End If
+                Next
+            End If
+        Next
+        Return list
+    End Function
+
+    Public Shared Function FindDerivedTypes(types As IEnumerable(Of Type), ParamArray baseType() As Type) As List(Of Type)
+        Dim list As New List(Of Type)
+        For Each item In baseType
+            Dim collection = From t In types
+                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(item)
+            If collection IsNot Nothing AndAlso collection.Count > 0 Then
+                For Each _type As Type In collection
+                    If Not list.Contains(_type) Then
+                        list.Add(_type)
+                    End If
+                Next
+            End If
+        Next
+        Return list
+    End Function
+
+    Public Shared Function FindTypesFromAppDomain(ParamArray baseType() As Type)
+        Dim list As New List(Of Type)
+        Dim aList = System.AppDomain.CurrentDomain.GetAssemblies
+        If aList Is Nothing Then Return list
+        For Each assembly In aList
+            Dim tList = FindDerivedTypes(assembly, baseType)
+            If tList IsNot Nothing Then
+                list.AddRange(tList)
+            End If
+        Next
+        Return list
+    End Function
+
+    Public Shared Function GetEnumerableOfType(Of T As {Class, IComparable(Of T)})(ParamArray constructorArgs As Object()) As IEnumerable(Of T)
+        Dim objects As New List(Of T)
+        For Each type As Type In From myType As Type In System.Reflection.Assembly.GetAssembly(GetType(T)).GetTypes
+                                 Where myType.IsClass AndAlso
+                       Not myType.IsAbstract AndAlso
+                       myType.IsSubclassOf(GetType(T))
+            objects.Add(DirectCast(Activator.CreateInstance(type, constructorArgs), T))
+        Next
+        objects.Sort()
+        Return objects
+    End Function
+
+#End Region
+
+#Region " Property utilities "
+
+    Public Shared Sub MapObjects(source As Object, target As Object)
+        For Each pInfo In source.GetType().GetProperties()
+            Dim _prop = (From p As PropertyInfo In target.GetType.GetProperties
+                         Where p.Name.Equals(pInfo.Name)).FirstOrDefault
+            If _prop IsNot Nothing AndAlso _prop.GetType.Name.Equals(pInfo.GetType.Name) Then
+                _prop.SetValue(target, pInfo.GetValue(source))
+            End If
+        Next
+    End Sub
+
+    Public Shared Function GetPropertyValue(obj As Object, PropertyName As String, Optional _Type As Type = Nothing) As Object
+        If obj Is Nothing Then
+            Return Nothing
+        End If
+        If _Type Is Nothing Then
+            _Type = obj.GetType
+        End If
+        PropertyName = PropertyName.ToLower
+        Dim _prop = (From p As PropertyInfo In _Type.GetProperties
+                     Where p.Name.ToLower.Equals(PropertyName)).FirstOrDefault
+        If _prop IsNot Nothing Then
+            Return _prop.GetValue(obj)
+        End If
+        Return Nothing
+    End Function
+
+    Public Shared Sub SetPropertyValue(obj As Object, PropertyName As String, Value As Object, Optional _Type As Type = Nothing)
+        If obj Is Nothing Then
+            Exit Sub
+        End If
+        If _Type Is Nothing Then
+            _Type = obj.GetType
+        End If
+        PropertyName = PropertyName.ToLower
+        Dim _prop = (From p As PropertyInfo In _Type.GetProperties
+                     Where p.Name.ToLower.Equals(PropertyName)).FirstOrDefault
+        If _prop IsNot Nothing Then
+            _prop.SetValue(obj, Value)
+        End If
+    End Sub
+
+#End Region
+
+
+End Class

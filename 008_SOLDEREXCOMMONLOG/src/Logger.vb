@@ -273,7 +273,7 @@ Public Class Logger
 
 
                         Dim mAssemblyFriendlyName As String = ""
-                        Common.UserFriendlyName.TryGetValue(AssemblyName & ".EXE", mAssemblyFriendlyName)
+                        If Not Common.UserFriendlyName.TryGetValue(AssemblyName & ".EXE", mAssemblyFriendlyName) Then mAssemblyFriendlyName = ""
 
                         ' The file name must start with the entry assembly's friendly name.
                         ' Otherwise a new name is built, which can replace the Source-based name

@@ -1,0 +1,14 @@
+''' <summary>
+''' Runs one library's short example, picked by the first argument.
+''' </summary>
+Module Program
+    Function Main(args As String()) As Integer
+        Select Case If(args.Length > 0, args(0), "")
+            Case "log" : LogExample.Run(args.ElementAtOrDefault(1))
+            Case Else
+                Console.Error.WriteLine("usage: Examples.exe log [log-file-name]")
+                Return 2
+        End Select
+        Return 0
+    End Function
+End Module

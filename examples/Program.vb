@@ -5,8 +5,9 @@ Module Program
     Function Main(args As String()) As Integer
         Select Case If(args.Length > 0, args(0), "")
             Case "log" : LogExample.Run(args.ElementAtOrDefault(1))
+            Case "design" : DesignExample.Run()
             Case Else
-                Console.Error.WriteLine("usage: Examples.exe log [log-file-name]")
+                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design")
                 Return 2
         End Select
         Return 0

@@ -112,7 +112,7 @@ Public Class Component
     ''' </summary>
     Shared Function GetSourcePortBySinkPortID(ByVal doc As DesignDocument, ByVal sinkPortID As String) As Port
         If doc IsNot Nothing Then
-            Dim Conn As Connection = doc.Items.Where(Function(c) c.GetType.Equals(GetType(Connection)) Or c.GetType.IsSubclassOf(GetType(Connection)) AndAlso DirectCast(c, Connection).SinkPortID.Equals(sinkPortID)).FirstOrDefault
+            Dim Conn As Connection = doc.Items.Where(Function(c) (c.GetType.Equals(GetType(Connection)) Or c.GetType.IsSubclassOf(GetType(Connection))) AndAlso DirectCast(c, Connection).SinkPortID.Equals(sinkPortID)).FirstOrDefault
             If Conn IsNot Nothing Then
                 ' Component IDs are taken to be unique, so only the first match is used.
                 Dim TargetComponent As Component = doc.Items.Where(Function(c) c.ID.Equals(Conn.SourceComponentID)).FirstOrDefault
@@ -131,7 +131,7 @@ Public Class Component
     ''' </summary>
     Shared Function GetSinkPortBySourcePortID(ByVal doc As DesignDocument, ByVal sourcePortID As String) As Port
         If doc IsNot Nothing Then
-            Dim Conn As Connection = doc.Items.Where(Function(c) c.GetType.Equals(GetType(Connection)) Or c.GetType.IsSubclassOf(GetType(Connection)) AndAlso DirectCast(c, Connection).SourcePortID.Equals(sourcePortID)).FirstOrDefault
+            Dim Conn As Connection = doc.Items.Where(Function(c) (c.GetType.Equals(GetType(Connection)) Or c.GetType.IsSubclassOf(GetType(Connection))) AndAlso DirectCast(c, Connection).SourcePortID.Equals(sourcePortID)).FirstOrDefault
             If Conn IsNot Nothing Then
                 Dim TargetComponent As Component = doc.Items.Where(Function(c) c.ID.Equals(Conn.SinkComponentID)).FirstOrDefault
                 If TargetComponent IsNot Nothing Then

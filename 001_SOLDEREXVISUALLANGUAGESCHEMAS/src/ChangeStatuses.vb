@@ -1,0 +1,6 @@
+''' <summary>
+''' Change state of a design item (DesignItem.ChangeStatus).
+''' </summary>
+Public Enum ChangeStatuses
+    Unchanged
+End Enum

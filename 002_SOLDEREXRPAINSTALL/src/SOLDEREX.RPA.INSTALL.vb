@@ -20,7 +20,7 @@ Public Class SoftwareUpdater
     ''' <summary>
     ''' Base url of the software update service
     ''' </summary>
-    Private Shared _endPoint As String = "https://updates.example/api/SoftwareUpdate"
+    Private Shared _endPoint As String = If(System.Configuration.ConfigurationManager.AppSettings("SoftwareUpdaterEndPoint"), "https://updates.example/api/SoftwareUpdate")
 
     ''' <summary>
     ''' directory path of RPA Studio db

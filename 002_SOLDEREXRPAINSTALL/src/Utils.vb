@@ -9,7 +9,7 @@ Imports Newtonsoft.Json
 Public Class Utils
 
     Public Shared Function IsServerAccessible()
-        Dim server As String = "packages.example"
+        Dim server As String = If(System.Configuration.ConfigurationManager.AppSettings("PingServer"), "packages.example")
         Dim isAccessible As Boolean = False
 
         Dim p As System.Net.NetworkInformation.Ping

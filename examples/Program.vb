@@ -6,8 +6,9 @@ Module Program
         Select Case If(args.Length > 0, args(0), "")
             Case "log" : LogExample.Run(args.ElementAtOrDefault(1))
             Case "design" : DesignExample.Run()
+            Case "schemas" : SchemasExample.Run(args.ElementAtOrDefault(1))
             Case Else
-                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design")
+                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design | schemas [log-file-name]")
                 Return 2
         End Select
         Return 0

@@ -178,7 +178,7 @@ Public Class Logger
                         ' looked up as the uppercased simple name plus ".EXE".
                         Dim Appname As String = Reflection.Assembly.GetEntryAssembly.FullName.ToUpper.Split(CChar(",")).Take(1).ToArray(0).ToString
                         Dim AppFriendlyName As String = ""
-                        Common.UserFriendlyName.TryGetValue(Appname & ".EXE", AppFriendlyName)
+                        If Not Common.UserFriendlyName.TryGetValue(Appname & ".EXE", AppFriendlyName) Then AppFriendlyName = ""
                         If Not LogFileName.StartsWith(AppFriendlyName) Then
                             LogFileName = AppFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
                         End If

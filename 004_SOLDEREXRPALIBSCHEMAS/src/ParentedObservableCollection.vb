@@ -41,7 +41,7 @@ Public Class ParentedObservableCollection(Of T) : Inherits ObservableCollection(
         ' Added items get Parent again here, after InsertItem set it; the value is the same.
         ' Removed items keep their old Parent.
         If Not (e.NewItems Is Nothing) Then
-            For Each item In e.NewItems
+            For Each item As Object In e.NewItems
                 UpdateParent(item)
             Next
         End If

@@ -29,7 +29,7 @@ Public Class RemoteMethodInvokeClient
 
     ''' <summary>
     ''' Connect builds the pipe name from this, so it must be set before CallService. For example,
-    ''' "X\1" gives "Global\PIPE_REMOTE_EXEC_X\1".
+    ''' "1_x64" gives "Global\PIPE_REMOTE_EXEC_1_x64".
     ''' </summary>
     Public Sub SetServiceNamePostfix(ByVal postfix As String)
         serverPipenamePostfix = postfix
@@ -78,11 +78,11 @@ Public Class RemoteMethodInvokeClient
     End Function
 
     Public Function ClearAllContextsForSession() As Boolean
-        ' Sends one clear call for each IsolatedPlatforms member, using the postfix "<member
-        ' name>\<current session id>". The postfix stays set to the last member afterwards.
-        ' Returns True whatever the individual calls return.
+        ' Sends one clear call for each IsolatedPlatforms member, using the postfix "<current
+        ' session id>_<member name>" that ExecuteRemotely gives the helper it starts. The postfix
+        ' stays set to the last member afterwards. Returns True whatever the individual calls return.
         For Each val As Integer In System.Enum.GetValues(GetType(AutxObject.IsolatedPlatforms))
-            SetServiceNamePostfix($"{System.Enum.GetName(GetType(AutxObject.IsolatedPlatforms), val)}\{Process.GetCurrentProcess.SessionId}")
+            SetServiceNamePostfix($"{Process.GetCurrentProcess.SessionId}_{System.Enum.GetName(GetType(AutxObject.IsolatedPlatforms), val)}")
             CallService(New RemoteMethodInfo With {.MethodName = "CLEAREXECUTIONCONTEXT"})
         Next
         Return True

@@ -65,7 +65,7 @@ Public Module Utilities
         For i As Integer = 0 To dataTable.Rows.Count - 1
             Dim row As New List(Of Object)()
             For j As Integer = 0 To dataTable.Columns.Count - 1
-                row.Add(dataTable(i)(j))
+                row.Add(dataTable.Rows(i)(j))
             Next
             rows.Add(row)
         Next

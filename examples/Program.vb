@@ -7,8 +7,9 @@ Module Program
             Case "log" : LogExample.Run(args.ElementAtOrDefault(1))
             Case "design" : DesignExample.Run()
             Case "install" : InstallExample.Run(args(1))
+            Case "schemas" : SchemasExample.Run(args.ElementAtOrDefault(1))
             Case Else
-                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design | install <instance-url>")
+                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design | install <instance-url> | schemas [log-file-name]")
                 Return 2
         End Select
         Return 0

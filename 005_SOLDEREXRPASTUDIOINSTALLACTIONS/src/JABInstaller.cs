@@ -107,7 +107,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
 
         private void InstallJAB()
         {
-            Logger.Write("Looking in registry..", LogMsgType.Trace);
+            Logger.Write("Looking in registry..", LogMsgType.Verbose);
             try
             {
 
@@ -122,7 +122,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                 else
                 {
                     string[] detectedJREsArr = detectedJREs.Split(';');
-                    Logger.Write("Found JRE in the following locations:", LogMsgType.Trace);
+                    Logger.Write("Found JRE in the following locations:", LogMsgType.Verbose);
 
                     // Pre-process array
                     // Remove trailing \
@@ -133,7 +133,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                     for (int i = 0; i < detectedJREsArrInput.Length; i++)
                     {
                         string detectedJRE = detectedJREsArrInput[i];
-                        Logger.Write(detectedJRE, LogMsgType.Trace);
+                        Logger.Write(detectedJRE, LogMsgType.Verbose);
 
                         // If the path is not correct then move on to the next JRE
                         if (!Directory.Exists(detectedJRE))
@@ -144,14 +144,14 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
 
                         if (IsJavaArchInstalled(detectedJRE, JavaArch.x86))
                         {
-                            Logger.Write("Copying 32-bit files", LogMsgType.Trace);
+                            Logger.Write("Copying 32-bit files", LogMsgType.Verbose);
                             CopyFilesToJreForArch(JavaArch.x86, detectedJRE);
 
                         }
 
                         if (IsJavaArchInstalled(detectedJRE, JavaArch.x64))
                         {
-                            Logger.Write("Copying 64-bit files", LogMsgType.Trace);
+                            Logger.Write("Copying 64-bit files", LogMsgType.Verbose);
                             CopyFilesToJreForArch(JavaArch.x64, detectedJRE);
                         }
 
@@ -169,7 +169,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
         }
         private void UninstallJAB()
         {
-            Logger.Write("Looking in registry..", LogMsgType.Trace);
+            Logger.Write("Looking in registry..", LogMsgType.Verbose);
             try
             {
 
@@ -184,7 +184,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                 else
                 {
                     string[] detectedJREsArr = detectedJREs.Split(';');
-                    Logger.Write("Found JRE in the following locations:", LogMsgType.Trace);
+                    Logger.Write("Found JRE in the following locations:", LogMsgType.Verbose);
 
                     // Pre-process array
                     // Remove trailing \
@@ -195,7 +195,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                     for (int i = 0; i < detectedJREsArrInput.Length; i++)
                     {
                         string detectedJRE = detectedJREsArrInput[i];
-                        Logger.Write(detectedJRE, LogMsgType.Trace);
+                        Logger.Write(detectedJRE, LogMsgType.Verbose);
 
                         // If the path is not correct then move on to the next JRE
                         if (!Directory.Exists(detectedJRE))
@@ -324,11 +324,11 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             // if its unsupported you'll see this error
             if (psOutput != null && !psOutput.Contains("Error: This Java instance does not support"))
             {
-                Logger.Write("Found JRE for " + Enum.GetName(typeof(JavaArch), arch) + Environment.NewLine + psOutput, LogMsgType.Trace);
+                Logger.Write("Found JRE for " + Enum.GetName(typeof(JavaArch), arch) + Environment.NewLine + psOutput, LogMsgType.Verbose);
                 return true;
             }
 
-            Logger.Write("The JRE for " + Enum.GetName(typeof(JavaArch), arch) + " does not exist" + Environment.NewLine + psOutput, LogMsgType.Trace);
+            Logger.Write("The JRE for " + Enum.GetName(typeof(JavaArch), arch) + " does not exist" + Environment.NewLine + psOutput, LogMsgType.Verbose);
             return false;
         }
 
@@ -348,14 +348,14 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             try
             {
                 // Log old Environment variables
-                Logger.Write(string.Format("%{0}% was set to: {1}", "JAVAHOME", oldJAVAHOMEValue), LogMsgType.Trace);
-                Logger.Write(string.Format("%{0}% was set to: {1}", "WINDOWSHOME", oldWINDOWSHOMEValue), LogMsgType.Trace);
+                Logger.Write(string.Format("%{0}% was set to: {1}", "JAVAHOME", oldJAVAHOMEValue), LogMsgType.Verbose);
+                Logger.Write(string.Format("%{0}% was set to: {1}", "WINDOWSHOME", oldWINDOWSHOMEValue), LogMsgType.Verbose);
 
                 // Set new Environment variables
-                Logger.Write(string.Format("Setting %{0}% to: {1}", "JAVAHOME", jrePath), LogMsgType.Trace);
+                Logger.Write(string.Format("Setting %{0}% to: {1}", "JAVAHOME", jrePath), LogMsgType.Verbose);
                 Environment.SetEnvironmentVariable("JAVAHOME", jrePath);
 
-                Logger.Write(string.Format("Setting %{0}% to: {1}", "WINDOWSHOME", windowsHomeValue), LogMsgType.Trace);
+                Logger.Write(string.Format("Setting %{0}% to: {1}", "WINDOWSHOME", windowsHomeValue), LogMsgType.Verbose);
                 Environment.SetEnvironmentVariable("WINDOWSHOME", windowsHomeValue);
 
                 Dictionary<string, string> filesToCopy = null;
@@ -365,7 +365,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                     switch (arch)
                     {
                         case JavaArch.x86:
-                            Logger.Write("Copying 32-bit JAB files for 64-bit OS", LogMsgType.Trace);
+                            Logger.Write("Copying 32-bit JAB files for 64-bit OS", LogMsgType.Verbose);
                             filesToCopy = new Dictionary<string, string>
                             {
                                 {"WindowsAccessBridge-32.dll", "%WINDOWSHOME%" },
@@ -377,7 +377,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                             };
                             break;
                         case JavaArch.x64:
-                            Logger.Write("Copying 64-bit JAB files for 64-bit OS", LogMsgType.Trace);
+                            Logger.Write("Copying 64-bit JAB files for 64-bit OS", LogMsgType.Verbose);
                             filesToCopy = new Dictionary<string, string>
                             {
                                 {"WindowsAccessBridge-64.dll", "%WINDOWSHOME%" },
@@ -393,7 +393,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                 }
                 else
                 {
-                    Logger.Write("Copying 32-bit JAB files for 32-bit OS", LogMsgType.Trace);
+                    Logger.Write("Copying 32-bit JAB files for 32-bit OS", LogMsgType.Verbose);
                     filesToCopy = new Dictionary<string, string>
                     {
                         {"WindowsAccessBridge.dll", "%WINDOWSHOME%" },
@@ -415,13 +415,13 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
 
                             if (!File.Exists(targetFile))
                             {
-                                Logger.Write(string.Format(@"Copying {0}\JAB\{1} to {2}", Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), fileKvp.Key, Environment.ExpandEnvironmentVariables(fileKvp.Value)), LogMsgType.Trace);
+                                Logger.Write(string.Format(@"Copying {0}\JAB\{1} to {2}", Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), fileKvp.Key, Environment.ExpandEnvironmentVariables(fileKvp.Value)), LogMsgType.Verbose);
                                 File.Copy(string.Format(@"{0}\JAB\{1}", Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), fileKvp.Key), targetFile);
 
                             }
                             else
                             {
-                                Logger.Write(string.Format(@"File {0} already exists", targetFile), LogMsgType.Trace);
+                                Logger.Write(string.Format(@"File {0} already exists", targetFile), LogMsgType.Verbose);
                             }
                         }
                         catch (Exception ex)
@@ -440,13 +440,13 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             }
             finally
             {
-                Logger.Write("Resetting environment variables:", LogMsgType.Trace);
+                Logger.Write("Resetting environment variables:", LogMsgType.Verbose);
                 // restore environment variables
                 Environment.SetEnvironmentVariable("JAVAHOME", oldJAVAHOMEValue);
-                Logger.Write(string.Format("Reset %{0}% back to: {1}", "JAVAHOME", Environment.GetEnvironmentVariable("JAVAHOME")), LogMsgType.Trace);
+                Logger.Write(string.Format("Reset %{0}% back to: {1}", "JAVAHOME", Environment.GetEnvironmentVariable("JAVAHOME")), LogMsgType.Verbose);
 
                 Environment.SetEnvironmentVariable("WINDOWSHOME", oldWINDOWSHOMEValue);
-                Logger.Write(string.Format("Reset %{0}% back to: {1}", "WINDOWSHOME", Environment.GetEnvironmentVariable("WINDOWSHOME")), LogMsgType.Trace);
+                Logger.Write(string.Format("Reset %{0}% back to: {1}", "WINDOWSHOME", Environment.GetEnvironmentVariable("WINDOWSHOME")), LogMsgType.Verbose);
             }
             return null;
         }
@@ -479,12 +479,12 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
 
                 if (!string.IsNullOrEmpty(output))
                 {
-                    Logger.Write(output, LogMsgType.Trace);
+                    Logger.Write(output, LogMsgType.Verbose);
                 }
 
                 if (!string.IsNullOrEmpty(psError))
                 {
-                    Logger.Write(psError, LogMsgType.Trace);
+                    Logger.Write(psError, LogMsgType.Verbose);
                 }
             }
             catch (Exception ex)
@@ -520,12 +520,12 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
 
                 if (!string.IsNullOrEmpty(output))
                 {
-                    Logger.Write(output, LogMsgType.Trace);
+                    Logger.Write(output, LogMsgType.Verbose);
                 }
 
                 if (!string.IsNullOrEmpty(psError))
                 {
-                    Logger.Write(psError, LogMsgType.Trace);
+                    Logger.Write(psError, LogMsgType.Verbose);
                 }
             }
             catch (Exception ex)

@@ -45,9 +45,9 @@ Public Class OrchestratorAPIClient
     Private Shared UseExternalBrowser As Boolean = False
 
     Private Shared Function GraphQLAPIUri() As String
-        ' In Unknown mode, which sends a bearer token, the instance URL comes from the selected
+        ' In OAuth mode, which sends a bearer token, the instance URL comes from the selected
         ' profile. The other modes keep it on Orchestrator.Current.
-        If Orchestrator.Current.AuthenticationMode = AuthenticationModes.Unknown Then
+        If Orchestrator.Current.AuthenticationMode = AuthenticationModes.OAuth Then
             If GlobalConfiguration.Current IsNot Nothing _
                     AndAlso GlobalConfiguration.Current.SelectedOrchestratorProfile IsNot Nothing _
                     AndAlso Not String.IsNullOrEmpty(GlobalConfiguration.Current.SelectedOrchestratorProfile.Url) Then
@@ -819,17 +819,17 @@ Public Class OrchestratorAPIClient
         Using handler As New HttpClientHandler()
             ' Certificate mode authenticates by client certificate alone and adds no Authorization
             ' header.
-            If Orchestrator.Current.AuthenticationMode = AuthenticationModes.CertAuth Then
+            If Orchestrator.Current.AuthenticationMode = AuthenticationModes.MTLS Then
                 handler.ClientCertificates.Add(Orchestrator.Current.AuthCert)
             End If
             Using client As New HttpClient(handler)
                 ' SN domain call
                 client.BaseAddress = New Uri(If(((Not (_domainURL Is Nothing)) And (Not (String.IsNullOrEmpty(_domainURL)))), _domainURL, GraphQLAPIUri()))
 
-                If Orchestrator.Current.AuthenticationMode = AuthenticationModes.Unknown Then
+                If Orchestrator.Current.AuthenticationMode = AuthenticationModes.OAuth Then
                     'Bearer token
                     client.DefaultRequestHeaders.Add("Authorization", "Bearer " & OrchestratorAPIClient.GetAccessToken(_selectedAuthToken))
-                ElseIf Orchestrator.Current.AuthenticationMode = AuthenticationModes.Password Then
+                ElseIf Orchestrator.Current.AuthenticationMode = AuthenticationModes.Basic Then
                     'Basic auth
                     client.DefaultRequestHeaders.Add("Authorization", "Basic " & Orchestrator.Current.AuthToken.access_token)
                 End If

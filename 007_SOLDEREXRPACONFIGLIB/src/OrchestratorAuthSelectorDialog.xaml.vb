@@ -22,7 +22,7 @@ Public Class OrchestratorAuthSelectorDialog
     Private _domainId As String = String.Empty
     Private _saveWithOutAuthentication As Boolean = False
     ''' <summary>
-    ''' Set when login found domains and the profile had none selected; cleared on LogOut and after
+    ''' Set when login found domains and the profile had none selected; cleared on ChangeProfile and after
     ''' the domain is saved.
     ''' </summary>
     Private _isDomainExistAfterAuthentication As Boolean = False
@@ -436,14 +436,14 @@ Public Class OrchestratorAuthSelectorDialog
     ''' Outside ListProfiles the current list selection becomes the configuration's selected profile
     ''' before the state is handled.
     ''' </summary>
-    Private Sub authControl_OnStateChanged(state As OrchestratorAuthControl.AuthControlState)
+    Private Sub authControl_OnStateChanged(state As OrchestratorAuthControl.AuthControlState) Handles authControl.OnStateChanged
         HideError()
         If ConnectionManagerViewModel.CurrentConnectionManagerState <> ConnectionManagerStates.ListProfiles Then
             ConnectionManagerViewModel.Current.Configuration.SelectedOrchestratorProfile = authControl.lstProfiles.SelectedItem
         End If
 
         Select Case state
-            Case OrchestratorAuthControl.AuthControlState.LogOut
+            Case OrchestratorAuthControl.AuthControlState.ChangeProfile
                 Me._isDomainExistAfterAuthentication = False
                 ' This matches a login that reached the domain picker while adding a profile: a
                 ' token exists and the picker is visible.
@@ -669,7 +669,7 @@ Public Class OrchestratorAuthSelectorDialog
     ''' The configuration selection follows the list only while some profile is signed in; errors
     ''' here are ignored.
     ''' </summary>
-    Private Sub authControl_OnSelectionChange(selectedItem As Object)
+    Private Sub authControl_OnSelectionChange(selectedItem As Object) Handles authControl.OnSelectionChange
         Try
             If GlobalConfiguration.Current.OrchestratorProfiles.Any(Function(p As OrchestratorProfile) p.AuthToken IsNot Nothing) Then
                 If selectedItem IsNot Nothing AndAlso authControl.lstProfiles.SelectedItem IsNot Nothing Then

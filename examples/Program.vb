@@ -8,8 +8,9 @@ Module Program
             Case "design" : DesignExample.Run()
             Case "install" : InstallExample.Run(args(1))
             Case "schemas" : SchemasExample.Run(args.ElementAtOrDefault(1))
+            Case "config" : ConfigExample.Run(args(1))
             Case Else
-                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design | install <instance-url> | schemas [log-file-name]")
+                Console.Error.WriteLine("usage: Examples.exe log [log-file-name] | design | install <instance-url> | schemas [log-file-name] | config <instance-url>")
                 Return 2
         End Select
         Return 0

@@ -42,7 +42,7 @@ Public Class MainWindow
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
-            Logger.Write("Runtime selecton dialog loaded.", LogMsgType.Information)
+            Logger.Write("Runtime selecton dialog loaded.", LogMsgType.Info)
             Dim messageFromWorker As String = Nothing
             If Not My.Computer.FileSystem.DirectoryExists(Me._appDataFolder) Then
                 My.Computer.FileSystem.CreateDirectory(Me._appDataFolder)

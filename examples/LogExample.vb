@@ -12,11 +12,17 @@ Module LogExample
             Logger.Write("example entry at " & level.ToString(), level)
         Next
         Logger.Write(New InvalidOperationException("outer", New ArgumentException("inner")), "example exception: ")
-        ' The logger writes on a thread-pool thread: wait until the file stops growing.
+        PrintLogWhenWritten(Function() Logger.LogsDirectory & "\" & Logger.LogFileName)
+    End Sub
+
+    ''' <summary>
+    ''' Loggers write on thread-pool threads: waits until the log file stops growing, then prints its path and entries.
+    ''' </summary>
+    Sub PrintLogWhenWritten(logPath As Func(Of String))
         Dim path = "", lastLength As Long = -1, stable = 0
         For i = 1 To 100
             Threading.Thread.Sleep(100)
-            path = Logger.LogsDirectory & "\" & Logger.LogFileName
+            path = logPath()
             Dim length = If(File.Exists(path), New FileInfo(path).Length, 0)
             stable = If(length > 0 AndAlso length = lastLength, stable + 1, 0)
             lastLength = length

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports SOLDEREX.RPA.LIB.SCHEMAS
 
 ''' <summary>
@@ -28,19 +27,6 @@ Module SchemasExample
         For Each level As LogMsgType In [Enum].GetValues(GetType(LogMsgType))
             Logger.Write("schemas entry at " & level.ToString(), level)
         Next
-        ' The logger writes on thread-pool threads: wait until the file stops growing.
-        Dim path = "", lastLength As Long = -1, stable = 0
-        For i = 1 To 100
-            Threading.Thread.Sleep(100)
-            path = Logger.LogsDirectory & "\" & Logger.LogFileName
-            Dim length = If(File.Exists(path), New FileInfo(path).Length, 0)
-            stable = If(length > 0 AndAlso length = lastLength, stable + 1, 0)
-            lastLength = length
-            If stable >= 5 Then Exit For
-        Next
-        Console.WriteLine("log file: " & path)
-        For Each line In File.ReadAllLines(path).Where(Function(l) l.StartsWith("<E "))
-            Console.WriteLine(line)
-        Next
+        PrintLogWhenWritten(Function() Logger.LogsDirectory & "\" & Logger.LogFileName)
     End Sub
 End Module

@@ -17,4 +17,12 @@ Module ExampleRunner
             Return output
         End Using
     End Function
+
+    ''' <summary>Runs a logging example and returns the log file it printed with that file's text, deleting the file.</summary>
+    Function RunLogExample(ParamArray args As String()) As (File As String, Text As String)
+        Dim logFile = RunExample(args).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).First(Function(l) l.StartsWith("log file: ")).Substring(10).Trim()
+        Dim text = File.ReadAllText(logFile)
+        File.Delete(logFile)
+        Return (logFile, text)
+    End Function
 End Module

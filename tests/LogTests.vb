@@ -3,15 +3,6 @@ Imports SOLDEREX.COMMON.LOG
 Imports Xunit
 
 Public Class LogTests
-    ''' <summary>Runs the example's log and returns the log file it wrote with that file's text, deleting the file.</summary>
-    Private Shared Function RunLog(ParamArray args As String()) As (File As String, Text As String)
-        Dim output = RunExample({"log"}.Concat(args).ToArray())
-        Dim logFile = output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).First(Function(l) l.StartsWith("log file: ")).Substring(10).Trim()
-        Dim text = File.ReadAllText(logFile)
-        File.Delete(logFile)
-        Return (logFile, text)
-    End Function
-
     Private Shared Sub SetLogMode(mode As String)
         File.WriteAllText(Path.Combine(Logger.LogsDirectory, Logger.SettingsFileName), $"<LogSettings><LogMode>{mode}</LogMode></LogSettings>")
     End Sub
@@ -19,7 +10,7 @@ Public Class LogTests
     <Fact>
     Public Sub WritesEntriesByLevelUnderOneHeader()
         File.Delete(Path.Combine(Logger.LogsDirectory, Logger.SettingsFileName))
-        Dim text = RunLog().Text
+        Dim text = RunLogExample("log").Text
         Assert.Equal(1, text.Split({"<SysInfo>"}, StringSplitOptions.None).Length - 1)
         For Each level In {"Error", "Exception", "Warning", "Info"}
             Assert.Contains($"TYP=""{level}"">example entry at {level}</E>", text)
@@ -32,9 +23,9 @@ Public Class LogTests
     Public Sub LevelFilterFollowsLogSettings()
         Try
             SetLogMode("Verbose")
-            Assert.Contains("TYP=""Verbose"">example entry at Verbose", RunLog().Text)
+            Assert.Contains("TYP=""Verbose"">example entry at Verbose", RunLogExample("log").Text)
             SetLogMode("Warning")
-            Dim text = RunLog().Text
+            Dim text = RunLogExample("log").Text
             Assert.Contains("example entry at Warning", text)
             Assert.DoesNotContain("example entry at Info", text)
         Finally
@@ -46,7 +37,7 @@ Public Class LogTests
     Public Sub StartsANewFilePast25KB()
         Dim big = Path.Combine(Logger.LogsDirectory, "_big.log")
         File.WriteAllText(big, New String("x"c, 25 * 1024 + 1))
-        Dim newFile = RunLog("_big.log")
+        Dim newFile = RunLogExample("log", "_big.log")
         Assert.NotEqual("_big.log", Path.GetFileName(newFile.File.Replace("\", "/")))
         Assert.StartsWith("<SysInfo>", newFile.Text)
         Assert.Equal(25 * 1024 + 1, New FileInfo(big).Length)

@@ -9,22 +9,13 @@ Imports Xunit
 Public Class SchemasTests
 
 #Region "S1 logger (through the example, which has an entry assembly)"
-    ''' <summary>Runs the example's schemas and returns the log file it wrote with that file's text, deleting the file.</summary>
-    Private Shared Function RunSchemas(ParamArray args As String()) As (File As String, Text As String)
-        Dim output = RunExample({"schemas"}.Concat(args).ToArray())
-        Dim logFile = output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).First(Function(l) l.StartsWith("log file: ")).Substring(10).Trim()
-        Dim text = File.ReadAllText(logFile)
-        File.Delete(logFile)
-        Return (logFile, text)
-    End Function
-
     <Fact>
     Public Sub LogsTheLevelsLogSettingsAllowUnderAHeader()
         Dim settings = Path.Combine(Logger.LogsDirectory, Logger.SettingsFileName)
         Dim saved = If(File.Exists(settings), File.ReadAllText(settings), Nothing)
         Try
             File.WriteAllText(settings, "<LogSettings><LogMode>Warning</LogMode></LogSettings>")
-            Dim text = RunSchemas().Text
+            Dim text = RunLogExample("schemas").Text
             Assert.StartsWith("<SysInfo>", text)
             For Each level In {"Error", "Exception", "Warning"}
                 Assert.Contains($"TYP=""{level}"">schemas entry at {level}</E>", text)
@@ -41,7 +32,7 @@ Public Class SchemasTests
         Dim bigName = "_schemas_" & Guid.NewGuid().ToString("N") & ".log"
         Dim big = Path.Combine(Logger.LogsDirectory, bigName)
         File.WriteAllText(big, New String("x"c, 25 * 1024 + 1))
-        Dim newFile = RunSchemas(bigName)
+        Dim newFile = RunLogExample("schemas", bigName)
         Assert.False(File.Exists(big))
         Assert.StartsWith("<SysInfo>", newFile.Text)
         Using archive = ZipFile.Open(Path.Combine(Logger.LogsDirectory, "ERR_ARCHIVE.zip"), ZipArchiveMode.Update)

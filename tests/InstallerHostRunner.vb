@@ -5,7 +5,7 @@ Imports Xunit
 ''' <summary>
 ''' Runs the installer-host stand-in in a child Mono process (in workDir, with MONO_REGISTRY_PATH set when registry
 ''' is given) with LOGSETTINGS.xml at Verbose, asserts that the run logged the expected entries and returns what it
-''' added to the log files: the logs folder is shared, so each file is read from the length it had before the run.
+''' added to the log files: each file is read from the length it had before the run.
 ''' </summary>
 Module InstallerHostRunner
     ReadOnly Property BinDir As String = Path.GetDirectoryName(GetType(InstallerHostRunner).Assembly.Location)
@@ -16,39 +16,26 @@ Module InstallerHostRunner
                                          """" & Path.Combine(BinDir, "InstallerHost.exe") & """ " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
         If registry IsNot Nothing Then info.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
-        Dim added = ""
-        For attempt = 1 To 3
-            Dim before = Directory.GetFiles(Logger.LogsDirectory, "*.log").ToDictionary(Function(f) f, Function(f) New FileInfo(f).Length)
-            Try
-                File.WriteAllText(settings, "<LogSettings><LogMode>Verbose</LogMode></LogSettings>")
-                Using p = Process.Start(info)
-                    Dim output = p.StandardOutput.ReadToEnd()
-                    p.WaitForExit()
-                    If p.ExitCode <> 0 Then Throw New Exception($"installer host exited with {p.ExitCode}: {output}")
+        Dim before = Directory.GetFiles(Logger.LogsDirectory, "*.log").ToDictionary(Function(f) f, Function(f) New FileInfo(f).Length)
+        File.WriteAllText(settings, "<LogSettings><LogMode>Verbose</LogMode></LogSettings>")
+        Using p = Process.Start(info)
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New Exception($"installer host exited with {p.ExitCode}: {output}")
+        End Using
+        ' Log files are named by the second: let it pass, so that no later program logs into this run's file.
+        Threading.Thread.Sleep(1000 - DateTime.Now.Millisecond)
+        File.Delete(settings)
+        Dim added = String.Concat(Directory.GetFiles(Logger.LogsDirectory, "*.log").Select(
+            Function(f)
+                Using reader As New StreamReader(f)
+                    reader.BaseStream.Position = If(before.ContainsKey(f), before(f), 0)
+                    Return reader.ReadToEnd()
                 End Using
-                ' Log files are named by the second: let it pass, so that no later program logs into this run's file.
-                Threading.Thread.Sleep(1000 - DateTime.Now.Millisecond)
-                File.Delete(settings)
-            Catch ex As IOException When attempt < 3
-                Threading.Thread.Sleep(500)
-                Continue For
-            End Try
-            added = String.Concat(Directory.GetFiles(Logger.LogsDirectory, "*.log").Select(
-                Function(f)
-                    Try
-                        Using reader As New StreamReader(New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
-                            reader.BaseStream.Position = If(before.ContainsKey(f), before(f), 0)
-                            Return reader.ReadToEnd()
-                        End Using
-                    Catch ex As FileNotFoundException
-                        Return ""
-                    End Try
-                End Function))
-            ' Other programs on this machine may hold or reset the shared settings, or delete a log file named for the
-            ' same second (which this run then wrote into): such a run is repeated, as is one that lacks an expected entry.
-            If expected.All(Function(e) added.Contains(e)) Then Return added
+            End Function))
+        For Each entry In expected
+            Assert.Contains(entry, added)
         Next
-        Assert.Contains(expected.First(Function(e) Not added.Contains(e)), added)
         Return added
     End Function
 End Module

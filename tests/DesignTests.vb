@@ -70,4 +70,23 @@ Public Class DesignTests
         Assert.True(b.Input.HasConnection(doc, b.ID))
         Assert.False(c.Output.HasConnection(doc, c.ID))
     End Sub
+
+    <Fact>
+    Public Sub UndoesAndRedoesEachTrackedChange()
+        Dim doc As New DesignDocument()
+        Dim output As New Port, input As New Port
+        doc.TrackChanges()
+        Dim a = doc.AddDesignItem(Nothing, GetType(Component), 0, 0)
+        doc.TrackChanges()
+        Dim b = doc.AddDesignItem(Nothing, GetType(Component), 0, 0)
+        doc.TrackChanges()
+        Connect(doc, a, output.ID, b, input.ID)
+        Dim counts As New List(Of Integer) From {doc.Items.Count}
+        For Each stepBack In {True, True, False, False}
+            If stepBack Then doc.Undo() Else doc.Redo()
+            counts.Add(doc.Items.Count)
+        Next
+        Assert.Equal({3, 2, 1, 2, 3}, counts)
+        Assert.Equal(b.ID, doc.GetSinkComponents(output, a.ID).Single().ID)
+    End Sub
 End Class

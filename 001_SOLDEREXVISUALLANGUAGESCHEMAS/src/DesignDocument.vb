@@ -229,7 +229,7 @@ Public Class DesignDocument
     Public Overridable Function GetCurrentState() As Object
 
         Try
-            Return Serializers.XmlToObject(Serializers.ObjectToXML(Me, GetType(DesignDocument)), GetType(DesignDocument))
+            Return Serializers.XmlToObject(Serializers.ObjectToXML(Me, GetType(DesignDocument), {GetType(DesignItem), GetType(Connection), GetType(Component)}), GetType(DesignDocument), {GetType(DesignItem), GetType(Connection), GetType(Component)})
         Catch ex As Exception
 
         End Try

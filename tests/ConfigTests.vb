@@ -176,14 +176,15 @@ Public Class ConfigTests
     End Sub
 
     ''' <summary>
-    ''' RevokeToken leaves its (empty) reply open, which under Mono keeps the connection: two revocations
-    ''' take both connections to an instance, so the test makes no other HttpWebRequest call after them.
+    ''' Both revocations close their replies, so signing in again to the same instance still gets a connection.
     ''' </summary>
     <Fact>
     Public Sub RevokesTheSessionsTokens()
         SignIn()
         Assert.True(OrchestratorAPIClient.RevokeAuthenticationTokens())
         Assert.Null(OrchestratorAPIClient.GetCurrentUser())
+        SignIn()
+        Assert.IsType(Of OrchestratorAPIClient.User)(OrchestratorAPIClient.GetCurrentUser())
     End Sub
 
     <Fact>

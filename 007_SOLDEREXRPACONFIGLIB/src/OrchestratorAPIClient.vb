@@ -1131,9 +1131,11 @@ Public Class OrchestratorAPIClient
         If HttpWebResponse Is Nothing Then
             Throw New Exception("Response was empty, Failed to revoke the access token.")
         End If
-        If HttpWebResponse.StatusCode = HttpStatusCode.OK Then
-            Return True
-        End If
+        Using HttpWebResponse
+            If HttpWebResponse.StatusCode = HttpStatusCode.OK Then
+                Return True
+            End If
+        End Using
 
         Return False
     End Function

@@ -69,9 +69,12 @@ Public Class StudioInstallActionsTests
     End Sub
 
     <Fact>
-    Public Sub UninstallDeletesTheInstallFolder()
+    Public Sub UninstallDisablesTheBridgeAndDeletesTheInstallFolder()
         Dim root As String = Nothing, assembly = NewInstall(root)
-        RunInstallerHost(root, Nothing, {assembly, "/u"})
+        Dim jre = Directory.CreateDirectory(Path.Combine(root, "jre", "bin")).Parent.FullName
+        SetRegistryValue(root, JreKey & "1.8", "JavaHome", jre)
+        AddFakeJavaTools(root, jre)
+        RunInstallerHost(root, Path.Combine(root, "registry"), {assembly, "/u"}, $">{jre}</E>", ">jabswitch -disable")
         Assert.False(Directory.Exists(Path.GetDirectoryName(assembly)))
     End Sub
 End Class

@@ -64,7 +64,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
         }
         public override void Uninstall(IDictionary savedState)
         {
-
+            UninstallJAB();
             base.Uninstall(savedState);
         }
         protected override void OnAfterUninstall(IDictionary savedState)

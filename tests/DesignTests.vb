@@ -35,7 +35,8 @@ Public Class DesignTests
         Dim a = doc.AddDesignItem(Nothing, GetType(Component), 0, 0)
         Dim b = doc.AddDesignItem(Nothing, GetType(Component), 0, 0)
         Dim output As New Port, input As New Port
-        Connect(doc, a, output.ID, b, input.ID)
+        ' The connection is selected too, and both selected ends carry it: it is still copied once.
+        Connect(doc, a, output.ID, b, input.ID).IsSelected = True
         a.IsSelected = True
         b.IsSelected = True
         doc.Paste(doc.Copy())
@@ -45,8 +46,8 @@ Public Class DesignTests
         Assert.All(pasted, Sub(i) Assert.DoesNotContain(i.ID, originals))
         Assert.All(pasted, Sub(i) Assert.False(i.IsSelected))
         Dim pastedA = pasted.OfType(Of Component)().First(), pastedB = pasted.OfType(Of Component)().Last()
-        ' Both selected ends carry the connection, so it is copied once per end.
-        Assert.All(pasted.OfType(Of Connection)(), Sub(c) Assert.Equal({pastedA.ID, pastedB.ID}, {c.SourceComponentID, c.SinkComponentID}))
+        Dim pastedConnection = pasted.OfType(Of Connection)().Single()
+        Assert.Equal({pastedA.ID, pastedB.ID}, {pastedConnection.SourceComponentID, pastedConnection.SinkComponentID})
         Assert.Same(pastedB, doc.GetSinkComponents(output, pastedA.ID).First())
         Assert.Same(b, doc.GetSinkComponents(output, a.ID).Single())
     End Sub

@@ -129,13 +129,15 @@ Public Class DesignDocument
     Public Overridable Function Cut() As Object
         Dim items As New List(Of DesignItem)
         For Each item In Me.Items.Where(Function(i) i.IsSelected)
-            Dim comp As Component = item
+            Dim comp As Component = TryCast(item, Component)
             ' Only items whose exact type is Connection are gathered here. Each connection
-            ' attached to the component is written before the component itself.
-            For Each _item In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
-                items.Add(_item)
-            Next
-            items.Add(comp)
+            ' attached to the component is written once, before the component itself.
+            If comp IsNot Nothing Then
+                For Each _item In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
+                    If Not items.Contains(_item) Then items.Add(_item)
+                Next
+            End If
+            If Not items.Contains(item) Then items.Add(item)
         Next
         ' The derived types are listed so the list of DesignItem can hold Connection and Component
         ' elements.
@@ -149,11 +151,13 @@ Public Class DesignDocument
 
         Dim items As New List(Of DesignItem)
         For Each item In Me.Items.Where(Function(i) i.IsSelected)
-            Dim comp As Component = item
-            For Each _item In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
-                items.Add(_item)
-            Next
-            items.Add(comp)
+            Dim comp As Component = TryCast(item, Component)
+            If comp IsNot Nothing Then
+                For Each _item In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
+                    If Not items.Contains(_item) Then items.Add(_item)
+                Next
+            End If
+            If Not items.Contains(item) Then items.Add(item)
         Next
         Dim Xml = Serializers.ObjectToXML(items, GetType(List(Of DesignItem)), {GetType(DesignItem), GetType(Connection), GetType(Component)})
         Return Xml
@@ -165,7 +169,7 @@ Public Class DesignDocument
             ' Each pasted item gets a fresh GUID, so pasting the same XML twice never repeats IDs
             ' already in the document.
             Dim oldID As String = System.Guid.NewGuid.ToString
-            If item.GetType.Equals(GetType(Component)) Then
+            If TypeOf item Is Component Then
                 ' This has to run before the new ID is assigned below, because the match uses the
                 ' component's ID as it was when copied.
                 Dim targets = items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso CType(i, Connection).SourceComponentID.Equals(item.ID))
@@ -200,7 +204,7 @@ Public Class DesignDocument
                 If GetType(Component).IsAssignableFrom(item.GetType) Then
                     For Each port As Port In CType(item, Component).GetPorts
                         For Each connection As Connection In port.GetAllConnections(Me, item.ID)
-                            If item.GetType.Name <> "AutxCommentConnection" Then
+                            If connection.GetType.Name <> "AutxCommentConnection" Then
                                 Me.Items.Remove(connection)
                             End If
                         Next
@@ -252,12 +256,12 @@ Public Class DesignDocument
     End Sub
     Public Overridable Sub Undo()
         Try
+            ' On an empty undo stack, Pop throws and the catch swallows it, so Items and the redo
+            ' stack stay as they are.
+            Dim newState As DesignDocument = UndoStack.Pop
             ' The current state goes onto the redo stack before the previous state is restored.
             Dim state As DesignDocument = GetCurrentState()
             If state IsNot Nothing Then RedoStack.Push(state)
-            ' On an empty undo stack, Pop throws and the catch swallows it, so Items stay as they
-            ' are.
-            Dim newState As DesignDocument = UndoStack.Pop
             ' Items is cleared and refilled, not replaced, so bindings keep the same collection
             ' instance. Only Items are restored; Name and Description keep their current values.
             Me.Items.Clear()
@@ -271,9 +275,9 @@ Public Class DesignDocument
     End Sub
     Public Overridable Sub Redo()
         Try
+            Dim newState As DesignDocument = RedoStack.Pop
             Dim state As DesignDocument = GetCurrentState()
             If state IsNot Nothing Then UndoStack.Push(state)
-            Dim newState As DesignDocument = RedoStack.Pop
             Me.Items.Clear()
             For Each item In newState.Items
                 Me.Items.Add(item)

@@ -25,7 +25,9 @@ Public Class MainWindow
                    }
                     dialog.ShowDialog()
                     If Not dialog.DialogResult Then
-                        Close()
+                        ' The window is not shown yet: closing it here would make the startup
+                        ' Show throw, so the launcher exits instead.
+                        Environment.Exit(0)
                     End If
                 End If
             End If
@@ -62,6 +64,8 @@ Public Class MainWindow
             AddHandler bw.DoWork,
                 Sub(s1, e1)
                     Try
+                        ' A retry may have picked another profile, so the previous host is dropped.
+                        Me.loadedHost = Nothing
                         Dim currentHostUrl As String = GlobalConfiguration.CurrentHostUrl
                         If String.IsNullOrEmpty(currentHostUrl) Then
                             Logger.Write("No profile found in connection manager.", LogMsgType.Warning)
@@ -232,8 +236,9 @@ Public Class MainWindow
                            Me.MainWindow_Loaded(Nothing, Nothing)
                        End If
                    End If
-                   ' The window closes here unless a retry was confirmed above.
-                   If Not Me.isRetryToSync Then
+                   ' The window closes here unless a retry was confirmed above or the robot is
+                   ' being launched; the launch worker's completed handler ends the launcher.
+                   If Not Me.isRetryToSync AndAlso Not Me.isInSync Then
                        Close()
                    End If
                End Sub
@@ -266,8 +271,7 @@ Public Class MainWindow
                         If My.Computer.FileSystem.FileExists(launchFile) Then
                             Process.Start(launchFile)
                             ' Result is set only when the file exists and Process.Start does not
-                            ' throw. Otherwise CBool(Nothing) is False and the launcher keeps
-                            ' running.
+                            ' throw. Otherwise CBool(Nothing) is False and the error is shown.
                             e.Result = True
                         End If
 
@@ -285,6 +289,9 @@ Public Class MainWindow
                     If CBool(e.Result) Then
                         ' This shuts down the whole launcher once the robot process has started.
                         Application.Current.Shutdown()
+                    Else
+                        MessageBox.Show($"{My.Resources.RDATitle} could not be launched.", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                        Close()
                     End If
                 End Sub
             cbw.RunWorkerAsync()

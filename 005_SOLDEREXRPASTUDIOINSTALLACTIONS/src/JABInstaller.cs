@@ -319,6 +319,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             {
                 Logger.Write(ex, "Failed to check JRE architecure at " + path);
             }
+            process.Dispose();
 
             // When attempting to verify an architecture   
             // if its unsupported you'll see this error
@@ -491,6 +492,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             {
                 Logger.Write(ex, "Failed to enable Java Access Bridge for JRE at  " + jrePath);
             }
+            process.Dispose();
         }
         private void DisableJavaAccessBridge(string jrePath)
         {
@@ -532,6 +534,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             {
                 Logger.Write(ex, "Failed to disable Java Access Bridge for JRE at  " + jrePath);
             }
+            process.Dispose();
         }
 
         private enum JavaArch

@@ -54,6 +54,7 @@ Public Class Logger
     Public Shared Property LogsRetentionDays As Integer
     Private Shared Property Source As String = Process.GetCurrentProcess().MainModule.ModuleName.ToUpper()
     Private Shared Property AssemblyName As String
+    Private Shared ReadOnly LogFileLock As New Object
 
     Public Shared isVerbose As Boolean = False
     Private Shared _LogSettings As LogSettings
@@ -214,15 +215,15 @@ Public Class Logger
                                                             Case LogMsgType.Error
                                                                 ' 12-hour time with milliseconds and AM/PM. The
                                                                 ' message goes into the element as given.
-                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(System.Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Error"">" & message & "</E>")
+                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(threadId) & """ TYP=""Error"">" & message & "</E>")
                                                             Case LogMsgType.Exception
-                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(System.Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Exception"">" & message & "</E>")
+                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(threadId) & """ TYP=""Exception"">" & message & "</E>")
                                                             Case LogMsgType.Warning
-                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(System.Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Warning"">" & message & "</E>")
+                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(threadId) & """ TYP=""Warning"">" & message & "</E>")
                                                             Case LogMsgType.Info
-                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(System.Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Info"">" & message & "</E>")
+                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(threadId) & """ TYP=""Info"">" & message & "</E>")
                                                             Case LogMsgType.Verbose
-                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(System.Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Verbose"">" & message & "</E>")
+                                                                Logger.WriteToFile("<E AT=""" & Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & Logger.getProcInformation(threadId) & """ TYP=""Verbose"">" & message & "</E>")
                                                         End Select
                                                     End If
                                                 Catch ex As Exception
@@ -253,9 +254,8 @@ Public Class Logger
             End If
 
             'lock protects a resource from being modified by more then one thread at the same time
-            'You may want to replace LogFileName with some other shared object so you don't lock the string field
-            'The LogFileName does not really need a lock so this is fine.
-            SyncLock (LogFileName)
+            'It is a fixed object, because LogFileName is replaced at rollover.
+            SyncLock (LogFileLock)
                 Dim sw As StreamWriter = Nothing
                 Try
                     Dim Path1 As String = String.Format("{0}\{1}", LogsDirectory, LogFileName)

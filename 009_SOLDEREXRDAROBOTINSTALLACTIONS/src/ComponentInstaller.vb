@@ -58,8 +58,9 @@ Public Class ComponentInstaller
             End Try
         Next
 
-        ' An exception in any step skips the steps after it and does not fail the commit, so
-        ' Edge profiles are created only when the child session and Chrome steps succeeded.
+        ' An exception in any step is logged, skips the steps after it and does not fail the
+        ' commit, so Edge profiles are created only when the child session and Chrome steps
+        ' succeeded.
         Try
             ChildSessionHelper.RegisterAndEnableChildSession(ParamsDict)
 
@@ -72,7 +73,7 @@ Public Class ComponentInstaller
             Logger.Write("Finished RDA Installer")
 
         Catch ex As Exception
-
+            Logger.Write(ex, "RDA Installer failed.")
         End Try
     End Sub
 

@@ -58,7 +58,8 @@ Public Class SchemasTests
                                 server.WaitForConnection()
                                 Dim reader As New StreamReader(server), text = ""
                                 Do : text &= reader.ReadLine().Trim() : Loop Until text.Contains("</RemoteMethodInfo>")
-                                received.Add(CType(serializer.Deserialize(New StringReader(text.Trim(ChrW(&HFEFF), ChrW(0)))), RemoteMethodInfo))
+                                Assert.DoesNotContain(vbNullChar, text)
+                                received.Add(CType(serializer.Deserialize(New StringReader(text.Trim(ChrW(&HFEFF)))), RemoteMethodInfo))
                                 Try
                                     Dim writer As New StreamWriter(server) With {.AutoFlush = True}
                                     serializer.Serialize(writer, New RemoteMethodInfo With {.ReturnParam = New RemoteMethodParamInfo With {.Value = True}})
@@ -146,6 +147,7 @@ Public Class SchemasTests
     Public Class OtherSample
         Public Property Name As String
         Public Property Count As String
+        Public Property Mode As SOLDEREX.COMMON.LOG.LogMsgType
     End Class
 
     <Fact>
@@ -210,6 +212,8 @@ Public Class SchemasTests
         Assert.Equal({"1", ""}, back(1))
 
         Assert.Null(ConvertListToDataTable(New List(Of Object)))
+        Dim numbers As DataTable = ConvertListToDataTable(New ArrayList From {New Integer() {1, 2}})
+        Assert.Equal({"1", "2"}, numbers.Rows(0).ItemArray)
     End Sub
 #End Region
 

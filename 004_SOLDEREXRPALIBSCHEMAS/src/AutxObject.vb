@@ -70,7 +70,7 @@ Public MustInherit Class AutxObject
         End Get
         Set(value As String)
             pParentObjectID = value
-            NotifyChanged("ParentObjectID")
+            NotifyChanged("ParentID")
         End Set
     End Property
 
@@ -575,6 +575,8 @@ Public MustInherit Class AutxObject
     End Sub
 
 #Region "Remote execution"
+    Private Shared ReadOnly RemoteSerializers As New Concurrent.ConcurrentDictionary(Of String, XmlSerializer)
+
     ''' <summary>
     ''' Runs methodName on this object inside a helper process with the root object's chosen
     ''' bitness and session, and returns the result. When the root has remote execution disabled
@@ -653,14 +655,15 @@ Public MustInherit Class AutxObject
                 End If
 
                 Logger.Write($"Started remote execution service in session {sessionId}", LogMsgType.Error, False)
-                ' The ping is retried with no pause between attempts. After four failed pings
-                ' the counter is 4 and an exception is thrown.
+                ' The ping is retried with no pause between attempts. When none of four pings
+                ' is answered, an exception is thrown.
                 Dim i As Integer = 0
                 Do
                     i += 1
-                Loop While Not RemoteMethodInvokeClient.Current.Ping() AndAlso i <= 3
+                    serverRunning = RemoteMethodInvokeClient.Current.Ping()
+                Loop While Not serverRunning AndAlso i <= 3
 
-                If i > 3 Then
+                If Not serverRunning Then
                     Logger.Write($"Failed to ping remote execution service", LogMsgType.Error, False)
                     Throw New Exception($"Failed to ping remote execution service")
                 End If
@@ -684,7 +687,9 @@ Public MustInherit Class AutxObject
                                                                                                           Return Not convertableTypes.Contains(t)
                                                                                                       End Function))
 
-            Dim Serializer As New XmlSerializer(rootobj.GetType(), convertableTypes.ToArray())
+            ' Built once for each root type and set of types and then reused, because a serializer
+            ' with extra types generates an assembly that is never unloaded.
+            Dim Serializer = RemoteSerializers.GetOrAdd(String.Join(";", convertableTypes.Prepend(rootobj.GetType()).Select(Function(t) t.AssemblyQualifiedName)), Function(key) New XmlSerializer(rootobj.GetType(), convertableTypes.ToArray()))
             ' The whole root object is serialized as the context, not only this object.
             ' ObjectId and RootObjectId below let the helper find this object inside it.
             Dim uctx = ObjectToXML(Serializer, rootobj)

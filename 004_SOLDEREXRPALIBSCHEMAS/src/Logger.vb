@@ -149,9 +149,11 @@ Public Class Logger
         Catch ex As Exception
         End Try
     End Sub
+    ' One fixed lock object, because LogFileName changes at rollover while a write holds the lock.
+    Private Shared ReadOnly WriteLock As New Object
     Private Shared Sub WriteToFile(Line As String)
         Try
-            SyncLock LogFileName
+            SyncLock WriteLock
                 Dim objWriter As StreamWriter = Nothing
                 Try
                     Dim LogFilePath As String = String.Format("{0}\{1}", LogsDirectory, LogFileName)

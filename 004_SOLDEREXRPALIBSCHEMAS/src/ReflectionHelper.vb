@@ -107,7 +107,7 @@ Public Class ReflectionHelper
         For Each pInfo In source.GetType().GetProperties()
             Dim _prop = (From p As PropertyInfo In target.GetType.GetProperties
                          Where p.Name.Equals(pInfo.Name)).FirstOrDefault
-            If _prop IsNot Nothing AndAlso _prop.PropertyType.Name.Equals(pInfo.PropertyType.Name) Then
+            If _prop IsNot Nothing AndAlso _prop.PropertyType.Equals(pInfo.PropertyType) Then
                 _prop.SetValue(target, pInfo.GetValue(source))
             End If
         Next

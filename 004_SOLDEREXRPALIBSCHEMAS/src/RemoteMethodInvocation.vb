@@ -17,6 +17,7 @@ Public Class RemoteMethodInvokeClient
     Private _pcs As NamedPipeClientStream
     Private extraTypes As Type() = {GetType(RemoteMethodParamInfo), GetType(List(Of RemoteMethodInfo))}
     Private serializer As XmlSerializer
+    Private Shared serializers As New Concurrent.ConcurrentDictionary(Of String, XmlSerializer)
     Private serverPipenamePostfix As String
 
     Private Shared pCurrent As RemoteMethodInvokeClient
@@ -51,10 +52,10 @@ Public Class RemoteMethodInvokeClient
             attrs.XmlIgnore = False
             [overrides].Add(GetType(MethodEditorDataTypeParam), "Value", attrs)
 
-            ' Built for each call with the caller's extraTypes, so the types passed in can be
-            ' serialized. The root is named RemoteMethodInfo with an empty namespace, and
-            ' ReadMessage stops at that closing tag.
-            serializer = New XmlSerializer(GetType(RemoteMethodInfo), [overrides], extraTypes, New XmlRootAttribute("RemoteMethodInfo"), "")
+            ' Built once for each set of extraTypes the callers pass and then reused, because a
+            ' serializer with extra types generates an assembly that is never unloaded. The root is
+            ' named RemoteMethodInfo with an empty namespace, and ReadMessage stops at that closing tag.
+            serializer = serializers.GetOrAdd(String.Join(";", If(extraTypes, Type.EmptyTypes).Select(Function(t) t.AssemblyQualifiedName)), Function(key) New XmlSerializer(GetType(RemoteMethodInfo), [overrides], extraTypes, New XmlRootAttribute("RemoteMethodInfo"), ""))
 
             pCurrent.WriteMessage(data, _pcs)
             Return pCurrent.ReadMessage(_pcs)
@@ -100,7 +101,7 @@ Public Class RemoteMethodInvokeClient
             serializer.Serialize(ms, data)
             Logger.Write("Successfully serialized data", LogMsgType.Error)
             ms.Position = 0
-            swWrite.WriteLine(Encoding.UTF8.GetString(ms.GetBuffer))
+            swWrite.WriteLine(Encoding.UTF8.GetString(ms.ToArray))
             stream.WaitForPipeDrain()
             Logger.Write("Successfully wrote data to host", LogMsgType.Error)
         End Using
@@ -108,8 +109,9 @@ Public Class RemoteMethodInvokeClient
     End Sub
 
     ''' <summary>
-    ''' Reads lines until one contains the closing root tag. Each line is trimmed and appended with
-    ''' no separator. The reader isn't disposed, so the pipe stays open for Disconnect.
+    ''' Reads lines until one contains the closing root tag or the host closes the pipe. Each line
+    ''' is appended with a line break, so string values keep their lines and spaces. The reader
+    ''' isn't disposed, so the pipe stays open for Disconnect.
     ''' </summary>
     Private Function ReadMessage(ByVal stream As PipeStream) As RemoteMethodInfo
         Dim response As String = String.Empty
@@ -122,10 +124,10 @@ Public Class RemoteMethodInvokeClient
             Do
                 line = swRead.ReadLine
                 If Not line Is Nothing Then
-                    response &= line.Trim
+                    response &= line & vbLf
                     If line.Contains("</RemoteMethodInfo>") Then Exit Do
                 End If
-            Loop
+            Loop Until line Is Nothing
             swRead = Nothing
         End Using
         Logger.Write(response, LogMsgType.Verbose)
@@ -248,15 +250,19 @@ Public Class SessionInfoModel
 
         Using queryProcess As Process = p
             ' Turns off WOW64 redirection so that a 32-bit process starts the System32 query.exe,
-            ' not the SysWOW64 one. Redirection is per thread and is turned back on after exit.
+            ' not the SysWOW64 one. Redirection is per thread and is turned back on in Finally,
+            ' also when starting or reading the query throws.
             EnableWow64FSRedirection(False)
-            queryProcess.Start()
-            output = queryProcess.StandardOutput.ReadToEnd()
-            ' Standard error is read and discarded before WaitForExit.
-            queryProcess.StandardError.ReadToEnd()
-            queryProcess.WaitForExit()
-            queryProcess.Close()
-            EnableWow64FSRedirection(True)
+            Try
+                queryProcess.Start()
+                output = queryProcess.StandardOutput.ReadToEnd()
+                ' Standard error is read and discarded before WaitForExit.
+                queryProcess.StandardError.ReadToEnd()
+                queryProcess.WaitForExit()
+                queryProcess.Close()
+            Finally
+                EnableWow64FSRedirection(True)
+            End Try
         End Using
 
         ' Result is not blank
@@ -351,9 +357,9 @@ Public Class SessionInfoModel
 
         Dim sessions As List(Of SessionInfoModel) = GetAllSessions()
 
-        Dim BotSession = sessions.Where(Function(s) s.SessionID = parentSessionId).FirstOrDefault()
+        Dim BotSession = sessions?.Where(Function(s) s.SessionID = parentSessionId).FirstOrDefault()
 
-        Dim CurrentSession As SessionInfoModel = sessions.Where(Function(s) s.SessionID = Process.GetCurrentProcess.SessionId.ToString).FirstOrDefault()
+        Dim CurrentSession As SessionInfoModel = sessions?.Where(Function(s) s.SessionID = Process.GetCurrentProcess.SessionId.ToString).FirstOrDefault()
 
 
         If BotSession IsNot Nothing AndAlso CurrentSession IsNot Nothing Then

@@ -33,7 +33,7 @@ Public Module Utilities
         End If
         ' Relative results are anchored to the current directory. For example, "logs\a.txt"
         ' becomes CurrentDirectory\logs\a.txt.
-        If Not IO.Path.IsPathRooted(FullPath) Then FullPath = IO.Path.Combine(Environment.CurrentDirectory, Path)
+        If Not IO.Path.IsPathRooted(FullPath) Then FullPath = IO.Path.Combine(Environment.CurrentDirectory, FullPath)
         Return Environment.ExpandEnvironmentVariables(FullPath)
     End Function
 
@@ -80,7 +80,7 @@ Public Module Utilities
     Public Function ConvertListToDataTable(Data As IEnumerable, Optional HeadersIncluded As Boolean = False)
         ' Nothing or an empty sequence returns Nothing rather than an empty table. The column
         ' count comes from the first row only.
-        Dim rows = CType(Data, IEnumerable(Of Object))
+        Dim rows = CType(Data, IEnumerable)?.Cast(Of Object)()
         If rows IsNot Nothing AndAlso rows.Count > 0 Then
             Dim table As New DataTable
             table.TableName = "Table"
@@ -89,7 +89,7 @@ Public Module Utilities
             ' rows.
             If HeadersIncluded Then
                 Dim rowD As IEnumerable(Of Object) = ParseDataRow(rows(0))
-                If rowD IsNot Nothing And rowD.Count > 0 Then
+                If rowD IsNot Nothing AndAlso rowD.Count > 0 Then
                     For o As Integer = 0 To rowD.Count - 1
                         table.Columns.Add(New DataColumn(CStr(rowD(o))))
                     Next
@@ -101,7 +101,7 @@ Public Module Utilities
                 Next
             Else
                 Dim rowD As IEnumerable(Of Object) = ParseDataRow(rows(0))
-                If rowD IsNot Nothing And rowD.Count > 0 Then
+                If rowD IsNot Nothing AndAlso rowD.Count > 0 Then
                     For o As Integer = 0 To rowD.Count - 1
                         table.Columns.Add(New DataColumn("Column " & o))
                     Next
@@ -122,7 +122,7 @@ Public Module Utilities
         ' Strings are enumerable as characters, so they are excluded here and kept as a single
         ' cell.
         If Not t.Equals(GetType(String)) AndAlso GetType(IEnumerable).IsAssignableFrom(t) Then
-            Dim rr = CType(data, IEnumerable(Of Object))
+            Dim rr = CType(data, IEnumerable).Cast(Of Object)()
             Return rr.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray()
         Else
             ' Any other non-enumerable value becomes a one-cell row.
@@ -156,9 +156,9 @@ Public Module Utilities
                         .OutputAssembly = LibFullPath
                     }
             Dim res = Provider.CompileAssemblyFromSource(Options, Code)
-            ' Errors also holds warnings, so any compiler message aborts the load, and every
+            ' Errors also holds warnings, so only HasErrors aborts the load, and then every
             ' message goes into the exception text.
-            If res.Errors.Count Then
+            If res.Errors.HasErrors Then
                 Dim sb = New StringBuilder
                 sb.AppendLine("WSDL Assembly compilation failed.")
                 For Each ex As CompilerError In res.Errors

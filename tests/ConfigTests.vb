@@ -94,6 +94,7 @@ Public Class ConfigTests
         config.OrchestratorProfiles.Add(first)
         config.OrchestratorProfiles.Add(second)
         config.SelectedOrchestratorProfile = second
+        Assert.Equal({False, True}, {first.IsValid(), second.IsValid()})
         config.Save()
 
         config = Reloaded()
@@ -154,6 +155,15 @@ Public Class ConfigTests
         Dim token = OrchestratorAPIClient.OnAuthCallback(Authorize(currentUrl))
         Assert.False(String.IsNullOrEmpty(token.AccessToken))
         Assert.False(token.IsExpired())
+        ' An issue time with a zone marker is read as UTC, also on a machine outside UTC.
+        Dim zone = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Asia/Tokyo") : TimeZoneInfo.ClearCachedData()
+        Try
+            token.IssuedTimeUtc = DateTime.UtcNow.AddHours(-1).ToString("o")
+            Assert.True(token.IsExpired())
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone) : TimeZoneInfo.ClearCachedData()
+        End Try
     End Sub
 
     <Fact>
@@ -197,6 +207,9 @@ Public Class ConfigTests
         Assert.Equal("snrpa://callback?code=c&state=" & name, waiting.Result)
         ' With no sign-in waiting, the host's start gets the TimeoutException it catches.
         Assert.Throws(Of TimeoutException)(Sub() Call New CallbackManager(Guid.NewGuid().ToString("N")).RunClient("x"))
+        ' A cancelled sign-in stops waiting.
+        Dim cancelled = Task.Run(Function() New CallbackManager(Guid.NewGuid().ToString("N")).RunServer(New Threading.CancellationTokenSource(200).Token))
+        Assert.IsAssignableFrom(Of OperationCanceledException)(Assert.Throws(Of AggregateException)(Function() cancelled.Wait(5000)).InnerException)
     End Sub
 
     <Fact>
@@ -205,9 +218,15 @@ Public Class ConfigTests
         Dim domains As ObservableCollection(Of DomainModel) = OrchestratorAPIClient.GetDomains(profile.AuthToken)
         Assert.Equal({"Engineering", "global", "Sales"}, domains.Select(Function(d) d.Name))
         Assert.Equal("global", domains(1).ID)
+        ' A profile signing in is asked with its own token, whichever profile is selected.
+        GlobalConfiguration.Current.SelectedOrchestratorProfile = Nothing
+        Assert.Equal(3, OrchestratorAPIClient.GetDomains(profile.AuthToken).Count)
         Answer("getDomains", "{""data"": {""GlideRecord_Query"": {""getDomains"": {""_results"": []}}}}")
         Assert.Empty(OrchestratorAPIClient.GetDomains(profile.AuthToken))
         Answer("getDomains", "{""errors"": [{""message"": ""denied"", ""errorType"": ""Access""}]}")
+        Assert.Empty(OrchestratorAPIClient.GetDomains(profile.AuthToken))
+        ' With no instance address no request is sent.
+        OrchestratorAPIClient.BaseURL = Nothing
         Assert.Empty(OrchestratorAPIClient.GetDomains(profile.AuthToken))
     End Sub
 
@@ -234,6 +253,9 @@ Public Class ConfigTests
         Finally
             WebRequest.DefaultWebProxy = before
         End Try
+        ' Nothing clears the stored password.
+        proxy.SecurePassword = Nothing
+        Assert.Null(proxy.SecurePassword)
     End Sub
 
     <Fact>

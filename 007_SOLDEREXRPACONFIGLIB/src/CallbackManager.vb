@@ -40,11 +40,12 @@ Public Class CallbackManager
 
     Public Function RunServer(Optional ByVal token As Nullable(Of CancellationToken) = Nothing) As String
 
-        token = New Nullable(Of CancellationToken)(System.Threading.CancellationToken.None)
+        Dim cancellation As CancellationToken = token.GetValueOrDefault()
 
-        Using pipeServer As NamedPipeServerStream = New NamedPipeServerStream(_name, PipeDirection.In)
-            ' Blocks until one client connects. Each call serves a single message.
-            pipeServer.WaitForConnection()
+        Using pipeServer As NamedPipeServerStream = New NamedPipeServerStream(_name, PipeDirection.In, 1, PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
+            ' Blocks until one client connects, or throws OperationCanceledException once the token
+            ' is cancelled. Each call serves a single message.
+            pipeServer.WaitForConnectionAsync(cancellation).Wait(cancellation)
 
             Using sr As StreamReader = New StreamReader(pipeServer)
                 Return sr.ReadToEnd()

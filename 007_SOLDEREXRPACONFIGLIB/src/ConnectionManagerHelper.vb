@@ -48,7 +48,7 @@ ByVal hwnd As Integer, ByVal nCmdShow As Integer) As Integer
 
     <DllImport("user32", EntryPoint:="GetWindowLongA", CharSet:=CharSet.Ansi, ExactSpelling:=True, _
 SetLastError:=True)> Public Shared Function GetWindowLong( _
-ByVal hwnd As Integer, ByRef nIndex As Integer) As Integer
+ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
     End Function
 
     ''' <summary>
@@ -57,10 +57,11 @@ ByVal hwnd As Integer, ByRef nIndex As Integer) As Integer
     ''' </summary>
     Public Function StartNew(ByVal Filepath As String, Params As String) As String
         Dim sFilepath = SOLDEREX.RPA.LIB.SCHEMAS.Utilities.ResolvePath(Filepath)
-        Dim p As New Process With {.StartInfo = New ProcessStartInfo With {.FileName = sFilepath, .Arguments = Params}}
-        p.Start()
-        p.WaitForInputIdle()
-        Return p.Id
+        Using p As New Process With {.StartInfo = New ProcessStartInfo With {.FileName = sFilepath, .Arguments = Params}}
+            p.Start()
+            p.WaitForInputIdle()
+            Return p.Id
+        End Using
     End Function
 
     ''' <summary>
@@ -77,8 +78,9 @@ ByVal hwnd As Integer, ByRef nIndex As Integer) As Integer
     ''' running.
     ''' </summary>
     Public Sub Terminate(ByVal ProcessId As String)
-        Dim p As Process = Process.GetProcessById(ProcessId)
-        p.Kill()
+        Using p As Process = Process.GetProcessById(ProcessId)
+            p.Kill()
+        End Using
     End Sub
 
     ''' <summary>
@@ -126,27 +128,29 @@ ByVal hwnd As Integer, ByRef nIndex As Integer) As Integer
     Public Shared Function GetWindowState(hwnd As Integer) As WindowState
         Dim ret As WindowState
 
-        Dim operationValueGet As Integer = 0
-        GetWindowLong(hwnd, operationValueGet)
+        ' The window style (GWL_STYLE, -16) carries WS_MINIMIZE (&H20000000) and WS_MAXIMIZE
+        ' (&H1000000); 0 means the window could not be read.
+        Dim operationValueGet As Integer = GetWindowLong(hwnd, -16)
 
-        If operationValueGet = WindowState.NORMAL Then
-            ret = WindowState.NORMAL
-        ElseIf operationValueGet = WindowState.MINIMIZED Then
+        If operationValueGet = 0 Then
+            ret = WindowState.UNKOWN
+        ElseIf (operationValueGet And &H20000000) <> 0 Then
             ret = WindowState.MINIMIZED
-        ElseIf operationValueGet = WindowState.MAXIMIZED Then
+        ElseIf (operationValueGet And &H1000000) <> 0 Then
             ret = WindowState.MAXIMIZED
         Else
-            ret = WindowState.UNKOWN
+            ret = WindowState.NORMAL
         End If
         Return ret
     End Function
 
     ''' <summary>
-    ''' Unlike BringWindowTop, this restores whenever the state is unrecognised and otherwise just
+    ''' Unlike BringWindowTop, this restores also when the state is unrecognised, and otherwise just
     ''' shows the window.
     ''' </summary>
     Public Sub BringWindowtoFront(hwnd As Integer)
-        If ConnectionManagerHelper.GetWindowState(hwnd) = WindowState.UNKOWN Then
+        Dim state = ConnectionManagerHelper.GetWindowState(hwnd)
+        If state = WindowState.UNKOWN OrElse state = WindowState.MINIMIZED Then
             ShowWindow(hwnd, WindowState.SW_RESTORE)
         Else
             ShowWindow(hwnd, WindowState.SW_SHOW)

@@ -85,8 +85,9 @@ Public Class GlobalConfiguration
     Public Event OnProfileDisconnect()
 
     ''' <summary>
-    ''' Every failure is swallowed and yields Nothing, including a missing file, bad JSON, or a file
-    ''' holding only null.
+    ''' Every failure yields Nothing, including a missing file, bad JSON, or a file holding only null.
+    ''' A file that is there but cannot be read is logged and copied to global.config.bak first, as
+    ''' the next Save replaces it.
     ''' </summary>
     Private Shared Function Load() As GlobalConfiguration
         Try
@@ -124,6 +125,10 @@ Public Class GlobalConfiguration
             End If
             Return glb
         Catch ex As Exception
+            If File.Exists(ConfigFilePath) Then
+                SOLDEREX.RPA.LIB.SCHEMAS.Logger.Write(ex, ConfigFilePath, False)
+                SOLDEREX.RPA.LIB.SCHEMAS.[Try].Execute(Sub() File.Copy(ConfigFilePath, ConfigFilePath & ".bak", True))
+            End If
         End Try
         Return Nothing
     End Function
@@ -321,7 +326,7 @@ Public Class OrchestratorProfile
     Public Function IsValid() As Boolean
 
         Dim _Uri As Uri = Nothing
-        Return Not String.IsNullOrEmpty(pUrl) AndAlso GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken IsNot Nothing AndAlso Not String.IsNullOrEmpty(GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken.AccessToken) AndAlso Uri.TryCreate(pUrl, UriKind.Absolute, _Uri) AndAlso (_Uri.Scheme = Uri.UriSchemeHttp Or _Uri.Scheme = Uri.UriSchemeHttps)
+        Return Not String.IsNullOrEmpty(pUrl) AndAlso pAuthToken IsNot Nothing AndAlso Not String.IsNullOrEmpty(pAuthToken.AccessToken) AndAlso Uri.TryCreate(pUrl, UriKind.Absolute, _Uri) AndAlso (_Uri.Scheme = Uri.UriSchemeHttp Or _Uri.Scheme = Uri.UriSchemeHttps)
     End Function
 
     Private pCertificatePathOrName As String

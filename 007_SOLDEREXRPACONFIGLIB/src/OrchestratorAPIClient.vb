@@ -201,16 +201,18 @@ Public Class OrchestratorAPIClient
     End Sub
     Public Shared Function GetAccessToken(Optional _selectedAuthToken As OrchestratorAuthToken = Nothing) As String
         Dim authToken As OrchestratorAuthToken = If(_selectedAuthToken IsNot Nothing, _selectedAuthToken, GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken)
-        ' The passed token only decides whether to refresh. The value returned always comes from
-        ' the selected profile, which RefreshAuthToken has just replaced.
-        If authToken IsNot Nothing AndAlso authToken.IsExpired() Then
+        ' Only the selected profile's token is refreshed, and the value returned then comes from
+        ' the selected profile, which RefreshAuthToken has just replaced. A passed token of a profile
+        ' that is not selected, such as one signing in, is sent as it is.
+        If authToken IsNot Nothing AndAlso authToken.IsExpired() AndAlso authToken Is GlobalConfiguration.Current.SelectedOrchestratorProfile?.AuthToken Then
             OrchestratorAPIClient.RefreshAuthToken()
+            authToken = GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken
         End If
         If authToken IsNot Nothing Then
-            authToken = GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken
             Return authToken.AccessToken
         Else
-            ' Throws only when no token exists at all; an expired token is refreshed instead.
+            ' Throws only when no token exists at all; an expired token of the selected profile is
+            ' refreshed instead.
             Throw New Exception("ServiceNow instance access_token is expired.")
         End If
     End Function
@@ -247,7 +249,7 @@ Public Class OrchestratorAPIClient
                     }",
             .variables = New With {.queryConditions = JsonQueryConditions}})
 
-        Dim httpResponseContent As String = Nothing
+        Dim httpResponseContent As String = String.Empty
         ' SN domain call 
         If (Not (BaseURL Is Nothing)) And (Not (String.IsNullOrEmpty(BaseURL))) Then
             httpResponseContent = SendHttpPostRequest(jsonData, _selectedProfileAuth, BaseURL & OrchestratorAPIClient.GraphQLAPIRelativeUri)
@@ -800,7 +802,7 @@ Public Class OrchestratorAPIClient
         If errorTokens IsNot Nothing AndAlso errorTokens.Count > 0 Then
             Dim sbErrorMessages As New Text.StringBuilder()
             For Each errorToken In errorTokens
-                sbErrorMessages.AppendLine(errorToken("errorType").ToString())
+                sbErrorMessages.AppendLine(errorToken("errorType")?.ToString())
                 sbErrorMessages.AppendLine(errorToken("message").ToString())
                 sbErrorMessages.AppendLine()
             Next
@@ -872,16 +874,18 @@ Public Class OrchestratorAPIClient
             Catch exWeb As WebException
                 response = exWeb.Response
             End Try
-            If response.StatusCode = HttpStatusCode.OK Then
-                Using ms = New MemoryStream()
-                    response.GetResponseStream().CopyTo(ms)
-                    packageBytes = ms.ToArray()
-                End Using
-            Else
-                Using sr As New StreamReader(response.GetResponseStream())
-                    errorResponse = sr.ReadToEnd()
-                End Using
-            End If
+            Using response
+                If response.StatusCode = HttpStatusCode.OK Then
+                    Using ms = New MemoryStream()
+                        response.GetResponseStream().CopyTo(ms)
+                        packageBytes = ms.ToArray()
+                    End Using
+                Else
+                    Using sr As New StreamReader(response.GetResponseStream())
+                        errorResponse = sr.ReadToEnd()
+                    End Using
+                End If
+            End Using
         Catch ex As Exception
             Logger.Write(ex)
         End Try
@@ -1065,7 +1069,7 @@ Public Class OrchestratorAPIClient
                     For Each errorItem As JToken In schemaErrorJToken
                         errorModels.Add(New GraphQLErrorModel() With {
                                         .message = errorItem("message").ToString(),
-                                        .errorType = errorItem("errorType").ToString()
+                                        .errorType = errorItem("errorType")?.ToString()
                                         })
                     Next
                     Return errorModels
@@ -1077,7 +1081,7 @@ Public Class OrchestratorAPIClient
                     For Each resultItem As JToken In errorsJToken
                         errorModels.Add(New GraphQLErrorModel() With {
                                         .message = resultItem("message").ToString(),
-                                        .errorType = resultItem("errorType").ToString()
+                                        .errorType = resultItem("errorType")?.ToString()
                                         })
                     Next
                     Return errorModels

@@ -113,7 +113,7 @@ Public Class OrchestratorAuthSelectorDialog
                     Return
                 End If
             Else
-                If (authControl.lstProfiles.SelectedItem.Domains IsNot Nothing) And (authControl.lstProfiles.SelectedItem.Domains.Count > 0) Then
+                If (authControl.lstProfiles.SelectedItem.Domains IsNot Nothing) AndAlso (authControl.lstProfiles.SelectedItem.Domains.Count > 0) Then
                     If (authControl.lstProfiles.SelectedItem.SelectedDomainProfile Is Nothing) Then
                         ShowError("Please select Domain")
                         Exit Sub
@@ -331,27 +331,29 @@ Public Class OrchestratorAuthSelectorDialog
                 Me._browserProcess.StartInfo.FileName = "msedge.exe"
                 Me._browserProcess.StartInfo.Arguments = authURL & " --new-window"
             Case Else
-                MessageBox.Show(Me, "No Browser is installed",
-           OrchestratorAPIClient.GetWindowTittle(),
-               MessageBoxButton.OK)
+                ' This runs on a worker thread, so the box owned by the window is shown on its thread.
+                Dispatcher.Invoke(Sub()
+                                      MessageBox.Show(Me, "No Browser is installed", OrchestratorAPIClient.GetWindowTittle(), MessageBoxButton.OK)
+                                  End Sub)
                 Exit Sub
         End Select
 
-        Me._browserProcess.Start()
-
-        ' The state value from the auth URL query is handed to CallbackManager for this sign-in.
-        Dim queryDict = HttpUtility.ParseQueryString(New Uri(authURL).Query)
-        Dim state As String = queryDict("state").Trim()
         Try
+            Me._browserProcess.Start()
+
+            ' The state value from the auth URL query is handed to CallbackManager for this sign-in.
+            Dim queryDict = HttpUtility.ParseQueryString(New Uri(authURL).Query)
+            Dim state As String = queryDict("state").Trim()
             Dim manager = New CallbackManager(state)
             Dim backRPAHubRedirectURL As String = Nothing
             ' Wait(60000) gives the browser sign-in 60 seconds; on timeout it returns False and no
-            ' token is requested. An exception from RunServer is swallowed inside the task and
+            ' token is requested. An exception from RunServer is logged inside the task and
             ' leaves backRPAHubRedirectURL as Nothing, which also skips the token request.
             If Task.Run(Sub()
                             Try
                                 backRPAHubRedirectURL = manager.RunServer(Nothing)
                             Catch ex As Exception
+                                Logger.Write(ex, "Error reading authentication data", False)
                             End Try
                         End Sub).Wait(60000) And backRPAHubRedirectURL IsNot Nothing Then
                 ' The handle is read before GetAuthtoken. When this process has no main window the
@@ -456,7 +458,7 @@ Public Class OrchestratorAuthSelectorDialog
                             Return
                         End If
                     Else
-                        If ((authControl.lstProfiles.SelectedItem.Domains IsNot Nothing) And (authControl.lstProfiles.SelectedItem.Domains.Count > 0)) AndAlso
+                        If ((authControl.lstProfiles.SelectedItem.Domains IsNot Nothing) AndAlso (authControl.lstProfiles.SelectedItem.Domains.Count > 0)) AndAlso
                             (authControl.lstProfiles.SelectedItem.SelectedDomainProfile Is Nothing) Then
                             ShowError("Please select Domain")
                             Exit Sub

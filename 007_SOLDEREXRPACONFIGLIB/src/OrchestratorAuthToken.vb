@@ -57,8 +57,9 @@ Public Class OrchestratorAuthToken
         Dim _IssuedUtc As DateTime
 
         ' The expiry is moved 30 seconds early. Example: issued 10:00:00 with ExpiresIn 3600 is
-        ' expired after 10:59:30 UTC.
-        If Not String.IsNullOrEmpty(Me.IssuedTimeUtc) And Me.ExpiresIn > 0 AndAlso DateTime.TryParse(Me.IssuedTimeUtc, _IssuedUtc) Then
+        ' expired after 10:59:30 UTC. A time with a zone marker is converted to UTC, one without is
+        ' taken as UTC.
+        If Not String.IsNullOrEmpty(Me.IssuedTimeUtc) And Me.ExpiresIn > 0 AndAlso DateTime.TryParse(Me.IssuedTimeUtc, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal, _IssuedUtc) Then
             'ASSUMING 30 SECONDS AS ROUND TRIP BUFFER
             Return DateTime.Compare(DateTime.UtcNow, _IssuedUtc.AddSeconds(Me.ExpiresIn - 30)) > 0
         Else

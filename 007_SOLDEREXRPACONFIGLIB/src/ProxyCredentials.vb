@@ -55,10 +55,10 @@ Public Class ProxyCredentials
     End Property
     Private Function ProtectPassword() As String
         Try
-            If SecurePassword IsNot Nothing AndAlso SecurePassword.Length > 0 Then
+            If pSecurePassword IsNot Nothing AndAlso pSecurePassword.Length > 0 Then
                 ' CurrentUser scope means only the same Windows account can decrypt. Under another
                 ' account Unprotect throws and the getter returns Nothing.
-                Dim rawData As Byte() = ProtectedData.Protect(Encoding.Unicode.GetBytes(SecureStringToString(SecurePassword)), Nothing, DataProtectionScope.CurrentUser)
+                Dim rawData As Byte() = ProtectedData.Protect(Encoding.Unicode.GetBytes(SecureStringToString(pSecurePassword)), Nothing, DataProtectionScope.CurrentUser)
                 Return Convert.ToBase64String(rawData)
             End If
         Catch ex As Exception

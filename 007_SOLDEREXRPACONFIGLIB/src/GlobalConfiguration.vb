@@ -85,9 +85,8 @@ Public Class GlobalConfiguration
     Public Event OnProfileDisconnect()
 
     ''' <summary>
-    ''' Every failure yields Nothing, including a missing file, bad JSON, or a file holding only null.
-    ''' A file that is there but cannot be read is logged and copied to global.config.bak first, as
-    ''' the next Save replaces it.
+    ''' Every failure is swallowed and yields Nothing, including a missing file, bad JSON, or a file
+    ''' holding only null.
     ''' </summary>
     Private Shared Function Load() As GlobalConfiguration
         Try
@@ -125,10 +124,6 @@ Public Class GlobalConfiguration
             End If
             Return glb
         Catch ex As Exception
-            If File.Exists(ConfigFilePath) Then
-                SOLDEREX.RPA.LIB.SCHEMAS.Logger.Write(ex, ConfigFilePath, False)
-                SOLDEREX.RPA.LIB.SCHEMAS.[Try].Execute(Sub() File.Copy(ConfigFilePath, ConfigFilePath & ".bak", True))
-            End If
         End Try
         Return Nothing
     End Function

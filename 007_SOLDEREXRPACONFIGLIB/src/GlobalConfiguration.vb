@@ -321,7 +321,7 @@ Public Class OrchestratorProfile
     Public Function IsValid() As Boolean
 
         Dim _Uri As Uri = Nothing
-        Return Not String.IsNullOrEmpty(pUrl) AndAlso GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken IsNot Nothing AndAlso Not String.IsNullOrEmpty(GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken.AccessToken) AndAlso Uri.TryCreate(pUrl, UriKind.Absolute, _Uri) AndAlso (_Uri.Scheme = Uri.UriSchemeHttp Or _Uri.Scheme = Uri.UriSchemeHttps)
+        Return Not String.IsNullOrEmpty(pUrl) AndAlso pAuthToken IsNot Nothing AndAlso Not String.IsNullOrEmpty(pAuthToken.AccessToken) AndAlso Uri.TryCreate(pUrl, UriKind.Absolute, _Uri) AndAlso (_Uri.Scheme = Uri.UriSchemeHttp Or _Uri.Scheme = Uri.UriSchemeHttps)
     End Function
 
     Private pCertificatePathOrName As String

@@ -122,15 +122,15 @@ Public Class Logger
                                                               Case LogMsgType.Error
                                                                   ' Timestamps are local time on a 12-hour clock with
                                                                   ' an AM/PM marker, in the current culture.
-                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Error"">" & message & "</E>")
+                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(threadId) & """ TYP=""Error"">" & message & "</E>")
                                                               Case LogMsgType.Exception
-                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Exception"">" & message & "</E>")
+                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(threadId) & """ TYP=""Exception"">" & message & "</E>")
                                                               Case LogMsgType.Warning
-                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Warning"">" & message & "</E>")
+                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(threadId) & """ TYP=""Warning"">" & message & "</E>")
                                                               Case LogMsgType.Info
-                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Info"">" & message & "</E>")
+                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(threadId) & """ TYP=""Info"">" & message & "</E>")
                                                               Case LogMsgType.Verbose
-                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(Threading.Thread.CurrentThread.ManagedThreadId) & """ TYP=""Verbose"">" & message & "</E>")
+                                                                  WriteToFile("<E AT=""" & DateAndTime.Now.ToString("dd-MM-yyyy hh:mm:ss.fff tt") & """ SYS=""" & getProcInformation(threadId) & """ TYP=""Verbose"">" & message & "</E>")
                                                           End Select
                                                       End If
                                                   Catch ex As Exception

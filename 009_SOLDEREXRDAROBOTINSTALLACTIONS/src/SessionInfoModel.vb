@@ -33,14 +33,18 @@ Public Class SessionInfoModel
                 }
             }
             ' Turned off so that a 32-bit process on 64-bit Windows starts query.exe from the
-            ' native System32 and not from SysWOW64. The setting applies per thread.
+            ' native System32 and not from SysWOW64. The setting applies per thread, so it is
+            ' turned back on in Finally, also when starting or reading the query throws.
             SessionInfoModel.EnableWow64FSRedirection(False)
-            p.Start()
-            strMessage = p.StandardOutput.ReadToEnd()
-            Dim err = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            p.Close()
-            SessionInfoModel.EnableWow64FSRedirection(True)
+            Try
+                p.Start()
+                strMessage = p.StandardOutput.ReadToEnd()
+                Dim err = p.StandardError.ReadToEnd()
+                p.WaitForExit()
+                p.Close()
+            Finally
+                SessionInfoModel.EnableWow64FSRedirection(True)
+            End Try
 
         End Using
         If Not String.IsNullOrEmpty(strMessage) Then

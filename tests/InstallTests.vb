@@ -150,6 +150,10 @@ Public Class InstallTests
         Assert.Equal({"Installed", "Installed"}, {savedRobot.Status, saved.Dependencies(0).Status})
         Assert.True(savedRobot.LatestPluginVersion.Installed)
         Assert.True(savedRobot.IsAnyVersionInstalled(saved.RuntimePath))
+        ' Versions rank part by part, so 1.10 comes after 1.9.
+        savedRobot.Versions(0).Version = "1.9"
+        savedRobot.Versions(1).Version = "1.10"
+        Assert.Equal("1.10", savedRobot.LatestVersion)
     End Sub
 
     <Fact>
@@ -164,6 +168,13 @@ Public Class InstallTests
         Assert.Contains("404", failed.StatusMessage)
         Assert.Equal("", host.FindPluginById(later.ID).Status)
         Assert.Throws(Of Exception)(Function() host.Sync(True))
+        ' A patch that the host does not list, or that cannot be downloaded, fails the plugin's sync.
+        Dim plugin = host.FindPluginById(later.ID), version = plugin.LatestPluginVersion
+        version.References.Add(New FrameworkPatchReference)
+        Assert.False(plugin.Sync(host, host.RuntimePath, version))
+        host.Dependencies.Add(New FrameworkPatch With {.ID = version.References(0).ID, .Signature = New String("E"c, 64)})
+        Assert.False(plugin.Sync(host, host.RuntimePath, version))
+        Assert.Equal("Failed", host.Dependencies(0).Status)
     End Sub
 
     <Fact>
@@ -175,6 +186,7 @@ Public Class InstallTests
         Assert.False(plugin.Sync(host, host.RuntimePath, plugin.LatestPluginVersion))
         Assert.Equal("Failed", plugin.Status)
         Assert.False(Directory.Exists(Path.Combine(host.RuntimePath, plugin.ID, "1.0")))
+        Assert.False(host.Sync())
     End Sub
 
     <Fact>
@@ -255,6 +267,7 @@ Public Class UpdaterTests
     <Fact>
     Public Sub QueuesDownloadsAndInstallsUpdates()
         Dim update = NewUpdate("tool", True)
+        update.InstallLocation = "Tool"
         ServeUpdates(update, NewUpdate("extra", False))
         SoftwareUpdater.SyncConfig()
         Assert.Equal({update.ID}, SoftwareUpdater.PluginUpdateQueue.Select(Function(p) p.ID))
@@ -264,16 +277,25 @@ Public Class UpdaterTests
         Assert.Empty(SoftwareUpdater.PluginUpdateQueue)
         Dim installed = SoftwareUpdater.GetPlugins().Single()
         Assert.Equal(update.ID, installed.ID)
-        Assert.True(File.Exists(Path.Combine(SoftwareUpdater._localAppDir, update.ID, "tool.txt")))
+        Assert.True(File.Exists(Path.Combine(SoftwareUpdater._localAppDir, "Tool", "tool.txt")))
         Dim found = SoftwareUpdater.GetPlugins("tool").Single()
         Assert.Equal(update.ID, found.ID)
         Assert.True(found.Installed)
+        ' A local config that cannot be read whole leaves the plugins as they were, so a later save loses none.
+        Dim config = Path.Combine(SoftwareUpdater._localAppDir, "intelliget.json"), saved = File.ReadAllText(config)
+        For Each content In {"[{", JsonConvert.SerializeObject({New Plugin With {.ID = update.ID, .InstallLocation = "Tool"}, installed})}
+            File.WriteAllText(config, content)
+            SoftwareUpdater.RefreshLocalConfig()
+            Assert.Contains(installed.Signature, SoftwareUpdater.Plugins.Select(Function(p) p.Signature))
+        Next
+        File.WriteAllText(config, saved)
         ' An installed plugin whose signature changed is queued again, mandatory or not.
         Dim newer = NewUpdate("tool", False)
         newer.ID = update.ID
         ServeUpdates(newer)
         SoftwareUpdater.SyncConfig()
         Assert.Equal({newer.Signature}, SoftwareUpdater.PluginUpdateQueue.Select(Function(p) p.Signature))
+        Assert.True(SoftwareUpdater.IsInstalled(update.ID))
         ' Downloaded and installed both go by the zip's checksum.
         Dim zip = Path.Combine(SoftwareUpdater._localAppDir, update.ID & ".zip")
         File.AppendAllText(zip, " ")
@@ -281,7 +303,25 @@ Public Class UpdaterTests
         Assert.False(SoftwareUpdater.IsInstalled(installed))
         SoftwareUpdater.Delete(installed)
         Assert.False(File.Exists(zip))
-        Assert.False(Directory.Exists(Path.Combine(SoftwareUpdater._localAppDir, update.ID)))
+        Assert.False(Directory.Exists(Path.Combine(SoftwareUpdater._localAppDir, "Tool")))
+        ' A server that sends no length gives no negative percentage.
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Threading.Tasks.Task.Run(Sub()
+                                     Using client = listener.AcceptTcpClient(), stream = client.GetStream()
+                                         stream.Read(New Byte(4095) {}, 0, 4096)
+                                         Dim reply = Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & vbCrLf & New String("x"c, 100000))
+                                         stream.Write(reply, 0, reply.Length)
+                                     End Using
+                                 End Sub)
+        Dim percents As New List(Of Integer)
+        Dim onProgress As SoftwareUpdater.OnProgressEventHandler = Sub(plugin As Plugin, downloaded As String, totalSize As String, percent As Integer) percents.Add(percent)
+        AddHandler SoftwareUpdater.OnProgress, onProgress
+        Threading.Tasks.Task.Run(Function() SoftwareUpdater.Download(New Plugin With {.ID = Guid.NewGuid().ToString(), .Url = "http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port & "/x.zip"})).Wait()
+        RemoveHandler SoftwareUpdater.OnProgress, onProgress
+        listener.Stop()
+        Assert.NotEmpty(percents)
+        Assert.All(percents, Sub(percent) Assert.InRange(percent, 0, 100))
     End Sub
 
     <Fact>
@@ -299,6 +339,22 @@ Public Class UpdaterTests
         Assert.False(SoftwareUpdater.IsDownloaded(plugin))
         Assert.False(Directory.Exists(Path.Combine(SoftwareUpdater._localAppDir, plugin.ID)))
         Assert.DoesNotContain(plugin.ID, SoftwareUpdater.Plugins.Select(Function(p) p.ID))
+        ' A failed download or install is counted and told.
+        Dim missing As New Plugin With {.ID = Guid.NewGuid().ToString(), .Signature = New String("D"c, 64), .Url = Server.BaseUrl & "/repository/missing.zip"}
+        missing.CmdDownLoadPlugin.Execute(Nothing)
+        WaitWhileBusy(missing)
+        Assert.Equal(1, missing.DownloadFailedAttempts)
+        Assert.Contains("404", missing.ProgressMessage)
+        File.WriteAllText(Path.Combine(SoftwareUpdater._localAppDir, plugin.ID), "a file where the plugin's folder goes")
+        plugin.CmdDownLoadPlugin.Execute(Nothing)
+        WaitWhileBusy(plugin)
+        Assert.Equal(1, plugin.InstallFailedAttempts)
+        Assert.Contains(plugin.ID, plugin.ProgressMessage)
+        ' A command that fails before it starts its work does not stay busy.
+        SoftwareUpdater.Plugins.Add(New Plugin)
+        plugin.CmdDownLoadPlugin.Execute(Nothing)
+        Assert.False(plugin.IsBusy)
+        SoftwareUpdater.Plugins.Clear()
     End Sub
 
     Private Shared Sub WaitWhileBusy(plugin As Plugin)

@@ -282,7 +282,8 @@ Public Class FrameworkBase
 
             AddHandler client.DownloadProgressChanged,
                 Sub(sender, e)
-                    Dim p As Double = Double.Parse(e.BytesReceived.ToString()) / Double.Parse(e.TotalBytesToReceive.ToString()) * 100.0
+                    ' A server that sends no length gives a total of -1, so no percentage is known.
+                    Dim p As Double = If(e.TotalBytesToReceive > 0, Double.Parse(e.BytesReceived.ToString()) / Double.Parse(e.TotalBytesToReceive.ToString()) * 100.0, 0)
                     If (p >= 100) Then downloadCompleted = True
                     Dim strCurrentSize As String = ToPrettySize(e.BytesReceived, 0)
                     Dim strTotalSize As String = ToPrettySize(e.TotalBytesToReceive, 0)
@@ -291,7 +292,7 @@ Public Class FrameworkBase
                     Dim percentDone As String = Integer.Parse(Math.Truncate(p).ToString())
                     Progress = percentDone & "%"
                     RaiseEvent OnDownload($"Downloading {MaskName} - {strCurrentSize} of {strTotalSize}.", percentDone)
-                    RaiseEvent OnProgressMessageHandlerRDA($"Downloading {MaskName} - {strCurrentSize} of {strTotalSize}{percentDone}.")
+                    RaiseEvent OnProgressMessageHandlerRDA($"Downloading {MaskName} - {strCurrentSize} of {strTotalSize} ({percentDone}%).")
                 End Sub
 
             AddHandler client.DownloadFileCompleted,
@@ -368,8 +369,8 @@ Public Class FrameworkBase
             Dim processList = Process.GetProcesses().Where(Function(p) As Boolean
                                                                Return (p.ProcessName.Equals("SOLDEREX.RPASTUDIO") _
                                                                Or p.ProcessName.Equals("SOLDEREX.ROBOT")) _
-                                                               AndAlso p.StartInfo.Arguments.Contains(environmentID) _
-                                                               AndAlso p.StartInfo.Arguments.Contains(runtimeid)
+                                                               AndAlso FrameworkBase.GetCommandLineArgs(p).Contains(environmentID) _
+                                                               AndAlso FrameworkBase.GetCommandLineArgs(p).Contains(runtimeid)
                                                            End Function)
             If Not processList Is Nothing Then
                 For Each proc In processList

@@ -203,11 +203,7 @@ Public Class FrameworkHost
                 AddHandler p.OnInstalltion, AddressOf On_Installtion
                 AddHandler p.OnMessage, AddressOf On_Message
 
-                p.Sync(Me, Me.RuntimePath, p.LatestPluginVersion)
-
-                RemoveHandler p.OnDownload, AddressOf On_Download
-                RemoveHandler p.OnInstalltion, AddressOf On_Installtion
-                RemoveHandler p.OnMessage, AddressOf On_Message
+                If Not p.Sync(Me, Me.RuntimePath, p.LatestPluginVersion) Then Throw New Exception(p.StatusMessage)
             Catch ex As Exception
                 ' Set before returning or throwing so callers can read the failure from the plugin
                 ' itself.
@@ -221,6 +217,10 @@ Public Class FrameworkHost
                         Return False
                     End If
                 End If
+            Finally
+                RemoveHandler p.OnDownload, AddressOf On_Download
+                RemoveHandler p.OnInstalltion, AddressOf On_Installtion
+                RemoveHandler p.OnMessage, AddressOf On_Message
             End Try
         Next
         Return True

@@ -19,10 +19,11 @@ Public Class FrameworkPlugin
         Get
             If Not Me.Versions Is Nothing AndAlso Me.Versions.Count > 0 Then
                 Try
-                    ' Versions are ranked as numbers, so "2.0" beats "1.5". If any version does
-                    ' not parse, the whole ranking throws and is ignored.
-                    Me.pLatestVersion = Me.Versions.OrderByDescending(Function(v) Convert.ToDouble(v.Version)).FirstOrDefault.Version
+                    ' Versions are ranked part by part, so "1.10" beats "1.9" whatever the culture. If
+                    ' any version does not parse, the whole ranking throws and is ignored.
+                    Me.pLatestVersion = Me.Versions.OrderByDescending(Function(v) System.Version.Parse(v.Version)).FirstOrDefault.Version
                 Catch ex As Exception
+                    Me.pLatestVersion = Nothing
 
                 End Try
 
@@ -185,6 +186,11 @@ Public Class FrameworkPlugin
         ' installed before that stay in place.
         For Each dep In pluginVersion.References
             Dim dep_patch = frameworkHost.Dependencies.Where(Function(d) d.ID.Equals(dep.ID)).FirstOrDefault
+            If dep_patch Is Nothing Then
+                Me.Status = "Failed"
+                Me.StatusMessage = "Patch '" & dep.ID & "' of plugin '" & Me.Name & "' could not be found."
+                Return False
+            End If
 
             Try
                 If Not dep_patch.IsInstalled(localPluginVersionInstallPath) Then
@@ -196,14 +202,13 @@ Public Class FrameworkPlugin
                     dep_patch.Sync(frameworkHost.RepositoryUrl, runtimePath, Me, localPluginVersionInstallPath)
 
 
-                    RemoveHandler dep_patch.OnDownload, AddressOf On_Download
-                    RemoveHandler dep_patch.OnInstalltion, AddressOf On_Installtion
-                    RemoveHandler dep_patch.OnMessage, AddressOf On_Message
                     ' The reference is marked installed only when the marker file confirms it.
                     If dep_patch.IsInstalled(localPluginVersionInstallPath) Then
                         dep_patch.Status = "Installed"
                         dep.Installed = True
                         dep.InstalledDate = DateTime.Now
+                    Else
+                        Return False
                     End If
                 Else
                     dep_patch.Status = "Installed"
@@ -212,6 +217,10 @@ Public Class FrameworkPlugin
                 dep_patch.Status = "Failed"
                 dep_patch.StatusMessage = "Failed to install patch ('" & Me.Name & "'). " & ex.Message
                 Return False
+            Finally
+                RemoveHandler dep_patch.OnDownload, AddressOf On_Download
+                RemoveHandler dep_patch.OnInstalltion, AddressOf On_Installtion
+                RemoveHandler dep_patch.OnMessage, AddressOf On_Message
             End Try
         Next
 

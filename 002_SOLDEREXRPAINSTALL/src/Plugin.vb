@@ -68,6 +68,7 @@ Public Class Plugin
                             Try
                                 SoftwareUpdater.Download(_task)
                             Catch ex As Exception
+                                ProgressMessage = ex.Message
                             Finally
                                 RemoveHandler SoftwareUpdater.OnProgress, AddressOf OnProgress
                                 RemoveHandler SoftwareUpdater.OnProgressMessage, AddressOf OnProgressMessage
@@ -76,9 +77,13 @@ Public Class Plugin
                         End If
                         If SoftwareUpdater.IsDownloaded(_task) Then
                             SoftwareUpdater.Install(_task)
+                        Else
+                            DownloadFailedAttempts += 1
                         End If
                     End SyncLock
                 Catch ex As Exception
+                    InstallFailedAttempts += 1
+                    ProgressMessage = ex.Message
                 Finally
                     IsBusy = False
                 End Try
@@ -95,7 +100,8 @@ Public Class Plugin
             _worker.RunWorkerAsync(Me)
 
         Catch ex As Exception
-
+            IsBusy = False
+            ProgressMessage = ex.Message
         End Try
 
     End Sub
@@ -126,7 +132,7 @@ Public Class Plugin
                         SoftwareUpdater.Delete(_task)
                     End SyncLock
                 Catch ex As Exception
-
+                    ProgressMessage = ex.Message
                 End Try
             End Sub
             AddHandler _worker.RunWorkerCompleted,
@@ -140,7 +146,8 @@ Public Class Plugin
 
 
         Catch ex As Exception
-
+            IsBusy = False
+            ProgressMessage = ex.Message
         End Try
     End Sub
     <[ReadOnly](True)>

@@ -57,7 +57,7 @@ Public Class SoftwareUpdater
                 Dim subFolders() = GalvorixDir.GetDirectories()
                 For Each di As DirectoryInfo In subFolders
                     Try
-                        If Plugins.Where(Function(p) p.ID.Equals(di.Name)).FirstOrDefault Is Nothing Then
+                        If Plugins.Where(Function(p) p.ID.Equals(di.Name) OrElse di.Name.Equals(p.InstallLocation)).FirstOrDefault Is Nothing Then
                             di.Delete(True)
                         End If
                     Catch ex As Exception
@@ -100,7 +100,7 @@ Public Class SoftwareUpdater
         If g IsNot Nothing Then
             For Each updPlugin In g
                 Dim localPlugin = Plugins.FirstOrDefault(Function(lp) lp.ID.Equals(updPlugin.ID))
-                If (localPlugin Is Nothing AndAlso updPlugin.Mandatory) Or (localPlugin IsNot Nothing AndAlso Not localPlugin.Signature.Equals(updPlugin.Signature)) Then
+                If (localPlugin Is Nothing AndAlso updPlugin.Mandatory) Or (localPlugin IsNot Nothing AndAlso Not String.Equals(localPlugin.Signature, updPlugin.Signature)) Then
                     If PluginUpdateQueue.FirstOrDefault(Function(lp) lp.ID.Equals(updPlugin.ID) AndAlso lp.Signature.Equals(updPlugin.Signature)) Is Nothing Then
                         PluginUpdateQueue.Add(updPlugin)
                     End If
@@ -108,7 +108,7 @@ Public Class SoftwareUpdater
             Next
             SaveUpdateQueue()
         End If
-        Return False
+        Return True
     End Function
 
     Public Shared Function DownloadUpdates() As Boolean
@@ -227,7 +227,7 @@ Public Class SoftwareUpdater
     Public Shared Function GetPlugins(searchKey As String) As Plugin()
         Try
 
-            Dim searchEndPoint As String = $"{_endPoint}/SearchPlugin/{searchKey}"
+            Dim searchEndPoint As String = $"{_endPoint}/SearchPlugin/{Uri.EscapeDataString(searchKey)}"
             Dim s As String = ""
             Using wc As New WebClient()
                 Dim proxy As IWebProxy = System.Net.WebRequest.DefaultWebProxy
@@ -281,7 +281,6 @@ Public Class SoftwareUpdater
     Public Shared Sub RefreshLocalConfig()
         Try
             SyncLock Plugins
-                Plugins.Clear()
                 'read local data and populate the collection
                 Dim j As String = String.Empty
                 If My.Computer.FileSystem.FileExists(_intelliGetFile) Then
@@ -297,6 +296,8 @@ Public Class SoftwareUpdater
 
                 If Not String.IsNullOrEmpty(j) Then
                     Dim p As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(j)
+                    ' cleared only once the file has been read, so a file that cannot be read leaves the plugins as they were
+                    Plugins.Clear()
                     If p IsNot Nothing Then
                         For Each pl In p
                             pl.Installed = IsInstalled(pl)
@@ -366,7 +367,7 @@ Public Class SoftwareUpdater
                 Dim _zipChecksum As String = Utils.GetChecksumBuffered(_localAppDir + "\" + plugin.ID + ".zip")
 
                 ' check if installed signature matches with the signature of new plugin
-                If plugin.Signature.Equals(_zipChecksum) Then
+                If _zipChecksum.Equals(plugin.Signature) Then
                     ' installed signature matches with new plugin
                     ' check _plugin.install file for the existence of a checksum
                     If _installedChecksumState.Contains(_zipChecksum) Then
@@ -419,10 +420,12 @@ Public Class SoftwareUpdater
                 Sub(sender As Object, e As DownloadProgressChangedEventArgs)
                     Dim bytesIn = Double.Parse((e.BytesReceived).ToString)
                     Dim totalBytes = Double.Parse(e.TotalBytesToReceive.ToString)
-                    Dim percentage As Double = (bytesIn / totalBytes) * 100
+                    Dim percentage As Double = If(totalBytes > 0, (bytesIn / totalBytes) * 100, 0) ' no length sent: total is -1
 
                     RaiseEvent OnProgress(plugin, e.BytesReceived.ToPrettySize(0), e.TotalBytesToReceive.ToPrettySize(0), Integer.Parse(Math.Truncate(percentage).ToString))
                 End Sub
+            Dim downloadError As Exception = Nothing
+            AddHandler wc.DownloadFileCompleted, Sub(sender As Object, e As AsyncCompletedEventArgs) downloadError = e.Error
             wc.DownloadFileAsync(
                                     New System.Uri(plugin.Url), ' Param1 = Link of file 
                                     _localAppDir + "\" + plugin.ID + ".zip" ' Param2 = Path to save 
@@ -430,6 +433,12 @@ Public Class SoftwareUpdater
             While wc.IsBusy
                 Threading.Thread.Sleep(1000)
             End While
+            If downloadError IsNot Nothing Then
+                'delete the partial file and tell why the download failed
+                If My.Computer.FileSystem.FileExists(_localAppDir + "\" + plugin.ID + ".zip") Then My.Computer.FileSystem.DeleteFile(_localAppDir + "\" + plugin.ID + ".zip")
+                RaiseEvent OnProgressMessage(downloadError.Message)
+                Return False
+            End If
             Return True
         End Using
     End Function
@@ -454,6 +463,7 @@ Public Class SoftwareUpdater
                 End If
             Catch
             End Try
+            Throw
         End Try
     End Sub
 

@@ -26,6 +26,8 @@ Public Class Utils
 
         Catch ex As Exception
             ' p.Send will throw when DNS hostname does not exist
+        Finally
+            p.Dispose()
         End Try
 
         Return isAccessible

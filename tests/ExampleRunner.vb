@@ -18,6 +18,15 @@ Module ExampleRunner
         End Using
     End Function
 
+    ''' <summary>
+    ''' Writes LOGSETTINGS.xml for a child run. This process's two loggers read their own settings first: their first
+    ''' read, on a pool thread, could otherwise lock or rewrite the file while a child reads it.
+    ''' </summary>
+    Sub WriteLogSettings(mode As String)
+        Dim ownSettings = {CObj(SOLDEREX.COMMON.LOG.Logger.LogModeSettings), SOLDEREX.RPA.LIB.SCHEMAS.Logger.LogModeSettings}
+        File.WriteAllText(Path.Combine(SOLDEREX.COMMON.LOG.Logger.LogsDirectory, SOLDEREX.COMMON.LOG.Logger.SettingsFileName), $"<LogSettings><LogMode>{mode}</LogMode></LogSettings>")
+    End Sub
+
     ''' <summary>Runs a logging example and returns the log file it printed with that file's text, deleting the file.</summary>
     Function RunLogExample(ParamArray args As String()) As (File As String, Text As String)
         Dim logFile = RunExample(args).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).First(Function(l) l.StartsWith("log file: ")).Substring(10).Trim()

@@ -17,7 +17,7 @@ Module InstallerHostRunner
             .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
         If registry IsNot Nothing Then info.EnvironmentVariables("MONO_REGISTRY_PATH") = registry
         Dim before = Directory.GetFiles(Logger.LogsDirectory, "*.log").ToDictionary(Function(f) f, Function(f) New FileInfo(f).Length)
-        File.WriteAllText(settings, "<LogSettings><LogMode>Verbose</LogMode></LogSettings>")
+        WriteLogSettings("Verbose")
         Using p = Process.Start(info)
             Dim output = p.StandardOutput.ReadToEnd()
             p.WaitForExit()

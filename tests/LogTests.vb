@@ -3,10 +3,6 @@ Imports SOLDEREX.COMMON.LOG
 Imports Xunit
 
 Public Class LogTests
-    Private Shared Sub SetLogMode(mode As String)
-        File.WriteAllText(Path.Combine(Logger.LogsDirectory, Logger.SettingsFileName), $"<LogSettings><LogMode>{mode}</LogMode></LogSettings>")
-    End Sub
-
     <Fact>
     Public Sub WritesEntriesByLevelUnderOneHeader()
         File.Delete(Path.Combine(Logger.LogsDirectory, Logger.SettingsFileName))
@@ -22,9 +18,9 @@ Public Class LogTests
     <Fact>
     Public Sub LevelFilterFollowsLogSettings()
         Try
-            SetLogMode("Verbose")
+            WriteLogSettings("Verbose")
             Assert.Contains("TYP=""Verbose"">example entry at Verbose", RunLogExample("log").Text)
-            SetLogMode("Warning")
+            WriteLogSettings("Warning")
             Dim text = RunLogExample("log").Text
             Assert.Contains("example entry at Warning", text)
             Assert.DoesNotContain("example entry at Info", text)

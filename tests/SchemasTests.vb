@@ -14,7 +14,7 @@ Public Class SchemasTests
         Dim settings = Path.Combine(Logger.LogsDirectory, Logger.SettingsFileName)
         Dim saved = If(File.Exists(settings), File.ReadAllText(settings), Nothing)
         Try
-            File.WriteAllText(settings, "<LogSettings><LogMode>Warning</LogMode></LogSettings>")
+            WriteLogSettings("Warning")
             Dim text = RunLogExample("schemas").Text
             Assert.StartsWith("<SysInfo>", text)
             For Each level In {"Error", "Exception", "Warning"}

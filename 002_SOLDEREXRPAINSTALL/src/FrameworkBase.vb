@@ -273,6 +273,7 @@ Public Class FrameworkBase
             client.CachePolicy = New Cache.RequestCachePolicy(Cache.RequestCacheLevel.NoCacheNoStore)
             Status = "Downloading"
             Dim downloadCompleted As Boolean = False
+            Dim downloadHandled As Boolean = False
             Dim localFilePath As String = GetFilePath(fileSignature)
             If My.Computer.FileSystem.FileExists(localFilePath) Then
                 ' An earlier file is removed first, so a file found after the download can
@@ -306,15 +307,17 @@ Public Class FrameworkBase
                         End If
                         Status = "Failed"
                         StatusMessage = e.Error.Message
+                        downloadHandled = True
                         Exit Sub
                     End If
                     Status = "Download is complete"
+                    downloadHandled = True
                 End Sub
 
             client.DownloadFileAsync(New Uri(resourceUrl), localFilePath)
             ' Blocks the caller, polling every 500 ms, so the method stays synchronous for its
-            ' callers.
-            While client.IsBusy
+            ' callers. It waits for the completed handler, which runs after IsBusy turns False.
+            While client.IsBusy OrElse Not downloadHandled
                 Threading.Thread.Sleep(500)
             End While
             ' Success here means only that the file exists. The checksum is checked separately

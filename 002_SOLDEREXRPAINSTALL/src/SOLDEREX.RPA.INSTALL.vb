@@ -424,13 +424,16 @@ Public Class SoftwareUpdater
 
                     RaiseEvent OnProgress(plugin, e.BytesReceived.ToPrettySize(0), e.TotalBytesToReceive.ToPrettySize(0), Integer.Parse(Math.Truncate(percentage).ToString))
                 End Sub
-            Dim downloadError As Exception = Nothing
-            AddHandler wc.DownloadFileCompleted, Sub(sender As Object, e As AsyncCompletedEventArgs) downloadError = e.Error
+            Dim downloadError As Exception = Nothing, downloadHandled As Boolean = False
+            AddHandler wc.DownloadFileCompleted, Sub(sender As Object, e As AsyncCompletedEventArgs)
+                                                     downloadError = e.Error
+                                                     downloadHandled = True
+                                                 End Sub
             wc.DownloadFileAsync(
                                     New System.Uri(plugin.Url), ' Param1 = Link of file 
                                     _localAppDir + "\" + plugin.ID + ".zip" ' Param2 = Path to save 
                                     )
-            While wc.IsBusy
+            While wc.IsBusy OrElse Not downloadHandled
                 Threading.Thread.Sleep(1000)
             End While
             If downloadError IsNot Nothing Then

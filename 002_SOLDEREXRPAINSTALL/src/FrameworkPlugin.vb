@@ -19,9 +19,10 @@ Public Class FrameworkPlugin
         Get
             If Not Me.Versions Is Nothing AndAlso Me.Versions.Count > 0 Then
                 Try
-                    ' Versions are ranked part by part, so "1.10" beats "1.9" whatever the culture. If
-                    ' any version does not parse, the whole ranking throws and is ignored.
-                    Me.pLatestVersion = Me.Versions.OrderByDescending(Function(v) System.Version.Parse(v.Version)).FirstOrDefault.Version
+                    ' Versions are ranked part by part, so "1.10" beats "1.9" whatever the culture, and a
+                    ' bare number such as "2" counts as "2.0". If any version does not parse, the whole
+                    ' ranking throws and is ignored.
+                    Me.pLatestVersion = Me.Versions.OrderByDescending(Function(v) System.Version.Parse(If(v.Version.Contains("."), v.Version, v.Version & ".0"))).FirstOrDefault.Version
                 Catch ex As Exception
                     Me.pLatestVersion = Nothing
 

@@ -333,7 +333,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             return false;
         }
 
-        private object CopyFilesToJreForArch(JavaArch arch, string jrePath)
+        private void CopyFilesToJreForArch(JavaArch arch, string jrePath)
         {
 
             // Set environment variables for bootstrap scripts to read
@@ -449,7 +449,6 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                 Environment.SetEnvironmentVariable("WINDOWSHOME", oldWINDOWSHOMEValue);
                 Logger.Write(string.Format("Reset %{0}% back to: {1}", "WINDOWSHOME", Environment.GetEnvironmentVariable("WINDOWSHOME")), LogMsgType.Verbose);
             }
-            return null;
         }
 
         private void EnableJavaAccessBridge(string jrePath)

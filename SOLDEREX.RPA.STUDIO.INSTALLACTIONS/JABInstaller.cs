@@ -241,21 +241,21 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
 
                                 if ((regKey != null))
                                 {
-                                    string[] javaVersionsPath = regKey.GetSubKeyNames();
+                                    string[] versionNames = regKey.GetSubKeyNames();
 
-                                    if ((javaVersionsPath != null) && javaVersionsPath.Length > 0)
+                                    if ((versionNames != null) && versionNames.Length > 0)
                                     {
-                                        foreach (string context in javaVersionsPath)
+                                        foreach (string versionName in versionNames)
                                         {
-                                            using (RegistryKey javaRuntimeEnviromentsWithVersion = regKey.OpenSubKey(context))
+                                            using (RegistryKey versionKey = regKey.OpenSubKey(versionName))
                                             {
-                                                if (javaRuntimeEnviromentsWithVersion.GetSubKeyNames().Length > 0)
+                                                if (versionKey.GetSubKeyNames().Length > 0)
                                                 {
-                                                    using (RegistryKey jreVersionSubPath = javaRuntimeEnviromentsWithVersion.OpenSubKey("MSI"))
+                                                    using (RegistryKey msiKey = versionKey.OpenSubKey("MSI"))
                                                     {
-                                                        if ((jreVersionSubPath != null))
+                                                        if ((msiKey != null))
                                                         {
-                                                            ret = ((string.IsNullOrEmpty(ret) ? Convert.ToString(jreVersionSubPath.GetValue("INSTALLDIR")) : ret + ";" + Convert.ToString(jreVersionSubPath.GetValue("INSTALLDIR"))));
+                                                            ret = ((string.IsNullOrEmpty(ret) ? Convert.ToString(msiKey.GetValue("INSTALLDIR")) : ret + ";" + Convert.ToString(msiKey.GetValue("INSTALLDIR"))));
                                                         }
 
                                                     }
@@ -263,7 +263,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                                                     continue;
                                                 }
 
-                                                ret = ((string.IsNullOrEmpty(ret) ? Convert.ToString(javaRuntimeEnviromentsWithVersion.GetValue("JavaHome")) : ret + ";" + Convert.ToString(javaRuntimeEnviromentsWithVersion.GetValue("JavaHome"))));
+                                                ret = ((string.IsNullOrEmpty(ret) ? Convert.ToString(versionKey.GetValue("JavaHome")) : ret + ";" + Convert.ToString(versionKey.GetValue("JavaHome"))));
                                             }
 
                                         }

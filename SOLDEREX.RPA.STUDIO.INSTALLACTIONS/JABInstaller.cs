@@ -78,7 +78,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
             string instDirectory = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
             try
             {
-                if ((MyProject.Computer.FileSystem.DirectoryExists(instDirectory)))
+                if (MyProject.Computer.FileSystem.DirectoryExists(instDirectory))
                 {
                     MyProject.Computer.FileSystem.DeleteDirectory(instDirectory, Microsoft.VisualBasic.FileIO.DeleteDirectoryOption.DeleteAllContents);
                 }
@@ -234,12 +234,12 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                         #region Search for the JRE installation directory
                         // Look for JRE installations in the registry
 
-                        if ((localMachineKey != null))
+                        if (localMachineKey != null)
                         {
                             using (RegistryKey regKey = localMachineKey.OpenSubKey(JRE_REGISTRY_KEY))
                             {
 
-                                if ((regKey != null))
+                                if (regKey != null)
                                 {
                                     string[] versionNames = regKey.GetSubKeyNames();
 
@@ -253,9 +253,9 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                                                 {
                                                     using (RegistryKey msiKey = versionKey.OpenSubKey("MSI"))
                                                     {
-                                                        if ((msiKey != null))
+                                                        if (msiKey != null)
                                                         {
-                                                            ret = ((string.IsNullOrEmpty(ret) ? Convert.ToString(msiKey.GetValue("INSTALLDIR")) : ret + ";" + Convert.ToString(msiKey.GetValue("INSTALLDIR"))));
+                                                            ret = string.IsNullOrEmpty(ret) ? Convert.ToString(msiKey.GetValue("INSTALLDIR")) : ret + ";" + Convert.ToString(msiKey.GetValue("INSTALLDIR"));
                                                         }
 
                                                     }
@@ -263,7 +263,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                                                     continue;
                                                 }
 
-                                                ret = ((string.IsNullOrEmpty(ret) ? Convert.ToString(versionKey.GetValue("JavaHome")) : ret + ";" + Convert.ToString(versionKey.GetValue("JavaHome"))));
+                                                ret = string.IsNullOrEmpty(ret) ? Convert.ToString(versionKey.GetValue("JavaHome")) : ret + ";" + Convert.ToString(versionKey.GetValue("JavaHome"));
                                             }
 
                                         }
@@ -406,7 +406,7 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                     };
                 }
 
-                if ((filesToCopy != null))
+                if (filesToCopy != null)
                 {
                     foreach (KeyValuePair<string, string> fileKvp in filesToCopy)
                     {

@@ -127,12 +127,12 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                     // Pre-process array
                     // Remove trailing \
                     // Remove any duplicates
-                    string[] detectedJREsArrInput = detectedJREsArr.Select(x => x.TrimEnd('\\')).Distinct().ToArray();
+                    string[] distinctJREs = detectedJREsArr.Select(x => x.TrimEnd('\\')).Distinct().ToArray();
 
                     // For each JRE, copy the necessary JAB files
-                    for (int i = 0; i < detectedJREsArrInput.Length; i++)
+                    for (int i = 0; i < distinctJREs.Length; i++)
                     {
-                        string detectedJRE = detectedJREsArrInput[i];
+                        string detectedJRE = distinctJREs[i];
                         Logger.Write(detectedJRE, LogMsgType.Verbose);
 
                         // If the path is not correct then move on to the next JRE
@@ -189,12 +189,12 @@ namespace SOLDEREX.RPA.STUDIO.INSTALLACTIONS
                     // Pre-process array
                     // Remove trailing \
                     // Remove any duplicates
-                    string[] detectedJREsArrInput = detectedJREsArr.Select(x => x.TrimEnd('\\')).Distinct().ToArray();
+                    string[] distinctJREs = detectedJREsArr.Select(x => x.TrimEnd('\\')).Distinct().ToArray();
 
                     // For each JRE, disable JAB
-                    for (int i = 0; i < detectedJREsArrInput.Length; i++)
+                    for (int i = 0; i < distinctJREs.Length; i++)
                     {
-                        string detectedJRE = detectedJREsArrInput[i];
+                        string detectedJRE = distinctJREs[i];
                         Logger.Write(detectedJRE, LogMsgType.Verbose);
 
                         // If the path is not correct then move on to the next JRE

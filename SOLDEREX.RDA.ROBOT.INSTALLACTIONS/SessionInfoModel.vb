@@ -17,8 +17,7 @@ Public Class SessionInfoModel
 
     Public Shared ReadOnly Property CurrentSessionId() As Integer
         Get
-            Dim currentProcess As Process = Process.GetCurrentProcess()
-            Return currentProcess.SessionId
+            Return Process.GetCurrentProcess().SessionId
         End Get
     End Property
 

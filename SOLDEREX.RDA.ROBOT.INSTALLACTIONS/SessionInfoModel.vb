@@ -22,7 +22,7 @@ Public Class SessionInfoModel
     End Property
 
     Public Shared Function GetAllSessions() As List(Of SessionInfoModel)
-        Dim strMessage As String = Nothing
+        Dim queryOutput As String = Nothing
         Using p As Process = New Process With {
             .StartInfo = New ProcessStartInfo(String.Format("{0}\query.exe", Environment.SystemDirectory), "user") With {
                 .UseShellExecute = False,
@@ -37,7 +37,7 @@ Public Class SessionInfoModel
             SessionInfoModel.EnableWow64FSRedirection(False)
             Try
                 p.Start()
-                strMessage = p.StandardOutput.ReadToEnd()
+                queryOutput = p.StandardOutput.ReadToEnd()
                 Dim err = p.StandardError.ReadToEnd()
                 p.WaitForExit()
                 p.Close()
@@ -46,27 +46,27 @@ Public Class SessionInfoModel
             End Try
 
         End Using
-        If Not String.IsNullOrEmpty(strMessage) Then
-            Dim splitStr = strMessage.Split(Environment.NewLine).ToList()
+        If Not String.IsNullOrEmpty(queryOutput) Then
+            Dim lines = queryOutput.Split(Environment.NewLine).ToList()
             ' Drops the column header line. Output with only a header returns Nothing, while
             ' rows that all fail the token check return an empty list.
-            splitStr.RemoveAt(0)
-            If splitStr.Count > 0 Then
+            lines.RemoveAt(0)
+            If lines.Count > 0 Then
                 Dim result As New List(Of SessionInfoModel)
-                For Each row In splitStr
-                    Dim infoArr = row.Split(" "c).Where(Function(f) Not String.IsNullOrWhiteSpace(f)).ToArray()
+                For Each row In lines
+                    Dim tokens = row.Split(" "c).Where(Function(f) Not String.IsNullOrWhiteSpace(f)).ToArray()
 
                     ' Keeps only rows with seven tokens: user, session name, ID, state, idle
                     ' time, logon date and logon time. A disconnected session has no session
                     ' name, and a 12-hour time adds AM or PM, so such rows are skipped.
-                    If infoArr.Count = 7 Then
+                    If tokens.Count = 7 Then
                         result.Add(New SessionInfoModel With {
                                    .MachineName = Environment.MachineName,
-                                   .Username = infoArr(0).Replace(">", "").Trim,
-                                   .SessionName = infoArr(1),
-                                   .SessionID = infoArr(2),
-                                   .SessionState = infoArr(3),
-                                   .LogonTime = Date.Parse(String.Format("{0} {1}", infoArr(5), infoArr(6)), Threading.Thread.CurrentThread.CurrentCulture)
+                                   .Username = tokens(0).Replace(">", "").Trim,
+                                   .SessionName = tokens(1),
+                                   .SessionID = tokens(2),
+                                   .SessionState = tokens(3),
+                                   .LogonTime = Date.Parse(String.Format("{0} {1}", tokens(5), tokens(6)), Threading.Thread.CurrentThread.CurrentCulture)
                                    })
                     End If
                 Next

@@ -92,15 +92,15 @@ Public Class Component
         Return Me.GetPorts.Where(Function(p) p.ID.Equals(ID)).FirstOrDefault
     End Function
     Overridable Function GetPorts() As List(Of Port)
-        Dim rc As New List(Of Port)
+        Dim ports As New List(Of Port)
         ' Reads every public property of the runtime type, including those declared in
         ' subclasses.
-        For Each p In Me.GetType.GetProperties
+        For Each prop In Me.GetType.GetProperties
             ' Or evaluates both tests, so the property type must be Port or derive from it. A
             ' property that holds Nothing still adds Nothing to the list.
-            If p.PropertyType.Equals(GetType(Port)) Or p.PropertyType.IsSubclassOf(GetType(Port)) Then rc.Add(p.GetValue(Me, Nothing))
+            If prop.PropertyType.Equals(GetType(Port)) Or prop.PropertyType.IsSubclassOf(GetType(Port)) Then ports.Add(prop.GetValue(Me, Nothing))
         Next
-        Return rc
+        Return ports
     End Function
     Overridable Sub OnDrop(args As DragEventArgs)
 

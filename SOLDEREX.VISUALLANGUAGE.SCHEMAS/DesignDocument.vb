@@ -133,8 +133,8 @@ Public Class DesignDocument
             ' Only items whose exact type is Connection are gathered here. Each connection
             ' attached to the component is written once, before the component itself.
             If comp IsNot Nothing Then
-                For Each _item In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
-                    If Not items.Contains(_item) Then items.Add(_item)
+                For Each connection In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
+                    If Not items.Contains(connection) Then items.Add(connection)
                 Next
             End If
             If Not items.Contains(item) Then items.Add(item)
@@ -153,8 +153,8 @@ Public Class DesignDocument
         For Each item In Me.Items.Where(Function(i) i.IsSelected)
             Dim comp As Component = TryCast(item, Component)
             If comp IsNot Nothing Then
-                For Each _item In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
-                    If Not items.Contains(_item) Then items.Add(_item)
+                For Each connection In Me.Items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso (CType(i, Connection).SourceComponentID.Equals(comp.ID) Or CType(i, Connection).SinkComponentID.Equals(comp.ID))).ToList
+                    If Not items.Contains(connection) Then items.Add(connection)
                 Next
             End If
             If Not items.Contains(item) Then items.Add(item)
@@ -168,26 +168,26 @@ Public Class DesignDocument
         For Each item In items
             ' Each pasted item gets a fresh GUID, so pasting the same XML twice never repeats IDs
             ' already in the document.
-            Dim oldID As String = System.Guid.NewGuid.ToString
+            Dim newID As String = System.Guid.NewGuid.ToString
             If TypeOf item Is Component Then
                 ' This has to run before the new ID is assigned below, because the match uses the
                 ' component's ID as it was when copied.
                 Dim targets = items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso CType(i, Connection).SourceComponentID.Equals(item.ID))
                 If targets IsNot Nothing Then
                     For Each target In targets
-                        CType(target, Connection).SourceComponentID = oldID
+                        CType(target, Connection).SourceComponentID = newID
                     Next
                 End If
                 Dim sources = items.Where(Function(i) i.GetType.Equals(GetType(Connection)) AndAlso CType(i, Connection).SinkComponentID.Equals(item.ID))
                 If sources IsNot Nothing Then
                     For Each source In sources
-                        CType(source, Connection).SinkComponentID = oldID
+                        CType(source, Connection).SinkComponentID = newID
                     Next
                 End If
             End If
             ' Connections are renumbered here too. Their component references were already
             ' rewritten when their components were handled.
-            item.ID = oldID
+            item.ID = newID
             Me.Items.Add(item)
         Next
     End Sub
@@ -244,9 +244,9 @@ Public Class DesignDocument
     ''' </summary>
     Public Sub TrackChanges()
         Try
-            Dim _state As DesignDocument = GetCurrentState()
-            If _state IsNot Nothing Then
-                UndoStack.Push(_state)
+            Dim state As DesignDocument = GetCurrentState()
+            If state IsNot Nothing Then
+                UndoStack.Push(state)
             End If
             ' A new edit starts a new branch, so the states that could be redone no longer apply.
             RedoStack.Clear()

@@ -159,8 +159,7 @@ Public Class DesignDocument
             End If
             If Not items.Contains(item) Then items.Add(item)
         Next
-        Dim Xml = Serializers.ObjectToXML(items, GetType(List(Of DesignItem)), {GetType(DesignItem), GetType(Connection), GetType(Component)})
-        Return Xml
+        Return Serializers.ObjectToXML(items, GetType(List(Of DesignItem)), {GetType(DesignItem), GetType(Connection), GetType(Component)})
 
     End Function
     Public Overridable Sub Paste(ByVal clipboardObject As Object, Optional ByVal mousePosition As Point = Nothing)

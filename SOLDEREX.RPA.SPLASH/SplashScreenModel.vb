@@ -13,13 +13,13 @@ Public Class SplashScreenModel
         End Set
     End Property
 
-    Private _Progressmessage As String = String.Empty
+    Private _ProgressMessage As String = String.Empty
     Public Property ProgressMessage As String
         Get
-            Return _Progressmessage
+            Return _ProgressMessage
         End Get
         Set
-            _Progressmessage = Value
+            _ProgressMessage = Value
             NotifyChanged("ProgressMessage")
         End Set
     End Property

@@ -11,7 +11,7 @@ Public MustInherit Class INPCBase
     ''' </summary>
     Public Overridable Sub NotifyChanged(ParamArray propertyNames() As String)
         For Each propertyName As String In propertyNames
-            OnPropertyChanged((New PropertyChangedEventArgs(propertyName)))
+            OnPropertyChanged(New PropertyChangedEventArgs(propertyName))
         Next
     End Sub
 

@@ -123,15 +123,15 @@ Public Class Logger
     End Sub
 
     Shared Sub Initialize(ByVal LogDirectory As String)
-        Dim mFriendlyName As String = ""
-        Common.UserFriendlyName.TryGetValue(Source, mFriendlyName)
+        Dim AppFriendlyName As String = ""
+        Common.UserFriendlyName.TryGetValue(Source, AppFriendlyName)
         LogsDirectory = LogDirectory
         If Not My.Computer.FileSystem.DirectoryExists(LogsDirectory) Then
             My.Computer.FileSystem.CreateDirectory(LogsDirectory)
         End If
 
         ' Seconds resolution: two files named within the same second get the same name.
-        Logger.LogFileName = mFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
+        Logger.LogFileName = AppFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
 
         If Not File.Exists(LogsDirectory + "\" + SettingsFileName) Then
             LogModeSettings = New LogSettings
@@ -192,11 +192,11 @@ Public Class Logger
 
     Private Shared Function getProcInformation(SourcethreadID As Integer)
 
-        Dim p = System.Diagnostics.Process.GetCurrentProcess()
+        Dim sourceProcess = System.Diagnostics.Process.GetCurrentProcess()
 
         ' Invariant culture keeps '.' as the decimal point. "F" gives two decimals, e.g. a
         ' 130023424-byte working set shows as M124.00.
-        Return String.Format("[T{0}:{1}|M{2}|FM{3}|P{4}]", SourcethreadID.ToString("D3"), p.Threads.Count.ToString("D3"), (p.WorkingSet64 / 1024 / 1024).ToString("F", System.Globalization.CultureInfo.InvariantCulture), (My.Computer.Info.AvailablePhysicalMemory / 1024 / 1024).ToString("F", System.Globalization.CultureInfo.InvariantCulture), p.TotalProcessorTime.TotalSeconds.ToString("F", System.Globalization.CultureInfo.InvariantCulture))
+        Return String.Format("[T{0}:{1}|M{2}|FM{3}|P{4}]", SourcethreadID.ToString("D3"), sourceProcess.Threads.Count.ToString("D3"), (sourceProcess.WorkingSet64 / 1024 / 1024).ToString("F", System.Globalization.CultureInfo.InvariantCulture), (My.Computer.Info.AvailablePhysicalMemory / 1024 / 1024).ToString("F", System.Globalization.CultureInfo.InvariantCulture), sourceProcess.TotalProcessorTime.TotalSeconds.ToString("F", System.Globalization.CultureInfo.InvariantCulture))
 
     End Function
 
@@ -258,13 +258,13 @@ Public Class Logger
             SyncLock (LogFileLock)
                 Dim sw As StreamWriter = Nothing
                 Try
-                    Dim Path1 As String = String.Format("{0}\{1}", LogsDirectory, LogFileName)
+                    Dim LogFilePath As String = String.Format("{0}\{1}", LogsDirectory, LogFileName)
                     ' Past 25 KiB (more than 25,600 bytes) the next entry goes to a new
                     ' timestamped file. The old file is left in place.
-                    If File.Exists(Path1) AndAlso ((New System.IO.FileInfo(Path1)).Length / 1024 > 25) Then
-                        Dim mFriendlyName As String = ""
-                        Common.UserFriendlyName.TryGetValue(Source, mFriendlyName)
-                        LogFileName = mFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
+                    If File.Exists(LogFilePath) AndAlso ((New System.IO.FileInfo(LogFilePath)).Length / 1024 > 25) Then
+                        Dim AppFriendlyName As String = ""
+                        Common.UserFriendlyName.TryGetValue(Source, AppFriendlyName)
+                        LogFileName = AppFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
                     End If
                     If LogFileName IsNot Nothing Then
                         ' Keeps only the upper-cased simple name, e.g. "MyApp, Version=…,
@@ -272,14 +272,14 @@ Public Class Logger
                         AssemblyName = System.Reflection.Assembly.GetEntryAssembly.FullName.ToUpper().Split(",").Take(1).ToArray()(0).ToString()
 
 
-                        Dim mAssemblyFriendlyName As String = ""
-                        If Not Common.UserFriendlyName.TryGetValue(AssemblyName & ".EXE", mAssemblyFriendlyName) Then mAssemblyFriendlyName = ""
+                        Dim AssemblyFriendlyName As String = ""
+                        If Not Common.UserFriendlyName.TryGetValue(AssemblyName & ".EXE", AssemblyFriendlyName) Then AssemblyFriendlyName = ""
 
                         ' The file name must start with the entry assembly's friendly name.
                         ' Otherwise a new name is built, which can replace the Source-based name
                         ' chosen in Initialize.
-                        If Not LogFileName.StartsWith(mAssemblyFriendlyName) Then
-                            LogFileName = mAssemblyFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
+                        If Not LogFileName.StartsWith(AssemblyFriendlyName) Then
+                            LogFileName = AssemblyFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
                         End If
                     End If
                     ' The system header goes only into a newly created file. Each entry reopens
@@ -349,17 +349,17 @@ Public Class Logger
 
             If dirinfo.Exists Then
 
-                Dim siInfo As FileInfo = New FileInfo(LogsDirectory + "\" + LogFileName)
+                Dim logFileInfo As FileInfo = New FileInfo(LogsDirectory + "\" + LogFileName)
 
-                If siInfo.Exists Then
+                If logFileInfo.Exists Then
                     ' 1073741824 bytes is 1 GiB. Rotation deletes every existing Old_*.log first,
                     ' so only one rotated generation is ever kept.
-                    If (siInfo.Length > 1073741824) Then
+                    If (logFileInfo.Length > 1073741824) Then
 
                         ' delete all old log files
-                        For Each file As FileInfo In dirinfo.GetFiles("Old_*.log")
+                        For Each oldFile As FileInfo In dirinfo.GetFiles("Old_*.log")
                             Try
-                                file.Delete()
+                                oldFile.Delete()
                             Catch ex As Exception
 
                             End Try
@@ -367,7 +367,7 @@ Public Class Logger
                         Next
                         ' Produces a name like Old_yyyyMMddHHmmss_<current name>, which matches
                         ' the Old_*.log pattern deleted on the next rotation.
-                        My.Computer.FileSystem.RenameFile(siInfo.FullName, "Old_" & Format(Now, "yyyyMMddHHmmss") & "_" & siInfo.Name)
+                        My.Computer.FileSystem.RenameFile(logFileInfo.FullName, "Old_" & Format(Now, "yyyyMMddHHmmss") & "_" & logFileInfo.Name)
                     End If
                 End If
             End If

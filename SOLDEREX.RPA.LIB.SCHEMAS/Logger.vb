@@ -59,7 +59,7 @@ Public Class Logger
     ''' Exception level.
     ''' </summary>
     Public Shared Sub Write(exception As Exception, Optional Message As String = "", Optional NotifyUser As Boolean = False)
-        Dim msg As String = Message & formatException(exception)
+        Dim msg As String = Message & FormatException(exception)
         Write(msg, LogMsgType.Exception, NotifyUser)
     End Sub
 
@@ -67,7 +67,7 @@ Public Class Logger
     ''' Builds one nested Exception element per InnerException level. Nothing ends the recursion,
     ''' and any failure yields an empty string.
     ''' </summary>
-    Private Shared Function formatException(ex As Exception) As String
+    Private Shared Function FormatException(ex As Exception) As String
         Try
             If ex IsNot Nothing Then
                 Dim stackTrace = New StackTrace(ex, True)
@@ -86,7 +86,7 @@ Public Class Logger
                     End If
                 End If
 
-                Return $"<Exception Position='{lineNumber}' methodName='{methodName}' fileName='{fileName}'><Message>{ex.Message}</Message><StackTrace>{ex.StackTrace}</StackTrace>{formatException(ex.InnerException)}</Exception>"
+                Return $"<Exception Position='{lineNumber}' methodName='{methodName}' fileName='{fileName}'><Message>{ex.Message}</Message><StackTrace>{ex.StackTrace}</StackTrace>{FormatException(ex.InnerException)}</Exception>"
             End If
         Catch ex1 As Exception
 
@@ -158,20 +158,20 @@ Public Class Logger
                 Try
                     Dim LogFilePath As String = String.Format("{0}\{1}", LogsDirectory, LogFileName)
                     If System.IO.File.Exists(LogFilePath) Then
-                        Dim fiLogFile As New System.IO.FileInfo(LogFilePath)
+                        Dim logFileInfo As New System.IO.FileInfo(LogFilePath)
                         ' Past 25 KB (over 25600 bytes), the file is moved into ERR_ARCHIVE.zip at
                         ' the archive root and deleted, and writing continues under a fresh
                         ' timestamped name.
-                        If fiLogFile.Length / 1024 > 25.0 Then
+                        If logFileInfo.Length / 1024 > 25.0 Then
                             Dim AppFriendlyName As String = ""
                             Common.UserFriendlyName.TryGetValue(Source, AppFriendlyName)
                             ' Renamed before archiving so the write below goes to the new file.
                             LogFileName = AppFriendlyName & "_" & DateTime.Now.ToString("ddMMMyyyy HHmmss") & ".log"
                             Dim strArchivePath As String = String.Format("{0}\{1}", LogsDirectory, "ERR_ARCHIVE.zip")
                             Using zip As New Zip.ZipFile(strArchivePath)
-                                zip.AddFile(fiLogFile.FullName, "")
+                                zip.AddFile(logFileInfo.FullName, "")
                                 zip.Save()
-                                fiLogFile.Delete()
+                                logFileInfo.Delete()
                             End Using
                         End If
                     End If
@@ -248,9 +248,9 @@ Public Class Logger
             ' before Create.
             di = New DirectoryInfo(LogsDirectory)
             If di.Exists Then
-                Dim fi As New FileInfo(LogsDirectory & "\" & LogFileName)
-                If fi.Exists Then
-                    If fi.Length > 1073741824 Then
+                Dim logFileInfo As New FileInfo(LogsDirectory & "\" & LogFileName)
+                If logFileInfo.Exists Then
+                    If logFileInfo.Length > 1073741824 Then
                         For Each oldFile As FileInfo In di.GetFiles("Old_*.log")
                             Try
                                 oldFile.Delete()
@@ -258,7 +258,7 @@ Public Class Logger
                             End Try
                         Next
                         'Now rotate the current log file
-                        My.Computer.FileSystem.RenameFile(fi.FullName, "Old_" & Format(Now, "yyyyMMddHHmmss") & "_" & fi.Name)
+                        My.Computer.FileSystem.RenameFile(logFileInfo.FullName, "Old_" & Format(Now, "yyyyMMddHHmmss") & "_" & logFileInfo.Name)
                     End If
                 End If
             End If

@@ -35,10 +35,10 @@ Public Class Common
         If My.Computer.FileSystem.FileExists(XmlFilePath) Then
             Dim oXMLDoc As New System.Xml.XmlDocument
             oXMLDoc.Load(XmlFilePath)
-            Dim XmlPath As New IO.StringReader(oXMLDoc.InnerXml)
+            Dim reader As New IO.StringReader(oXMLDoc.InnerXml)
             Dim Serializer As New System.Xml.Serialization.XmlSerializer(DataType, eXtraTypes)
-            Result = Serializer.Deserialize(XmlPath)
-            XmlPath.Close()
+            Result = Serializer.Deserialize(reader)
+            reader.Close()
         End If
         Return Result
     End Function
@@ -58,10 +58,10 @@ Public Class Common
             xmlStream.Position = 0
             xmlDoc.Load(xmlStream)
             ' Create comment node
-            Dim newElem As XmlElement = xmlDoc.DocumentElement
+            Dim rootElement As XmlElement = xmlDoc.DocumentElement
             Dim newComment As XmlComment = xmlDoc.CreateComment("Available Log Modes - Error,Exception,Warning,Info,Verbose")
             ' Placed before the root element, so the comment sits at the top of the file.
-            xmlDoc.InsertBefore(newComment, newElem)
+            xmlDoc.InsertBefore(newComment, rootElement)
             xmlDoc.Save(XmlFilePath)
         End Using
 

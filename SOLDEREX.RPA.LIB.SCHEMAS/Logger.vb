@@ -59,8 +59,7 @@ Public Class Logger
     ''' Exception level.
     ''' </summary>
     Public Shared Sub Write(exception As Exception, Optional Message As String = "", Optional NotifyUser As Boolean = False)
-        Dim msg As String = Message & FormatException(exception)
-        Write(msg, LogMsgType.Exception, NotifyUser)
+        Write(Message & FormatException(exception), LogMsgType.Exception, NotifyUser)
     End Sub
 
     ''' <summary>
@@ -138,7 +137,7 @@ Public Class Logger
                                               End Sub)
             ' No EndInvoke follows. Failures inside the delegate are swallowed, and an entry still
             ' queued when the process ends is lost.
-            LogEntry.BeginInvoke(message, CStr(Threading.Thread.CurrentThread.ManagedThreadId), Nothing, Nothing)
+            LogEntry.BeginInvoke(message, Threading.Thread.CurrentThread.ManagedThreadId, Nothing, Nothing)
 
             ' Raised on the caller's thread whether or not the level filter lets the entry
             ' through.

@@ -80,23 +80,23 @@ Public Class OrchestratorAPIClient
         ' while the body stays ASCII, and a mismatch fails the request.
         httpWebRequest.ContentLength = requestBody.Length
 
-        Using streamWriter As Stream = httpWebRequest.GetRequestStream()
-            Dim sw As New StreamWriter(streamWriter)
+        Using requestStream As Stream = httpWebRequest.GetRequestStream()
+            Dim sw As New StreamWriter(requestStream)
             sw.Write(requestBody)
             sw.Close()
         End Using
 
-        Dim HttpWebResponse As HttpWebResponse = Nothing
+        Dim response As HttpWebResponse = Nothing
         Try
             ' A WebException still carries the server's error response, so the OAuth error JSON
             ' reaches the caller. Nothing is left only when no response arrived.
-            HttpWebResponse = httpWebRequest.GetResponse()
+            response = httpWebRequest.GetResponse()
         Catch exWeb As WebException
-            HttpWebResponse = exWeb.Response
+            response = exWeb.Response
         End Try
-        If HttpWebResponse IsNot Nothing Then
-            Using streamReader As Stream = HttpWebResponse.GetResponseStream()
-                Dim sr As New StreamReader(streamReader)
+        If response IsNot Nothing Then
+            Using responseStream As Stream = response.GetResponseStream()
+                Dim sr As New StreamReader(responseStream)
                 Dim result = sr.ReadToEnd()
                 sr.Close()
                 Return result
@@ -124,21 +124,21 @@ Public Class OrchestratorAPIClient
         ' length counts characters, so the body must stay ASCII.
         httpWebRequest.ContentLength = requestBody.Length
 
-        Using streamWriter As Stream = httpWebRequest.GetRequestStream()
-            Dim sw As New StreamWriter(streamWriter)
+        Using requestStream As Stream = httpWebRequest.GetRequestStream()
+            Dim sw As New StreamWriter(requestStream)
             sw.Write(requestBody)
             sw.Close()
         End Using
 
-        Dim HttpWebResponse As HttpWebResponse = Nothing
+        Dim response As HttpWebResponse = Nothing
         Try
-            HttpWebResponse = httpWebRequest.GetResponse()
+            response = httpWebRequest.GetResponse()
         Catch exWeb As WebException
-            HttpWebResponse = exWeb.Response
+            response = exWeb.Response
         End Try
-        If HttpWebResponse IsNot Nothing Then
-            Using streamReader As Stream = HttpWebResponse.GetResponseStream()
-                Dim sr As New StreamReader(streamReader)
+        If response IsNot Nothing Then
+            Using responseStream As Stream = response.GetResponseStream()
+                Dim sr As New StreamReader(responseStream)
                 Dim result = sr.ReadToEnd()
                 sr.Close()
                 If String.IsNullOrEmpty(result) Then
@@ -174,10 +174,10 @@ Public Class OrchestratorAPIClient
                     ' Current copy, so the two must stay in step.
                     GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken = authToken
 
-                    ' CType(Nothing) gives the enum's zero value, which stays in place if the
-                    ' stored project type text does not parse.
-                    Dim ProjectTypeValue As Orchestrator.ProjectTypes = CType(Nothing, Orchestrator.ProjectTypes)
-                    [Enum].TryParse(ProjectTypeInfo._projectType, ProjectTypeValue)
+                    ' The enum's zero value stays in place if the stored project type text does
+                    ' not parse.
+                    Dim projectType As Orchestrator.ProjectTypes = Nothing
+                    [Enum].TryParse(ProjectTypeInfo._projectType, projectType)
 
                     Orchestrator.Current.AuthToken = New OrchAuthToken() With {
                                 .access_token = authToken.AccessToken,
@@ -191,7 +191,7 @@ Public Class OrchestratorAPIClient
                     ' The URL is kept equal to the profile's URL, so RevokeToken and non-bearer
                     ' GraphQL calls target the same instance.
                     Orchestrator.Current.URL = GlobalConfiguration.CurrentOrchestratorUrl
-                    Orchestrator.Current.ProcessType = ProjectTypeValue
+                    Orchestrator.Current.ProcessType = projectType
                     Orchestrator.Current.DomainID = GetSelectedDomain()
 
                 End If
@@ -399,7 +399,7 @@ Public Class OrchestratorAPIClient
     ''' PackageVersion.
     ''' </summary>
     Public Shared Function GetPackageVersions(ByVal packageId As String, Optional ByVal queryConditions As String = "") As Object
-        Dim packages As ObservableCollection(Of PackageVersion) = New ObservableCollection(Of PackageVersion)()
+        Dim versions As ObservableCollection(Of PackageVersion) = New ObservableCollection(Of PackageVersion)()
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         Dim attachStringMatch = "table_sys_id=$$parent.sys_id$$"
         ' Any passed queryConditions is replaced, and the query always filters by packageId and
@@ -463,7 +463,7 @@ Public Class OrchestratorAPIClient
                     For Each resultItem As JToken In resultArrayJToken
                         ' sys_id is taken from the first attachment row. Comments is the only
                         ' field allowed to be absent, and it becomes Nothing.
-                        packages.Add(New PackageVersion() With {
+                        versions.Add(New PackageVersion() With {
                             .ID = resultItem.SelectToken("sys_id.value").ToString(),
                                      .Version = resultItem.SelectToken("version.value").ToString(),
                                      .Comments = resultItem.SelectToken("comments.value")?.ToString(),
@@ -472,17 +472,17 @@ Public Class OrchestratorAPIClient
                                          .sys_id = resultItem.SelectToken("_query.queryAttachment.sys_attachment._results")(0).SelectToken("sys_id.value").ToString()})
                     Next
 
-                    Return packages
+                    Return versions
                 End If
             End If
         End If
-        Return packages
+        Return versions
     End Function
     Public Shared Function GetProcesses() As Object
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
-        Dim ProjectTypeValue As Orchestrator.ProjectTypes = CType(Nothing, Orchestrator.ProjectTypes)
+        Dim projectType As Orchestrator.ProjectTypes = Nothing
         ' Same parsing as in RefreshAuthToken: an unparsed project type is sent as 0.
-        [Enum].TryParse(ProjectTypeInfo._projectType, ProjectTypeValue)
+        [Enum].TryParse(ProjectTypeInfo._projectType, projectType)
 
         ' Filters by the selected domain and by the project type as an Int, and excludes processes
         ' whose life-cycle status is Retired.
@@ -505,7 +505,7 @@ Public Class OrchestratorAPIClient
                                 }
                               }
                             }",
-            .variables = New With {.domainId = GetSelectedDomain(), .queryConditions = "life_cycle_stage_status!=Retired", .processType = CInt(ProjectTypeValue)}})
+            .variables = New With {.domainId = GetSelectedDomain(), .queryConditions = "life_cycle_stage_status!=Retired", .processType = CInt(projectType)}})
 
         Dim httpResponseContent As String = SendHttpPostRequest(jsonData)
         Dim jsonResponse As JObject = JsonConvert.DeserializeObject(Of JObject)(httpResponseContent)
@@ -616,7 +616,7 @@ Public Class OrchestratorAPIClient
     ''' collection of PackageVersion, empty when nothing matches.
     ''' </summary>
     Public Shared Function GetPackageVersions(ByVal packageId As String) As Object
-        Dim packages As ObservableCollection(Of PackageVersion) = New ObservableCollection(Of PackageVersion)()
+        Dim versions As ObservableCollection(Of PackageVersion) = New ObservableCollection(Of PackageVersion)()
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         Dim queryConditions = $"package={packageId}^life_cycle_stage_status!=b4e8ca55b7620010ee0d3177ee11a95a"
         Dim jsonData As String = JsonConvert.SerializeObject(New With {
@@ -654,7 +654,7 @@ Public Class OrchestratorAPIClient
             If resultArrayJToken IsNot Nothing Then
                 If (resultArrayJToken IsNot Nothing) And (resultArrayJToken.Count > 0) Then
                     For Each resultItem As JToken In resultArrayJToken
-                        packages.Add(New PackageVersion() With {
+                        versions.Add(New PackageVersion() With {
                             .ID = resultItem.SelectToken("sysId").ToString(),
                                      .Version = resultItem.SelectToken("version").ToString(),
                                      .Comments = resultItem.SelectToken("comments")?.ToString(),
@@ -663,18 +663,18 @@ Public Class OrchestratorAPIClient
                                          .sys_id = resultItem.SelectToken("attachment.sysId").ToString()})
                     Next
 
-                    Return packages
+                    Return versions
                 End If
             End If
         End If
-        Return packages
+        Return versions
     End Function
     ''' <summary>
     ''' Matches by package name and exact version text. Zero rows give an empty model, one row fills
     ''' it, and more than one throws.
     ''' </summary>
     Public Shared Function GetSkillPackageVersions(ByVal packageName As String, versionName As String) As Object
-        Dim NewSkillpackagemodel As SkillPackageModel = New SkillPackageModel
+        Dim skillPackage As SkillPackageModel = New SkillPackageModel
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         Dim queryConditions = $"package.name={packageName}^version={versionName}^life_cycle_stage_status!=b4e8ca55b7620010ee0d3177ee11a95a"
         Dim jsonData As String = JsonConvert.SerializeObject(New With {
@@ -708,20 +708,20 @@ Public Class OrchestratorAPIClient
                 If (resultArrayJToken IsNot Nothing) And (resultArrayJToken.Count > 0) Then
                     If resultArrayJToken.Count = 1 Then
                         For Each resultItem As JToken In resultArrayJToken
-                            NewSkillpackagemodel = New SkillPackageModel() With {
+                            skillPackage = New SkillPackageModel() With {
                             .version = resultItem.SelectToken("version").ToString(),
                              .tableSysId = resultItem.SelectToken("attachment.tableSysId").ToString(),
                              .sysId = resultItem.SelectToken("attachment.sysId").ToString()}
                         Next
 
-                        Return NewSkillpackagemodel
+                        Return skillPackage
                     Else
                         Throw New Exception("Package Should not have more than one attachments.")
                     End If
                 End If
             End If
         End If
-        Return NewSkillpackagemodel
+        Return skillPackage
     End Function
     ''' <summary>
     ''' Never throws. Any failure is logged and both settings fall back to False, so callers cannot
@@ -919,7 +919,7 @@ Public Class OrchestratorAPIClient
     ''' CreatePackageModel, which is empty when no data came back.
     ''' </summary>
     Public Shared Function CreatePackages(ByVal hashcode As String, ByVal name As String, ByVal description As String, ByVal packageType As Integer, ByVal metadata As String, ByVal comments As String, Optional domainId As String = "") As Object
-        Dim CreatePackageModel As CreatePackageModel = New CreatePackageModel
+        Dim createdPackage As CreatePackageModel = New CreatePackageModel
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         domainId = GetSelectedDomain()
         Dim packageVersionId As String = String.Empty
@@ -970,26 +970,26 @@ Public Class OrchestratorAPIClient
             If resultJToken IsNot Nothing Then
                 Dim dataJtoken = resultJToken.SelectToken("data")
                 If dataJtoken IsNot Nothing AndAlso dataJtoken.Count > 0 Then
-                    CreatePackageModel.Package = New Package() With {
+                    createdPackage.Package = New Package() With {
                                                     .ID = dataJtoken.SelectToken("package.sysId").ToString(),
                                                     .Name = dataJtoken.SelectToken("package.name").ToString()
                                                     }
-                    CreatePackageModel.PackageVersion = New PackageVersion() With {
+                    createdPackage.PackageVersion = New PackageVersion() With {
                                                     .ID = dataJtoken.SelectToken("packageVersion.sysId").ToString(),
                                                     .Version = dataJtoken.SelectToken("packageVersion.version").ToString()
                                                     }
-                    Return CreatePackageModel
+                    Return createdPackage
                 End If
             End If
         End If
-        Return CreatePackageModel
+        Return createdPackage
     End Function
     ''' <summary>
     ''' Package gets only its Name, from the version's package display value, and its ID stays
     ''' unset. Returns error models or the model.
     ''' </summary>
     Public Shared Function CreatePackageVersions(ByVal hashCode As String, ByVal metadata As String, packageSysId As String, comments As String) As Object
-        Dim CreatePackageModel As CreatePackageModel = New CreatePackageModel
+        Dim createdPackage As CreatePackageModel = New CreatePackageModel
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         Dim packageVersionId As String = String.Empty
         Dim jsonData As String = JsonConvert.SerializeObject(New With {
@@ -1041,19 +1041,19 @@ Public Class OrchestratorAPIClient
             If resultJToken IsNot Nothing Then
                 Dim dataJtoken = resultJToken.SelectToken("data")
                 If dataJtoken IsNot Nothing AndAlso dataJtoken.Count > 0 Then
-                    CreatePackageModel.Package = New Package() With {
+                    createdPackage.Package = New Package() With {
                                                     .Name = dataJtoken.SelectToken("packageVersion.package.displayValue").ToString()
                                                     }
-                    CreatePackageModel.PackageVersion = New PackageVersion() With {
+                    createdPackage.PackageVersion = New PackageVersion() With {
                                                     .ID = dataJtoken.SelectToken("packageVersion.sysId").ToString(),
                                                     .Version = dataJtoken.SelectToken("packageVersion.version").ToString()
                                                     }
-                    Return CreatePackageModel
+                    Return createdPackage
                 End If
             End If
         End If
 
-        Return CreatePackageModel
+        Return createdPackage
     End Function
 
     ''' <summary>
@@ -1099,12 +1099,12 @@ Public Class OrchestratorAPIClient
         ' revoke both access & refresh tokens
         'Check selected orchestrator
         If GlobalConfiguration.CheckCurrentAuthenticatedProfile() Then
-            Dim accesstoken As Boolean = RevokeToken(Orchestrator.Current.AuthToken.access_token)
-            Dim refreshToken As Boolean = RevokeToken(Orchestrator.Current.AuthToken.refresh_token)
-            If accesstoken = False Then
+            Dim accessTokenRevoked As Boolean = RevokeToken(Orchestrator.Current.AuthToken.access_token)
+            Dim refreshTokenRevoked As Boolean = RevokeToken(Orchestrator.Current.AuthToken.refresh_token)
+            If accessTokenRevoked = False Then
                 Return False
             End If
-            Return refreshToken
+            Return refreshTokenRevoked
         Else
             Return False
         End If
@@ -1121,22 +1121,22 @@ Public Class OrchestratorAPIClient
             String.Format("{0}/oauth_revoke_token.do?token={1}", Orchestrator.Current.URL, token))
         httpWebRequest.Method = "POST"
         httpWebRequest.ContentType = "application/x-www-form-urlencoded"
-        Using streamWriter As Stream = httpWebRequest.GetRequestStream()
-            Dim sw As New StreamWriter(streamWriter)
+        Using requestStream As Stream = httpWebRequest.GetRequestStream()
+            Dim sw As New StreamWriter(requestStream)
             sw.Close()
         End Using
-        Dim HttpWebResponse As HttpWebResponse = Nothing
+        Dim response As HttpWebResponse = Nothing
         Try
-            HttpWebResponse = httpWebRequest.GetResponse()
+            response = httpWebRequest.GetResponse()
         Catch exWeb As WebException
             SOLDEREX.RPA.LIB.SCHEMAS.Logger.Write(exWeb) 'otherwise ignore, in case of "bad request", token is already invalidated/expired/non-existing
-            HttpWebResponse = exWeb.Response  ' no need to throw access_token is expired.
+            response = exWeb.Response  ' no need to throw access_token is expired.
         End Try
-        If HttpWebResponse Is Nothing Then
+        If response Is Nothing Then
             Throw New Exception("Response was empty, Failed to revoke the access token.")
         End If
-        Using HttpWebResponse
-            If HttpWebResponse.StatusCode = HttpStatusCode.OK Then
+        Using response
+            If response.StatusCode = HttpStatusCode.OK Then
                 Return True
             End If
         End Using

@@ -110,7 +110,7 @@ Public Class OrchestratorAPIClient
     Public Shared Sub RefreshAuthToken()
 
         ' Captured before the request, so the stored issue time errs early.
-        Dim issuedAt As DateTime? = DateTime.UtcNow
+        Dim issuedAt As DateTime = DateTime.UtcNow
 
         Dim requestBody As String = "&refresh_token=" & GlobalConfiguration.Current.SelectedOrchestratorProfile.AuthToken.RefreshToken &
         "&grant_type=refresh_token" &
@@ -167,7 +167,7 @@ Public Class OrchestratorAPIClient
 
                 If Not String.IsNullOrEmpty(authToken.AccessToken) AndAlso
                     String.IsNullOrEmpty(authToken.Error) Then
-                    authToken.IssuedTimeUtc = issuedAt.Value
+                    authToken.IssuedTimeUtc = issuedAt
 
                     ' Both the profile and Orchestrator.Current receive the new token. Bearer
                     ' calls read the profile through GetAccessToken, while revocation reads the
@@ -224,7 +224,6 @@ Public Class OrchestratorAPIClient
     Public Shared Function GetDomains(Optional ByVal _selectedProfileAuth As OrchestratorAuthToken = Nothing) As Object
         'sn call with updated GraphQL
         Dim domains As ObservableCollection(Of SOLDEREX.RPA.CONFIG.LIB.DomainModel) = New ObservableCollection(Of SOLDEREX.RPA.CONFIG.LIB.DomainModel)()
-        Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         Dim JsonQueryConditions As String = "active=true"
         ' Only the first 500 active domains are requested.
         Dim jsonData As String = JsonConvert.SerializeObject(New With {
@@ -922,7 +921,6 @@ Public Class OrchestratorAPIClient
         Dim createdPackage As CreatePackageModel = New CreatePackageModel
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
         domainId = GetSelectedDomain()
-        Dim packageVersionId As String = String.Empty
         Dim jsonData As String = JsonConvert.SerializeObject(New With {
             .query = "mutation($name: String!,$description: String!,$packageType: Int!,$metadata: String!,$comments: String!,$domainId:String,$hashCode:String!)
                                               {
@@ -991,7 +989,6 @@ Public Class OrchestratorAPIClient
     Public Shared Function CreatePackageVersions(ByVal hashCode As String, ByVal metadata As String, packageSysId As String, comments As String) As Object
         Dim createdPackage As CreatePackageModel = New CreatePackageModel
         Dim errorModels As ObservableCollection(Of GraphQLErrorModel) = New ObservableCollection(Of GraphQLErrorModel)()
-        Dim packageVersionId As String = String.Empty
         Dim jsonData As String = JsonConvert.SerializeObject(New With {
             .query = "mutation($metadata: String!,$packageSysId:String!,$comments: String!,$hashCode: String!)
                                               {
@@ -1249,7 +1246,7 @@ Public Class OrchestratorAPIClient
 
             ' Captured before the token request, so the recorded issue time errs early rather than
             ' late.
-            Dim issuedAt As DateTime? = DateTime.UtcNow
+            Dim issuedAt As DateTime = DateTime.UtcNow
 
             Dim result = OrchestratorAPIClient.GetAccessTokens(codeParam)
             If String.IsNullOrEmpty(result) Then
@@ -1265,7 +1262,7 @@ Public Class OrchestratorAPIClient
             ' accepted.
             If Not String.IsNullOrEmpty(authToken.AccessToken) AndAlso
                 String.IsNullOrEmpty(authToken.Error) Then
-                authToken.IssuedTimeUtc = issuedAt.Value
+                authToken.IssuedTimeUtc = issuedAt
                 Return authToken
             Else
                 Throw New Exception(authToken.Error & " " & authToken.ErrorDescription)

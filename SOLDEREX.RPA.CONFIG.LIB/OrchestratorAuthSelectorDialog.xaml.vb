@@ -45,15 +45,15 @@ Public Class OrchestratorAuthSelectorDialog
     End Sub
 
     ''' <summary>
-    ''' domainId preselects a domain after login, nagigateToLoginOnLoad starts login from Loaded,
+    ''' domainId preselects a domain after login, navigateToLoginOnLoad starts login from Loaded,
     ''' and closeWindowAfterLogin closes the dialog on LoginSuccess.
     ''' </summary>
-    Public Sub New(profile As OrchestratorProfile, domainId As String, nagigateToLoginOnLoad As Boolean, closeWindowAfterLogin As Boolean)
+    Public Sub New(profile As OrchestratorProfile, domainId As String, navigateToLoginOnLoad As Boolean, closeWindowAfterLogin As Boolean)
         MyBase.New()
 
         InitializeComponent()
         _orchestratorProfile = profile
-        _navigateToLoginOnLoad = nagigateToLoginOnLoad
+        _navigateToLoginOnLoad = navigateToLoginOnLoad
         _closeWindowAfterLogin = closeWindowAfterLogin
         _domainId = domainId
         _ConnectionManagerHelper = New ConnectionManagerHelper
@@ -597,14 +597,14 @@ Public Class OrchestratorAuthSelectorDialog
     ''' True only when the list is non-empty and holds a domain with the same ID. A differing name
     ''' is copied from the server into the selected profile's domain; any exception yields False.
     ''' </summary>
-    Private Function IsValidDomain(ByVal _selectedDomainProfile As DomainModel, _domains As ObservableCollection(Of DomainModel)) As Boolean
+    Private Function IsValidDomain(ByVal selectedDomainProfile As DomainModel, domains As ObservableCollection(Of DomainModel)) As Boolean
         Try
-            If (_domains.Count > 0 AndAlso _selectedDomainProfile IsNot Nothing) Then
-                Dim domain0 As DomainModel = _domains.Where(Function(d) d.ID = _selectedDomainProfile.ID).FirstOrDefault()
-                If Not domain0 Is Nothing AndAlso Not _selectedDomainProfile.Name.Equals(domain0.Name) Then
-                    authControl.lstProfiles.SelectedItem.SelectedDomainProfile.Name = domain0.Name
+            If (domains.Count > 0 AndAlso selectedDomainProfile IsNot Nothing) Then
+                Dim serverDomain As DomainModel = domains.Where(Function(d) d.ID = selectedDomainProfile.ID).FirstOrDefault()
+                If Not serverDomain Is Nothing AndAlso Not selectedDomainProfile.Name.Equals(serverDomain.Name) Then
+                    authControl.lstProfiles.SelectedItem.SelectedDomainProfile.Name = serverDomain.Name
                 End If
-                Return Not domain0 Is Nothing
+                Return Not serverDomain Is Nothing
             End If
             Return False
         Catch ex As Exception
@@ -638,9 +638,9 @@ Public Class OrchestratorAuthSelectorDialog
             If (Me._orchestratorProfile Is Nothing) Then
                 If (GlobalConfiguration.Current.OrchestratorProfiles IsNot Nothing) AndAlso (GlobalConfiguration.Current.OrchestratorProfiles.Count > 0) Then
                     If Not GlobalConfiguration.Current.OrchestratorProfiles.Any(Function(p As OrchestratorProfile) p.AuthToken IsNot Nothing) Then
-                        Dim selectdProfile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.IsDefaultProfile).FirstOrDefault()
-                        If selectdProfile IsNot Nothing Then
-                            GlobalConfiguration.Current.SelectedOrchestratorProfile = selectdProfile
+                        Dim defaultProfile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.IsDefaultProfile).FirstOrDefault()
+                        If defaultProfile IsNot Nothing Then
+                            GlobalConfiguration.Current.SelectedOrchestratorProfile = defaultProfile
                             _navigateToLoginOnLoad = True
                         End If
                     End If

@@ -144,12 +144,10 @@ Public Class ConnectionManagerViewModel
         _selectedItem.AuthToken = Nothing
         _selectedItem.Domains = Nothing
 
-        ' Nothing gives the type's default value, which becomes the session's ProcessType.
-        Dim _active_project_type As Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.ProjectTypes = Nothing
-
         Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.AuthToken = Nothing
         Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.URL = Nothing
-        Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.ProcessType = _active_project_type
+        ' Nothing gives the type's default value, which becomes the session's ProcessType.
+        Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.ProcessType = Nothing
         Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.DomainID = Nothing
         Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.IsImpersonationEnabled = False
     End Sub

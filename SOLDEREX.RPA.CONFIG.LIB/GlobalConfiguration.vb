@@ -115,8 +115,7 @@ Public Class GlobalConfiguration
                                                          ' Domains with the same ID keeps reference
                                                          ' comparisons working, and it becomes Nothing when
                                                          ' no ID matches.
-                                                         Dim dfn = p.Domains.FirstOrDefault(Function(d) d.ID = p.SelectedDomainProfile.ID)
-                                                         p.SelectedDomainProfile = dfn
+                                                         p.SelectedDomainProfile = p.Domains.FirstOrDefault(Function(d) d.ID = p.SelectedDomainProfile.ID)
                                                      End If
                                                      Return True
                                                  End Function)

@@ -116,14 +116,12 @@ Partial Public Class OrchestratorAuthControl
     End Sub
 
     Private Sub webBrowser_Navigated(ByVal sender As Object, ByVal e As System.Windows.Navigation.NavigationEventArgs)
-        Dim state = ConnectionManagerViewModel.Current.ConnectionManagerState
         Dim browser As WebBrowser = TryCast(sender, WebBrowser)
         ' Reapplied after each navigation, so that pages loaded later stay silent too.
         HideScriptErrors(browser, True)
     End Sub
 
     Private Sub webBrowser_LoadComplete(ByVal sender As Object, ByVal e As System.Windows.Navigation.NavigationEventArgs)
-        Dim state = ConnectionManagerViewModel.Current.ConnectionManagerState
         If Not isConnected Then
             ConnectionManagerViewModel.Current.ConnectionManagerState = ConnectionManagerStates.Login
         End If
@@ -188,7 +186,7 @@ Partial Public Class OrchestratorAuthControl
                                                             Dim authToken_lib As New OrchAuthToken With {.access_token = authToken.AccessToken, .expires_in = authToken.ExpiresIn, .error = authToken.Error, .error_description = authToken.ErrorDescription, .IssuedUtc = authToken.IssuedTimeUtc, .refresh_token = authToken.RefreshToken, .token_type = authToken.TokenType}
                                                             ' If _projectType does not parse, projectType stays
                                                             ' at enum value 0.
-                                                            Dim projectType As Orchestrator.ProjectTypes = CType(0, Orchestrator.ProjectTypes)
+                                                            Dim projectType As Orchestrator.ProjectTypes = Nothing
                                                             [Enum].TryParse(Of Orchestrator.ProjectTypes)(ProjectTypeInfo._projectType, projectType)
                                                             Orchestrator.Current.AuthToken = authToken_lib
                                                             Orchestrator.Current.URL = lstProfiles.SelectedItem.Url

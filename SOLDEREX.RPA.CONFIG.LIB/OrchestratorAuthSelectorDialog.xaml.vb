@@ -270,10 +270,9 @@ Public Class OrchestratorAuthSelectorDialog
                     ' Only the first profile with a token is cleared, and the shared Orchestrator
                     ' state is reset before the new login.
                     GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.AuthToken IsNot Nothing).FirstOrDefault().AuthToken = Nothing
-                    Dim projectType As Orchestrator.ProjectTypes = Nothing
                     Orchestrator.Current.AuthToken = Nothing
                     Orchestrator.Current.URL = Nothing
-                    Orchestrator.Current.ProcessType = projectType
+                    Orchestrator.Current.ProcessType = Nothing
                     Orchestrator.Current.DomainID = Nothing
                     Orchestrator.Current.IsImpersonationEnabled = False
                 End If
@@ -386,16 +385,12 @@ Public Class OrchestratorAuthSelectorDialog
     ''' absolute URI) and the first failure wins.
     ''' </summary>
     Private Function ValidateProfileName() As Boolean
-        Dim profileToValidate As OrchestratorProfile = Nothing
+        Dim profile As OrchestratorProfile = Nothing
         If ConnectionManagerViewModel.CurrentConnectionManagerState = ConnectionManagerStates.AddProfile Or ConnectionManagerViewModel.CurrentConnectionManagerState = ConnectionManagerStates.EditProfile Then
-            profileToValidate = ConnectionManagerViewModel.Current.AddOrEditOrchestratorProfile
+            profile = ConnectionManagerViewModel.Current.AddOrEditOrchestratorProfile
         End If
 
-        If profileToValidate IsNot Nothing Then
-            Dim profile = TryCast(profileToValidate, OrchestratorProfile)
-            If profile Is Nothing Then
-                Return False
-            End If
+        If profile IsNot Nothing Then
             ' The trimmed name is written back to the profile being edited, even when a later
             ' check fails.
             profile.Name = profile.Name.Trim()
@@ -529,10 +524,9 @@ Public Class OrchestratorAuthSelectorDialog
                             If Not IsValidDomain(selectedDomain, domains) Then
                                 MessageBox.Show(Me, "Domain " + selectedDomain.Name + " doesn’t exist or you don’t have required access. Please check and try again", "Information", MessageBoxButton.OK, MessageBoxImage.Information)
                                 CType(authControl.lstProfiles.SelectedItem, OrchestratorProfile).AuthToken = Nothing
-                                Dim projectType As Orchestrator.ProjectTypes = Nothing
                                 Orchestrator.Current.AuthToken = Nothing
                                 Orchestrator.Current.URL = Nothing
-                                Orchestrator.Current.ProcessType = projectType
+                                Orchestrator.Current.ProcessType = Nothing
                                 Orchestrator.Current.DomainID = Nothing
                                 Orchestrator.Current.IsImpersonationEnabled = False
                                 ConnectionManagerViewModel.Current.ConnectionManagerState = ConnectionManagerStates.ListProfiles
@@ -702,10 +696,9 @@ Public Class OrchestratorAuthSelectorDialog
             End Try
 
             GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.AuthToken IsNot Nothing).FirstOrDefault().AuthToken = Nothing
-            Dim projectType As Orchestrator.ProjectTypes = Nothing
             Orchestrator.Current.AuthToken = Nothing
             Orchestrator.Current.URL = Nothing
-            Orchestrator.Current.ProcessType = projectType
+            Orchestrator.Current.ProcessType = Nothing
             Orchestrator.Current.DomainID = Nothing
             Orchestrator.Current.IsImpersonationEnabled = False
             authControl.ClearBrowser()
@@ -747,12 +740,11 @@ Public Class OrchestratorAuthSelectorDialog
     ''' leaving the dialog revokes the tokens and clears them from the selected profile.
     ''' </summary>
     Private Sub HasDomainAndNotSelected()
-        Dim AnyProfileHasValidAuthTokens = (GlobalConfiguration.Current.OrchestratorProfiles.Count > 0 AndAlso
-                                            GlobalConfiguration.Current.SelectedOrchestratorProfile IsNot Nothing AndAlso
-                                            GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains IsNot Nothing AndAlso
-                                            GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains.Any())
-        Dim anyProfileHasValidAuthTokensWithoutSelectedDomain As Boolean = AnyProfileHasValidAuthTokens
-        If (anyProfileHasValidAuthTokensWithoutSelectedDomain AndAlso
+        Dim selectedProfileHasDomains = (GlobalConfiguration.Current.OrchestratorProfiles.Count > 0 AndAlso
+                                         GlobalConfiguration.Current.SelectedOrchestratorProfile IsNot Nothing AndAlso
+                                         GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains IsNot Nothing AndAlso
+                                         GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains.Any())
+        If (selectedProfileHasDomains AndAlso
             (authControl.domainStackPanel.Visibility = Visibility.Visible)) Then
             OrchestratorAPIClient.RevokeAuthenticationTokens()
             ConnectionManagerViewModel.ClearAuthTokens(authControl.lstProfiles.SelectedItem)

@@ -54,16 +54,16 @@ Public Class ConnectionManagerViewModel
             Return pRemoveProfileCmd
         End Get
     End Property
-    Private _connectionManagerStates As ConnectionManagerStates
+    Private _connectionManagerState As ConnectionManagerStates
     ''' <summary>
     ''' Raises the change notification on every set, even when the value is unchanged.
     ''' </summary>
     Public Property ConnectionManagerState As ConnectionManagerStates
         Get
-            Return _connectionManagerStates
+            Return _connectionManagerState
         End Get
         Set(value As ConnectionManagerStates)
-            _connectionManagerStates = value
+            _connectionManagerState = value
             NotifyChanged("ConnectionManagerState")
         End Set
     End Property
@@ -111,19 +111,19 @@ Public Class ConnectionManagerViewModel
     ''' </summary>
     Private Sub OnRemoveProfile(param As Object) Handles pRemoveProfileCmd.OnCommand
         If param IsNot Nothing Then
-            Dim _selectedItem As OrchestratorProfile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(p) p.ID = param.ID).FirstOrDefault()
+            Dim profile As OrchestratorProfile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(p) p.ID = param.ID).FirstOrDefault()
             ' Only a profile that holds a token asks for confirmation; others are removed without
             ' a prompt.
-            If _selectedItem IsNot Nothing AndAlso _selectedItem.AuthToken IsNot Nothing Then
-                Dim selectedMessage As MessageBoxResult =
+            If profile IsNot Nothing AndAlso profile.AuthToken IsNot Nothing Then
+                Dim answer As MessageBoxResult =
                 Windows.MessageBox.Show("Would you like to remove instance and also logout automatically?",
                               "Confirmation", MessageBoxButton.YesNo, MessageBoxImage.Question)
-                If selectedMessage = MessageBoxResult.Yes Then
-                    GlobalConfiguration.Current.OrchestratorProfiles.Remove(_selectedItem)
+                If answer = MessageBoxResult.Yes Then
+                    GlobalConfiguration.Current.OrchestratorProfiles.Remove(profile)
                     GlobalConfiguration.Current.Save()
                     ' Clearing also resets the shared Orchestrator.Current session, not just this
                     ' profile.
-                    ClearAuthTokens(_selectedItem)
+                    ClearAuthTokens(profile)
                     ' The selection falls back to the first remaining profile, or Nothing when the
                     ' list is empty.
                     GlobalConfiguration.Current.SelectedOrchestratorProfile = GlobalConfiguration.Current.OrchestratorProfiles.FirstOrDefault()
@@ -133,16 +133,16 @@ Public Class ConnectionManagerViewModel
                     Exit Sub
                 End If
             Else
-                GlobalConfiguration.Current.OrchestratorProfiles.Remove(_selectedItem)
+                GlobalConfiguration.Current.OrchestratorProfiles.Remove(profile)
                 GlobalConfiguration.Current.Save()
                 GlobalConfiguration.Current.SelectedOrchestratorProfile = GlobalConfiguration.Current.OrchestratorProfiles.FirstOrDefault()
             End If
             GlobalConfiguration.Current.RaiseOnDisconnect()
         End If
     End Sub
-    Public Shared Sub ClearAuthTokens(_selectedItem As OrchestratorProfile)
-        _selectedItem.AuthToken = Nothing
-        _selectedItem.Domains = Nothing
+    Public Shared Sub ClearAuthTokens(profile As OrchestratorProfile)
+        profile.AuthToken = Nothing
+        profile.Domains = Nothing
 
         Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.AuthToken = Nothing
         Global.SOLDEREX.RPA.LIB.SCHEMAS.Orchestrator.Current.URL = Nothing

@@ -55,13 +55,13 @@ Public Class GlobalConfiguration
     Public Shared ReadOnly Property CurrentHostUrl As String
         Get
             ' IsDefaultProfile is typed Object, so this test converts it to Boolean at run time.
-            Dim _DefaultHostProfile As OrchestratorProfile = Current.OrchestratorProfiles.Where(Function(s) s.IsDefaultProfile).FirstOrDefault()
-            If _DefaultHostProfile IsNot Nothing Then
-                Return _DefaultHostProfile.Url
+            Dim defaultProfile As OrchestratorProfile = Current.OrchestratorProfiles.Where(Function(s) s.IsDefaultProfile).FirstOrDefault()
+            If defaultProfile IsNot Nothing Then
+                Return defaultProfile.Url
             End If
-            Dim _SelectedProfile As OrchestratorProfile = Current.OrchestratorProfiles.Where(Function(p) p.IsSelected).FirstOrDefault()
-            If _SelectedProfile IsNot Nothing Then
-                Return _SelectedProfile.Url
+            Dim selectedProfile As OrchestratorProfile = Current.OrchestratorProfiles.Where(Function(p) p.IsSelected).FirstOrDefault()
+            If selectedProfile IsNot Nothing Then
+                Return selectedProfile.Url
             End If
             Return String.Empty
         End Get
@@ -91,24 +91,24 @@ Public Class GlobalConfiguration
     Private Shared Function Load() As GlobalConfiguration
         Try
 
-            Dim glb As GlobalConfiguration = JsonConvert.DeserializeObject(My.Computer.FileSystem.ReadAllText(ConfigFilePath), GetType(GlobalConfiguration))
-            If glb.OrchestratorProfiles IsNot Nothing Then
-                Dim sp As Object = Nothing
+            Dim configuration As GlobalConfiguration = JsonConvert.DeserializeObject(My.Computer.FileSystem.ReadAllText(ConfigFilePath), GetType(GlobalConfiguration))
+            If configuration.OrchestratorProfiles IsNot Nothing Then
+                Dim selectedProfile As Object = Nothing
                 ' SelectedOrchestratorProfile is not serialized. Its getter reads the saved
                 ' IsSelected flags, and when none is set the first profile is chosen.
-                If glb.SelectedOrchestratorProfile IsNot Nothing Then
-                    sp = glb.OrchestratorProfiles.FirstOrDefault(Function(p) p.ID = glb.SelectedOrchestratorProfile.ID)
+                If configuration.SelectedOrchestratorProfile IsNot Nothing Then
+                    selectedProfile = configuration.OrchestratorProfiles.FirstOrDefault(Function(p) p.ID = configuration.SelectedOrchestratorProfile.ID)
                 Else
-                    sp = glb.OrchestratorProfiles.FirstOrDefault()
+                    selectedProfile = configuration.OrchestratorProfiles.FirstOrDefault()
                 End If
-                If sp IsNot Nothing Then
+                If selectedProfile IsNot Nothing Then
 
                     ' The setter clears IsSelected on every other profile, leaving exactly one
                     ' flagged.
-                    glb.SelectedOrchestratorProfile = sp
+                    configuration.SelectedOrchestratorProfile = selectedProfile
                     ' All is used only to visit every profile. The lambda returns True, so the
                     ' walk never stops early.
-                    glb.OrchestratorProfiles.All(Function(p)
+                    configuration.OrchestratorProfiles.All(Function(p)
                                                      If p.SelectedDomainProfile IsNot Nothing AndAlso p.Domains IsNot Nothing Then
                                                          ' The saved SelectedDomainProfile is deserialized as
                                                          ' its own object. Rebinding it to the entry in
@@ -121,7 +121,7 @@ Public Class GlobalConfiguration
                                                  End Function)
                 End If
             End If
-            Return glb
+            Return configuration
         Catch ex As Exception
         End Try
         Return Nothing
@@ -178,9 +178,9 @@ Public Class GlobalConfiguration
             ' The getter rescans on every call, so the result always follows the IsSelected flags.
             pSelectedOrchestratorProfile = Nothing
             If pSelectedOrchestratorProfile Is Nothing Then
-                For Each pp As OrchestratorProfile In OrchestratorProfiles
-                    If pp.IsSelected Then
-                        pSelectedOrchestratorProfile = pp
+                For Each profile As OrchestratorProfile In OrchestratorProfiles
+                    If profile.IsSelected Then
+                        pSelectedOrchestratorProfile = profile
                         Exit For
                     End If
                 Next
@@ -191,8 +191,8 @@ Public Class GlobalConfiguration
             ' Passing Nothing leaves no profile selected. A profile outside OrchestratorProfiles
             ' gets flagged, but the getter will not return it.
             pSelectedOrchestratorProfile = value
-            For Each pp As OrchestratorProfile In OrchestratorProfiles
-                pp.IsSelected = False
+            For Each profile As OrchestratorProfile In OrchestratorProfiles
+                profile.IsSelected = False
             Next
             If pSelectedOrchestratorProfile IsNot Nothing Then
                 pSelectedOrchestratorProfile.IsSelected = True
@@ -272,13 +272,13 @@ Public Class OrchestratorProfile
         End Set
     End Property
 
-    Private _Domins As ObservableCollection(Of DomainModel) = New ObservableCollection(Of DomainModel)
+    Private _Domains As ObservableCollection(Of DomainModel) = New ObservableCollection(Of DomainModel)
     Public Property Domains As ObservableCollection(Of DomainModel)
         Get
-            Return _Domins
+            Return _Domains
         End Get
         Set(value As ObservableCollection(Of DomainModel))
-            _Domins = value
+            _Domains = value
             NotifyChanged("Domains")
         End Set
     End Property
@@ -319,8 +319,8 @@ Public Class OrchestratorProfile
     End Property
     Public Function IsValid() As Boolean
 
-        Dim _Uri As Uri = Nothing
-        Return Not String.IsNullOrEmpty(pUrl) AndAlso pAuthToken IsNot Nothing AndAlso Not String.IsNullOrEmpty(pAuthToken.AccessToken) AndAlso Uri.TryCreate(pUrl, UriKind.Absolute, _Uri) AndAlso (_Uri.Scheme = Uri.UriSchemeHttp Or _Uri.Scheme = Uri.UriSchemeHttps)
+        Dim parsedUri As Uri = Nothing
+        Return Not String.IsNullOrEmpty(pUrl) AndAlso pAuthToken IsNot Nothing AndAlso Not String.IsNullOrEmpty(pAuthToken.AccessToken) AndAlso Uri.TryCreate(pUrl, UriKind.Absolute, parsedUri) AndAlso (parsedUri.Scheme = Uri.UriSchemeHttp Or parsedUri.Scheme = Uri.UriSchemeHttps)
     End Function
 
     Private pCertificatePathOrName As String

@@ -56,8 +56,8 @@ ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
     ''' throws for a process without a message loop, such as a console program.
     ''' </summary>
     Public Function StartNew(ByVal Filepath As String, Params As String) As String
-        Dim sFilepath = SOLDEREX.RPA.LIB.SCHEMAS.Utilities.ResolvePath(Filepath)
-        Using p As New Process With {.StartInfo = New ProcessStartInfo With {.FileName = sFilepath, .Arguments = Params}}
+        Dim resolvedPath = SOLDEREX.RPA.LIB.SCHEMAS.Utilities.ResolvePath(Filepath)
+        Using p As New Process With {.StartInfo = New ProcessStartInfo With {.FileName = resolvedPath, .Arguments = Params}}
             p.Start()
             p.WaitForInputIdle()
             Return p.Id
@@ -68,9 +68,9 @@ ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
     ''' The thread ID return value is ignored, and only the owning process ID is kept.
     ''' </summary>
     Public Function GetWindowProcessID(ByVal WindowHandle As IntPtr) As String
-        Dim procOfWindowId As Integer = 0
-        GetWindowThreadProcessId(WindowHandle, procOfWindowId)
-        Return procOfWindowId
+        Dim processId As Integer = 0
+        GetWindowThreadProcessId(WindowHandle, processId)
+        Return processId
     End Function
 
     ''' <summary>
@@ -92,17 +92,17 @@ ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
         Using regKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\Shell\Associations\UrlAssociations\http\UserChoice")
 
             If regKey IsNot Nothing Then
-                Dim s = regKey.GetValue("Progid")
-                If s IsNot Nothing Then
-                    If s.ToString.ToLower.Contains("chrome") Then
+                Dim progId = regKey.GetValue("Progid")
+                If progId IsNot Nothing Then
+                    If progId.ToString.ToLower.Contains("chrome") Then
                         defaultBrowser = "chrome"
-                    ElseIf s.ToString.ToLower.Contains("firefox") Then
+                    ElseIf progId.ToString.ToLower.Contains("firefox") Then
                         defaultBrowser = "firefox"
-                    ElseIf s.ToString.ToLower.Contains("safari") Then
+                    ElseIf progId.ToString.ToLower.Contains("safari") Then
                         defaultBrowser = "safari"
-                    ElseIf s.ToString.ToLower.Contains("opera") Then
+                    ElseIf progId.ToString.ToLower.Contains("opera") Then
                         defaultBrowser = "opera"
-                    ElseIf s.ToString.ToLower.Contains("msedgehtm") Then
+                    ElseIf progId.ToString.ToLower.Contains("msedgehtm") Then
                         defaultBrowser = "msedge"
                     End If
                 End If
@@ -126,22 +126,22 @@ ByVal hwnd As Integer, ByVal nIndex As Integer) As Integer
     End Sub
 
     Public Shared Function GetWindowState(hwnd As Integer) As WindowState
-        Dim ret As WindowState
+        Dim state As WindowState
 
         ' The window style (GWL_STYLE, -16) carries WS_MINIMIZE (&H20000000) and WS_MAXIMIZE
         ' (&H1000000); 0 means the window could not be read.
-        Dim operationValueGet As Integer = GetWindowLong(hwnd, -16)
+        Dim windowStyle As Integer = GetWindowLong(hwnd, -16)
 
-        If operationValueGet = 0 Then
-            ret = WindowState.UNKOWN
-        ElseIf (operationValueGet And &H20000000) <> 0 Then
-            ret = WindowState.MINIMIZED
-        ElseIf (operationValueGet And &H1000000) <> 0 Then
-            ret = WindowState.MAXIMIZED
+        If windowStyle = 0 Then
+            state = WindowState.UNKOWN
+        ElseIf (windowStyle And &H20000000) <> 0 Then
+            state = WindowState.MINIMIZED
+        ElseIf (windowStyle And &H1000000) <> 0 Then
+            state = WindowState.MAXIMIZED
         Else
-            ret = WindowState.NORMAL
+            state = WindowState.NORMAL
         End If
-        Return ret
+        Return state
     End Function
 
     ''' <summary>

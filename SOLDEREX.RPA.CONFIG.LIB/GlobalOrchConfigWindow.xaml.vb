@@ -16,15 +16,15 @@ Public Class GlobalOrchConfigWindow
 
     Private Sub BtnDelete_Click(sender As Object, e As RoutedEventArgs)
         Try
-            Dim res = MessageBox.Show("Would you like to remove?", "Confirmation", MessageBoxButton.YesNo, MessageBoxImage.Question)
-            If res <> MessageBoxResult.Yes Then Exit Sub
+            Dim answer = MessageBox.Show("Would you like to remove?", "Confirmation", MessageBoxButton.YesNo, MessageBoxImage.Question)
+            If answer <> MessageBoxResult.Yes Then Exit Sub
             ' The sender is the row's X button, and its DataContext is that row's profile. The
             ' match by ID removes that profile from the shared list.
-            Dim dm = sender.DataContext
-            If Not dm Is Nothing Then
-                Dim prf = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(p) p.ID = dm.ID).FirstOrDefault
-                If Not prf Is Nothing Then
-                    GlobalConfiguration.Current.OrchestratorProfiles.Remove(prf)
+            Dim rowProfile = sender.DataContext
+            If Not rowProfile Is Nothing Then
+                Dim profile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(p) p.ID = rowProfile.ID).FirstOrDefault
+                If Not profile Is Nothing Then
+                    GlobalConfiguration.Current.OrchestratorProfiles.Remove(profile)
                 End If
             End If
         Catch ex As Exception
@@ -66,10 +66,10 @@ Public Class GlobalOrchConfigWindow
         ' Only one profile may be the default. The other profiles are cleared, then
         ' SelectedOrchestratorProfile is renotified so its bindings refresh.
         If chkMarkAsDefault.IsChecked AndAlso Not lstProfiles.SelectedItem Is Nothing Then
-            Dim prf = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(p) p.ID = lstProfiles.SelectedItem.ID).FirstOrDefault
-            If Not prf Is Nothing Then
+            Dim profile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(p) p.ID = lstProfiles.SelectedItem.ID).FirstOrDefault
+            If Not profile Is Nothing Then
                 For Each p In GlobalConfiguration.Current.OrchestratorProfiles
-                    If p.ID <> prf.ID Then
+                    If p.ID <> profile.ID Then
                         p.IsSelected = False
                     End If
                 Next

@@ -106,11 +106,11 @@ Partial Public Class OrchestratorAuthControl
         ' _axIWebBrowser2 is a private field of the WPF WebBrowser and stays Nothing until the
         ' underlying ActiveX exists, hence both checks. Setting Silent suppresses script error
         ' dialogs.
-        Dim fld As FieldInfo = GetType(WebBrowser).GetField("_axIWebBrowser2", BindingFlags.Instance Or BindingFlags.NonPublic)
-        If fld IsNot Nothing Then
-            Dim objComObject As Object = fld.GetValue(wb)
-            If objComObject IsNot Nothing Then
-                objComObject.GetType.InvokeMember("Silent", BindingFlags.SetProperty, Nothing, objComObject, New Object() {Hide})
+        Dim browserField As FieldInfo = GetType(WebBrowser).GetField("_axIWebBrowser2", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If browserField IsNot Nothing Then
+            Dim activeXBrowser As Object = browserField.GetValue(wb)
+            If activeXBrowser IsNot Nothing Then
+                activeXBrowser.GetType.InvokeMember("Silent", BindingFlags.SetProperty, Nothing, activeXBrowser, New Object() {Hide})
             End If
         End If
     End Sub
@@ -183,12 +183,12 @@ Partial Public Class OrchestratorAuthControl
             If authToken IsNot Nothing Then
                 SOLDEREX.RPA.LIB.SCHEMAS.Dispatcher.Dispatch(Sub()
                                                             DirectCast(lstProfiles.SelectedItem, OrchestratorProfile).AuthToken = authToken
-                                                            Dim authToken_lib As New OrchAuthToken With {.access_token = authToken.AccessToken, .expires_in = authToken.ExpiresIn, .error = authToken.Error, .error_description = authToken.ErrorDescription, .IssuedUtc = authToken.IssuedTimeUtc, .refresh_token = authToken.RefreshToken, .token_type = authToken.TokenType}
+                                                            Dim sessionToken As New OrchAuthToken With {.access_token = authToken.AccessToken, .expires_in = authToken.ExpiresIn, .error = authToken.Error, .error_description = authToken.ErrorDescription, .IssuedUtc = authToken.IssuedTimeUtc, .refresh_token = authToken.RefreshToken, .token_type = authToken.TokenType}
                                                             ' If _projectType does not parse, projectType stays
                                                             ' at enum value 0.
                                                             Dim projectType As Orchestrator.ProjectTypes = Nothing
                                                             [Enum].TryParse(Of Orchestrator.ProjectTypes)(ProjectTypeInfo._projectType, projectType)
-                                                            Orchestrator.Current.AuthToken = authToken_lib
+                                                            Orchestrator.Current.AuthToken = sessionToken
                                                             Orchestrator.Current.URL = lstProfiles.SelectedItem.Url
                                                             Orchestrator.Current.ProcessType = projectType
                                                             RaiseEvent OnStateChanged(AuthControlState.LoginSuccess)

@@ -54,14 +54,14 @@ Public Class OrchestratorAuthToken
     ''' A missing or unparseable issue time, or ExpiresIn of zero or less, counts as expired.
     ''' </summary>
     Public Function IsExpired() As Boolean
-        Dim _IssuedUtc As DateTime
+        Dim issuedUtc As DateTime
 
         ' The expiry is moved 30 seconds early. Example: issued 10:00:00 with ExpiresIn 3600 is
         ' expired after 10:59:30 UTC. A time with a zone marker is converted to UTC, one without is
         ' taken as UTC.
-        If Not String.IsNullOrEmpty(Me.IssuedTimeUtc) And Me.ExpiresIn > 0 AndAlso DateTime.TryParse(Me.IssuedTimeUtc, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal, _IssuedUtc) Then
+        If Not String.IsNullOrEmpty(Me.IssuedTimeUtc) And Me.ExpiresIn > 0 AndAlso DateTime.TryParse(Me.IssuedTimeUtc, Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal, issuedUtc) Then
             'ASSUMING 30 SECONDS AS ROUND TRIP BUFFER
-            Return DateTime.Compare(DateTime.UtcNow, _IssuedUtc.AddSeconds(Me.ExpiresIn - 30)) > 0
+            Return DateTime.Compare(DateTime.UtcNow, issuedUtc.AddSeconds(Me.ExpiresIn - 30)) > 0
         Else
             Return True
         End If
@@ -71,8 +71,8 @@ Public Class OrchestratorAuthToken
     ''' Fields absent from the JSON keep their defaults, so ExpiresIn stays 0 and IsExpired returns
     ''' True.
     ''' </summary>
-    Public Shared Function Parse(strToken As String) As OrchestratorAuthToken
-        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of OrchestratorAuthToken)(strToken)
+    Public Shared Function Parse(json As String) As OrchestratorAuthToken
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of OrchestratorAuthToken)(json)
     End Function
 
     ''' <summary>

@@ -100,11 +100,11 @@ Public Class ProxyCredentials
     Private Function StringToSecureString(Text As String) As SecureString
         If Not String.IsNullOrEmpty(Text) Then
 
-            Dim _SecureString As SecureString = New SecureString
+            Dim result As SecureString = New SecureString
             For Each c As Char In Text
-                _SecureString.AppendChar(c)
+                result.AppendChar(c)
             Next
-            Return _SecureString
+            Return result
         Else
 
             Return Nothing
@@ -115,20 +115,20 @@ Public Class ProxyCredentials
     ''' credentials are installed for every WebRequest in the process.
     ''' </summary>
     Public Sub SetProxy()
-        Dim _Proxy As IWebProxy = WebRequest.DefaultWebProxy
-        Dim _Credential As ICredentials = CredentialCache.DefaultCredentials
+        Dim proxy As IWebProxy = WebRequest.DefaultWebProxy
+        Dim credential As ICredentials = CredentialCache.DefaultCredentials
         If Not String.IsNullOrEmpty(Address) Then
             Try
                 ' True bypasses the proxy for local addresses.
-                _Proxy = New WebProxy(New Uri(Address), True)
+                proxy = New WebProxy(New Uri(Address), True)
                 If Not String.IsNullOrEmpty(Username) AndAlso SecurePassword IsNot Nothing AndAlso SecurePassword.Length > 0 Then
-                    _Credential = New NetworkCredential(Username, SecurePassword)
+                    credential = New NetworkCredential(Username, SecurePassword)
                 End If
 
             Catch ex As Exception
             End Try
         End If
-        _Proxy.Credentials = _Credential
-        WebRequest.DefaultWebProxy = _Proxy
+        proxy.Credentials = credential
+        WebRequest.DefaultWebProxy = proxy
     End Sub
 End Class

@@ -58,8 +58,8 @@ Public Class ProxyCredentials
             If pSecurePassword IsNot Nothing AndAlso pSecurePassword.Length > 0 Then
                 ' CurrentUser scope means only the same Windows account can decrypt. Under another
                 ' account Unprotect throws and the getter returns Nothing.
-                Dim rawData As Byte() = ProtectedData.Protect(Encoding.Unicode.GetBytes(SecureStringToString(pSecurePassword)), Nothing, DataProtectionScope.CurrentUser)
-                Return Convert.ToBase64String(rawData)
+                Dim protectedBytes As Byte() = ProtectedData.Protect(Encoding.Unicode.GetBytes(SecureStringToString(pSecurePassword)), Nothing, DataProtectionScope.CurrentUser)
+                Return Convert.ToBase64String(protectedBytes)
             End If
         Catch ex As Exception
         End Try

@@ -308,7 +308,6 @@ Public Class OrchestratorAuthSelectorDialog
     ''' CallbackManager, then hands the redirect URI to the auth control to obtain the token.
     ''' </summary>
     Private Sub LoginWithExternalBrowser(authURL As String)
-        Dim BackURL As String = OrchestratorAPIClient.GetRPAHubRedirectURL()
         Dim defaultBrowser As String
         defaultBrowser = _ConnectionManagerHelper.GetDefaultBrowser()
         Me._browserProcess = New Process()

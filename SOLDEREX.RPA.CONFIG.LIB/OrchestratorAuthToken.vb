@@ -1,6 +1,5 @@
 ''' <summary>
-''' Maps the server's token response; the JSON names come from the attributes, so the properties can
-''' be renamed but the attribute strings cannot.
+''' Maps the server's token response; the JSON names come from the attributes.
 ''' </summary>
 Public Class OrchestratorAuthToken
 

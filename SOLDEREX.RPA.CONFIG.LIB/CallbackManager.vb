@@ -16,7 +16,7 @@ Public Class CallbackManager
         _name = name
     End Sub
 
-    Public Sub RunClient(args As String)
+    Public Sub RunClient(message As String)
 
         Using pipeClient As NamedPipeClientStream = New NamedPipeClientStream(".", _name, PipeDirection.Out)
             Try
@@ -32,7 +32,7 @@ Public Class CallbackManager
             }
                 ' Disposing the writer closes the pipe, which is what ends the server's
                 ' ReadToEnd.
-                writer.Write(args)
+                writer.Write(message)
             End Using
         End Using
 
@@ -47,8 +47,8 @@ Public Class CallbackManager
             ' is cancelled. Each call serves a single message.
             pipeServer.WaitForConnectionAsync(cancellation).Wait(cancellation)
 
-            Using sr As StreamReader = New StreamReader(pipeServer)
-                Return sr.ReadToEnd()
+            Using reader As StreamReader = New StreamReader(pipeServer)
+                Return reader.ReadToEnd()
             End Using
         End Using
 

@@ -45,15 +45,15 @@ Public Class OrchestratorAuthSelectorDialog
     End Sub
 
     ''' <summary>
-    ''' domainId preselects a domain after login, nagigateToLoginOnLoad starts login from Loaded,
+    ''' domainId preselects a domain after login, navigateToLoginOnLoad starts login from Loaded,
     ''' and closeWindowAfterLogin closes the dialog on LoginSuccess.
     ''' </summary>
-    Public Sub New(profile As OrchestratorProfile, domainId As String, nagigateToLoginOnLoad As Boolean, closeWindowAfterLogin As Boolean)
+    Public Sub New(profile As OrchestratorProfile, domainId As String, navigateToLoginOnLoad As Boolean, closeWindowAfterLogin As Boolean)
         MyBase.New()
 
         InitializeComponent()
         _orchestratorProfile = profile
-        _navigateToLoginOnLoad = nagigateToLoginOnLoad
+        _navigateToLoginOnLoad = navigateToLoginOnLoad
         _closeWindowAfterLogin = closeWindowAfterLogin
         _domainId = domainId
         _ConnectionManagerHelper = New ConnectionManagerHelper
@@ -270,10 +270,9 @@ Public Class OrchestratorAuthSelectorDialog
                     ' Only the first profile with a token is cleared, and the shared Orchestrator
                     ' state is reset before the new login.
                     GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.AuthToken IsNot Nothing).FirstOrDefault().AuthToken = Nothing
-                    Dim projectType As Orchestrator.ProjectTypes = Nothing
                     Orchestrator.Current.AuthToken = Nothing
                     Orchestrator.Current.URL = Nothing
-                    Orchestrator.Current.ProcessType = projectType
+                    Orchestrator.Current.ProcessType = Nothing
                     Orchestrator.Current.DomainID = Nothing
                     Orchestrator.Current.IsImpersonationEnabled = False
                 End If
@@ -309,7 +308,6 @@ Public Class OrchestratorAuthSelectorDialog
     ''' CallbackManager, then hands the redirect URI to the auth control to obtain the token.
     ''' </summary>
     Private Sub LoginWithExternalBrowser(authURL As String)
-        Dim BackURL As String = OrchestratorAPIClient.GetRPAHubRedirectURL()
         Dim defaultBrowser As String
         defaultBrowser = _ConnectionManagerHelper.GetDefaultBrowser()
         Me._browserProcess = New Process()
@@ -386,16 +384,12 @@ Public Class OrchestratorAuthSelectorDialog
     ''' absolute URI) and the first failure wins.
     ''' </summary>
     Private Function ValidateProfileName() As Boolean
-        Dim profileToValidate As OrchestratorProfile = Nothing
+        Dim profile As OrchestratorProfile = Nothing
         If ConnectionManagerViewModel.CurrentConnectionManagerState = ConnectionManagerStates.AddProfile Or ConnectionManagerViewModel.CurrentConnectionManagerState = ConnectionManagerStates.EditProfile Then
-            profileToValidate = ConnectionManagerViewModel.Current.AddOrEditOrchestratorProfile
+            profile = ConnectionManagerViewModel.Current.AddOrEditOrchestratorProfile
         End If
 
-        If profileToValidate IsNot Nothing Then
-            Dim profile = TryCast(profileToValidate, OrchestratorProfile)
-            If profile Is Nothing Then
-                Return False
-            End If
+        If profile IsNot Nothing Then
             ' The trimmed name is written back to the profile being edited, even when a later
             ' check fails.
             profile.Name = profile.Name.Trim()
@@ -529,10 +523,9 @@ Public Class OrchestratorAuthSelectorDialog
                             If Not IsValidDomain(selectedDomain, domains) Then
                                 MessageBox.Show(Me, "Domain " + selectedDomain.Name + " doesn’t exist or you don’t have required access. Please check and try again", "Information", MessageBoxButton.OK, MessageBoxImage.Information)
                                 CType(authControl.lstProfiles.SelectedItem, OrchestratorProfile).AuthToken = Nothing
-                                Dim projectType As Orchestrator.ProjectTypes = Nothing
                                 Orchestrator.Current.AuthToken = Nothing
                                 Orchestrator.Current.URL = Nothing
-                                Orchestrator.Current.ProcessType = projectType
+                                Orchestrator.Current.ProcessType = Nothing
                                 Orchestrator.Current.DomainID = Nothing
                                 Orchestrator.Current.IsImpersonationEnabled = False
                                 ConnectionManagerViewModel.Current.ConnectionManagerState = ConnectionManagerStates.ListProfiles
@@ -597,14 +590,14 @@ Public Class OrchestratorAuthSelectorDialog
     ''' True only when the list is non-empty and holds a domain with the same ID. A differing name
     ''' is copied from the server into the selected profile's domain; any exception yields False.
     ''' </summary>
-    Private Function IsValidDomain(ByVal _selectedDomainProfile As DomainModel, _domains As ObservableCollection(Of DomainModel)) As Boolean
+    Private Function IsValidDomain(ByVal selectedDomainProfile As DomainModel, domains As ObservableCollection(Of DomainModel)) As Boolean
         Try
-            If (_domains.Count > 0 AndAlso _selectedDomainProfile IsNot Nothing) Then
-                Dim domain0 As DomainModel = _domains.Where(Function(d) d.ID = _selectedDomainProfile.ID).FirstOrDefault()
-                If Not domain0 Is Nothing AndAlso Not _selectedDomainProfile.Name.Equals(domain0.Name) Then
-                    authControl.lstProfiles.SelectedItem.SelectedDomainProfile.Name = domain0.Name
+            If (domains.Count > 0 AndAlso selectedDomainProfile IsNot Nothing) Then
+                Dim serverDomain As DomainModel = domains.Where(Function(d) d.ID = selectedDomainProfile.ID).FirstOrDefault()
+                If Not serverDomain Is Nothing AndAlso Not selectedDomainProfile.Name.Equals(serverDomain.Name) Then
+                    authControl.lstProfiles.SelectedItem.SelectedDomainProfile.Name = serverDomain.Name
                 End If
-                Return Not domain0 Is Nothing
+                Return Not serverDomain Is Nothing
             End If
             Return False
         Catch ex As Exception
@@ -638,9 +631,9 @@ Public Class OrchestratorAuthSelectorDialog
             If (Me._orchestratorProfile Is Nothing) Then
                 If (GlobalConfiguration.Current.OrchestratorProfiles IsNot Nothing) AndAlso (GlobalConfiguration.Current.OrchestratorProfiles.Count > 0) Then
                     If Not GlobalConfiguration.Current.OrchestratorProfiles.Any(Function(p As OrchestratorProfile) p.AuthToken IsNot Nothing) Then
-                        Dim selectdProfile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.IsDefaultProfile).FirstOrDefault()
-                        If selectdProfile IsNot Nothing Then
-                            GlobalConfiguration.Current.SelectedOrchestratorProfile = selectdProfile
+                        Dim defaultProfile = GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.IsDefaultProfile).FirstOrDefault()
+                        If defaultProfile IsNot Nothing Then
+                            GlobalConfiguration.Current.SelectedOrchestratorProfile = defaultProfile
                             _navigateToLoginOnLoad = True
                         End If
                     End If
@@ -702,10 +695,9 @@ Public Class OrchestratorAuthSelectorDialog
             End Try
 
             GlobalConfiguration.Current.OrchestratorProfiles.Where(Function(s) s.AuthToken IsNot Nothing).FirstOrDefault().AuthToken = Nothing
-            Dim projectType As Orchestrator.ProjectTypes = Nothing
             Orchestrator.Current.AuthToken = Nothing
             Orchestrator.Current.URL = Nothing
-            Orchestrator.Current.ProcessType = projectType
+            Orchestrator.Current.ProcessType = Nothing
             Orchestrator.Current.DomainID = Nothing
             Orchestrator.Current.IsImpersonationEnabled = False
             authControl.ClearBrowser()
@@ -747,12 +739,11 @@ Public Class OrchestratorAuthSelectorDialog
     ''' leaving the dialog revokes the tokens and clears them from the selected profile.
     ''' </summary>
     Private Sub HasDomainAndNotSelected()
-        Dim AnyProfileHasValidAuthTokens = (GlobalConfiguration.Current.OrchestratorProfiles.Count > 0 AndAlso
-                                            GlobalConfiguration.Current.SelectedOrchestratorProfile IsNot Nothing AndAlso
-                                            GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains IsNot Nothing AndAlso
-                                            GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains.Any())
-        Dim anyProfileHasValidAuthTokensWithoutSelectedDomain As Boolean = AnyProfileHasValidAuthTokens
-        If (anyProfileHasValidAuthTokensWithoutSelectedDomain AndAlso
+        Dim selectedProfileHasDomains = (GlobalConfiguration.Current.OrchestratorProfiles.Count > 0 AndAlso
+                                         GlobalConfiguration.Current.SelectedOrchestratorProfile IsNot Nothing AndAlso
+                                         GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains IsNot Nothing AndAlso
+                                         GlobalConfiguration.Current.SelectedOrchestratorProfile.Domains.Any())
+        If (selectedProfileHasDomains AndAlso
             (authControl.domainStackPanel.Visibility = Visibility.Visible)) Then
             OrchestratorAPIClient.RevokeAuthenticationTokens()
             ConnectionManagerViewModel.ClearAuthTokens(authControl.lstProfiles.SelectedItem)

@@ -12,22 +12,22 @@ Public Class Utils
         Dim server As String = If(System.Configuration.ConfigurationManager.AppSettings("PingServer"), "packages.example")
         Dim isAccessible As Boolean = False
 
-        Dim p As System.Net.NetworkInformation.Ping
-        p = New System.Net.NetworkInformation.Ping()
+        Dim pinger As System.Net.NetworkInformation.Ping
+        pinger = New System.Net.NetworkInformation.Ping()
 
         Try
-            Dim s As System.Net.NetworkInformation.PingReply
+            Dim reply As System.Net.NetworkInformation.PingReply
 
-            s = p.Send(server, 3000)
+            reply = pinger.Send(server, 3000)
 
-            If s.Status = System.Net.NetworkInformation.IPStatus.Success Then
+            If reply.Status = System.Net.NetworkInformation.IPStatus.Success Then
                 isAccessible = True
             End If
 
         Catch ex As Exception
-            ' p.Send will throw when DNS hostname does not exist
+            ' pinger.Send will throw when DNS hostname does not exist
         Finally
-            p.Dispose()
+            pinger.Dispose()
         End Try
 
         Return isAccessible
@@ -36,8 +36,8 @@ Public Class Utils
     Public Shared Function GetChecksumBuffered(filePath As String) As String
         Using fileStream As FileStream = File.OpenRead(filePath)
             Using bufferedStream As New BufferedStream(fileStream, 1024 * 32)
-                Using SHA256Managed As New Security.Cryptography.SHA256Managed()
-                    Dim sha256Checksum As Byte() = SHA256Managed.ComputeHash(bufferedStream)
+                Using sha256 As New Security.Cryptography.SHA256Managed()
+                    Dim sha256Checksum As Byte() = sha256.ComputeHash(bufferedStream)
                     Return BitConverter.ToString(sha256Checksum).Replace("-", String.Empty)
                 End Using
             End Using
@@ -66,7 +66,7 @@ Public Class Utils
         'Extract zip file
         'Continue extracting zip file loop till needful file is not found in the extract loop
         'If needful file is not found then initiate the extract loop for the new updated zip file downloaded while extracting
-        For x As Integer = 0 To 2
+        For level As Integer = 0 To 2
             'No need to execute file signature validation if file signature has already been validated
             If codeSigningRequired And isSignatureValidated = False Then
                 'Check if zip file signature is valid

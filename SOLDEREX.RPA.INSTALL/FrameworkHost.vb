@@ -106,8 +106,7 @@ Public Class FrameworkHost
     <JsonIgnore>
     Public ReadOnly Property RuntimePath() As String
         Get
-            Dim fullPath As String = IO.Path.Combine(FrameworkHost.Path, GetHostFromUrl(EndPoint), "Runtime")
-            Return fullPath
+            Return IO.Path.Combine(FrameworkHost.Path, GetHostFromUrl(EndPoint), "Runtime")
         End Get
     End Property
 
@@ -175,8 +174,7 @@ Public Class FrameworkHost
     Public Function FindPluginById(PluginId As String) As FrameworkPlugin
         If Me.Plugins IsNot Nothing Then
             ' Case-sensitive match. With duplicate IDs the first in collection order wins.
-            Dim plugin = Me.Plugins.Where(Function(p) p.ID.Equals(PluginId)).FirstOrDefault
-            Return plugin
+            Return Me.Plugins.Where(Function(p) p.ID.Equals(PluginId)).FirstOrDefault
         Else
             Return Nothing
         End If

@@ -116,7 +116,7 @@ Public Class FrameworkPatch
                         Exit While
                     End If
                 ElseIf Process.GetCurrentProcess().ProcessName.Equals("SOLDEREX.RPA.STUDIO") Then
-                    Dim dResult = MessageBox.Show("Patch has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    MessageBox.Show("Patch has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Exit While
                 Else
                     Exit While
@@ -164,17 +164,15 @@ Public Class FrameworkPatch
         End If
 
         Using zip As SOLDEREX.RPA.LIB.ZIP.ZipFile = New SOLDEREX.RPA.LIB.ZIP.ZipFile(asset)
-            Dim options As SOLDEREX.RPA.LIB.ZIP.ZipFile = zip
             ' Files already present under the same names are replaced without asking.
-            options.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
-            options.ExtractAll(destination)
+            zip.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
+            zip.ExtractAll(destination)
         End Using
         ' The marker is appended to, never rewritten, so the lines of earlier installs stay.
         ' IsInstalled later looks for "ID:Signature", so the install only counts when the written
         ' checksum text matches the signature.
         My.Computer.FileSystem.WriteAllText(pluginVersionPath & "\_plugin.install", Me.ID & ":" & Utils.GetChecksumBuffered(asset) & Environment.NewLine, True)
-        Dim result = Me.IsInstalled(pluginVersionPath)
-        Return result
+        Return Me.IsInstalled(pluginVersionPath)
     End Function
 
     Protected Friend Function IsInstalled(pluginVersionPath As String) As Boolean

@@ -159,7 +159,7 @@ Public Class FrameworkPlugin
                         Exit While
                     End If
                 ElseIf Process.GetCurrentProcess().ProcessName.Equals("SOLDEREX.RPA.STUDIO") Then
-                    Dim dResult = MessageBox.Show("Plugin has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    MessageBox.Show("Plugin has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Exit While
                 Else
                     Exit While
@@ -256,9 +256,8 @@ Public Class FrameworkPlugin
             End If
             If dInfo.Exists Then
                 Using zip As SOLDEREX.RPA.LIB.ZIP.ZipFile = New SOLDEREX.RPA.LIB.ZIP.ZipFile(asset)
-                    Dim options As SOLDEREX.RPA.LIB.ZIP.ZipFile = zip
-                    options.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
-                    options.ExtractAll(destination)
+                    zip.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
+                    zip.ExtractAll(destination)
                 End Using
                 ' The marker gets an "ID:checksum" line, and IsInstalled then checks it against
                 ' the signature.

@@ -57,7 +57,7 @@ Public Class FrameworkBase
         End Set
     End Property
 
-    Dim r As New Random
+    Dim randomGenerator As New Random
 
     <[ReadOnly](True)>
     Public ReadOnly Property MaskName() As String
@@ -88,7 +88,7 @@ Public Class FrameworkBase
         Dim sb As New StringBuilder
 
         For i = 1 To length
-            sb.Append(validChars.Substring(r.Next(0, validChars.Length), 1))
+            sb.Append(validChars.Substring(randomGenerator.Next(0, validChars.Length), 1))
         Next
 
         Return sb.ToString
@@ -284,13 +284,13 @@ Public Class FrameworkBase
             AddHandler client.DownloadProgressChanged,
                 Sub(sender, e)
                     ' A server that sends no length gives a total of -1, so no percentage is known.
-                    Dim p As Double = If(e.TotalBytesToReceive > 0, Double.Parse(e.BytesReceived.ToString()) / Double.Parse(e.TotalBytesToReceive.ToString()) * 100.0, 0)
-                    If (p >= 100) Then downloadCompleted = True
+                    Dim percent As Double = If(e.TotalBytesToReceive > 0, Double.Parse(e.BytesReceived.ToString()) / Double.Parse(e.TotalBytesToReceive.ToString()) * 100.0, 0)
+                    If (percent >= 100) Then downloadCompleted = True
                     Dim strCurrentSize As String = ToPrettySize(e.BytesReceived, 0)
                     Dim strTotalSize As String = ToPrettySize(e.TotalBytesToReceive, 0)
                     ' Truncation means 99.7% reports 99, so 100 appears only once every byte
                     ' has arrived.
-                    Dim percentDone As String = Integer.Parse(Math.Truncate(p).ToString())
+                    Dim percentDone As String = Integer.Parse(Math.Truncate(percent).ToString())
                     Progress = percentDone & "%"
                     RaiseEvent OnDownload($"Downloading {MaskName} - {strCurrentSize} of {strTotalSize}.", percentDone)
                     RaiseEvent OnProgressMessageHandlerRDA($"Downloading {MaskName} - {strCurrentSize} of {strTotalSize} ({percentDone}%).")
@@ -359,8 +359,8 @@ Public Class FrameworkBase
         ' WMI is queried because the Process class does not expose another process's command
         ' line.
         Using searcher As New ManagementObjectSearcher("SELECT CommandLine FROM Win32_Process WHERE ProcessId = " & process.Id)
-            For Each obj In searcher.Get()
-                cmdLine.Append(obj("CommandLine"))
+            For Each wmiProcess In searcher.Get()
+                cmdLine.Append(wmiProcess("CommandLine"))
                 cmdLine.Append(" ")
             Next
         End Using

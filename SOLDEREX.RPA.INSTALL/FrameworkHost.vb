@@ -234,11 +234,11 @@ Public Class FrameworkHost
     ''' </summary>
     Private Sub PreReqToSync()
         Try
-            Dim processes As String() = New String() {"SOLDEREX.RPA.ChromeNativeMessaging", "SOLDEREX.RPA.EdgeNativeMessaging"}
-            For Each p As String In processes
-                Dim running = Process.GetProcessesByName(p)
-                For Each plugin In running
-                    plugin.Kill()
+            Dim processNames As String() = New String() {"SOLDEREX.RPA.ChromeNativeMessaging", "SOLDEREX.RPA.EdgeNativeMessaging"}
+            For Each processName As String In processNames
+                Dim running = Process.GetProcessesByName(processName)
+                For Each runningProcess In running
+                    runningProcess.Kill()
                 Next
             Next
         Catch ex As Exception
@@ -277,13 +277,13 @@ Public Class FrameworkHost
                     Throw New Exception("Response was empty.")
                 End If
 
-                Dim jsonSO = JsonConvert.DeserializeObject(Of JObject)(responseContent)
-                If jsonSO Is Nothing Then
+                Dim responseJson = JsonConvert.DeserializeObject(Of JObject)(responseContent)
+                If responseJson Is Nothing Then
                     Throw New Exception("Response content has invalid json.")
                 End If
 
                 ' An "error" without a "message" falls through to the "result" check.
-                Dim errors = jsonSO.SelectToken("error")
+                Dim errors = responseJson.SelectToken("error")
                 If errors IsNot Nothing Then
                     Dim message = errors.SelectToken("message")
                     If message IsNot Nothing Then
@@ -291,7 +291,7 @@ Public Class FrameworkHost
                     End If
                 End If
 
-                Dim resultContentToken = jsonSO.SelectToken("result")
+                Dim resultContentToken = responseJson.SelectToken("result")
                 If resultContentToken Is Nothing Then
                     Throw New Exception("Result key was not found.")
                 End If

@@ -69,16 +69,16 @@ Public Class SoftwareUpdater
     End Sub
 
     Private Shared Function GetRemoteUpdates() As Plugin()
-        Dim s As String = String.Empty
+        Dim response As String = String.Empty
         Using wc As New WebClient()
             Dim proxy As IWebProxy = System.Net.WebRequest.DefaultWebProxy
             proxy.Credentials = CredentialCache.DefaultCredentials
             System.Net.WebRequest.DefaultWebProxy = proxy
             wc.UseDefaultCredentials = True
-            s = wc.DownloadString(_endPoint + "/CheckUpdate")
+            response = wc.DownloadString(_endPoint + "/CheckUpdate")
         End Using
-        If s IsNot Nothing Then
-            Return JsonConvert.DeserializeObject(Of Plugin())(s)
+        If response IsNot Nothing Then
+            Return JsonConvert.DeserializeObject(Of Plugin())(response)
         End If
         Return Nothing
     End Function
@@ -95,10 +95,10 @@ Public Class SoftwareUpdater
         RefreshUpdateQueue()
 
         'update json database and add updates to queue
-        Dim g As Plugin() = GetRemoteUpdates()
+        Dim remoteUpdates As Plugin() = GetRemoteUpdates()
 
-        If g IsNot Nothing Then
-            For Each updPlugin In g
+        If remoteUpdates IsNot Nothing Then
+            For Each updPlugin In remoteUpdates
                 Dim localPlugin = Plugins.FirstOrDefault(Function(lp) lp.ID.Equals(updPlugin.ID))
                 If (localPlugin Is Nothing AndAlso updPlugin.Mandatory) Or (localPlugin IsNot Nothing AndAlso Not String.Equals(localPlugin.Signature, updPlugin.Signature)) Then
                     If PluginUpdateQueue.FirstOrDefault(Function(lp) lp.ID.Equals(updPlugin.ID) AndAlso lp.Signature.Equals(updPlugin.Signature)) Is Nothing Then
@@ -176,9 +176,9 @@ Public Class SoftwareUpdater
     End Function
 
     Private Shared Sub MovePluginToLocalConfig(_updPlugin As Plugin)
-        Dim lp = Plugins.FirstOrDefault(Function(p) p.ID.Equals(_updPlugin.ID))
-        If lp IsNot Nothing Then
-            Plugins.Remove(lp)
+        Dim localPlugin = Plugins.FirstOrDefault(Function(p) p.ID.Equals(_updPlugin.ID))
+        If localPlugin IsNot Nothing Then
+            Plugins.Remove(localPlugin)
         End If
         Plugins.Add(_updPlugin)
         PluginUpdateQueue.Remove(_updPlugin)
@@ -228,21 +228,21 @@ Public Class SoftwareUpdater
         Try
 
             Dim searchEndPoint As String = $"{_endPoint}/SearchPlugin/{Uri.EscapeDataString(searchKey)}"
-            Dim s As String = ""
+            Dim response As String = ""
             Using wc As New WebClient()
                 Dim proxy As IWebProxy = System.Net.WebRequest.DefaultWebProxy
                 proxy.Credentials = CredentialCache.DefaultCredentials
                 System.Net.WebRequest.DefaultWebProxy = proxy
                 wc.UseDefaultCredentials = True
-                s = wc.DownloadString(searchEndPoint)
+                response = wc.DownloadString(searchEndPoint)
             End Using
-            Dim p As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(s)
-            If p IsNot Nothing Then
-                For Each plugin In p
+            Dim foundPlugins As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(response)
+            If foundPlugins IsNot Nothing Then
+                For Each plugin In foundPlugins
                     plugin.Installed = IsInstalled(plugin.ID)
                 Next
             End If
-            Return p
+            Return foundPlugins
         Catch
             Return Nothing
         End Try
@@ -282,26 +282,26 @@ Public Class SoftwareUpdater
         Try
             SyncLock Plugins
                 'read local data and populate the collection
-                Dim j As String = String.Empty
+                Dim json As String = String.Empty
                 If My.Computer.FileSystem.FileExists(_intelliGetFile) Then
-                    j = My.Computer.FileSystem.ReadAllText(_intelliGetFile)
-                    If Not String.IsNullOrEmpty(j) Then
+                    json = My.Computer.FileSystem.ReadAllText(_intelliGetFile)
+                    If Not String.IsNullOrEmpty(json) Then
                         If _encryptConfig Then
-                            j = Encoding.UTF8.GetString(Convert.FromBase64String(j))
+                            json = Encoding.UTF8.GetString(Convert.FromBase64String(json))
                         End If
                     End If
                 Else
-                    j = "[]" ' initialize an empty json collection
+                    json = "[]" ' initialize an empty json collection
                 End If
 
-                If Not String.IsNullOrEmpty(j) Then
-                    Dim p As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(j)
+                If Not String.IsNullOrEmpty(json) Then
+                    Dim storedPlugins As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(json)
                     ' cleared only once the file has been read, so a file that cannot be read leaves the plugins as they were
                     Plugins.Clear()
-                    If p IsNot Nothing Then
-                        For Each pl In p
-                            pl.Installed = IsInstalled(pl)
-                            Plugins.Add(pl)
+                    If storedPlugins IsNot Nothing Then
+                        For Each plugin In storedPlugins
+                            plugin.Installed = IsInstalled(plugin)
+                            Plugins.Add(plugin)
                         Next
                     End If
                 End If
@@ -315,23 +315,23 @@ Public Class SoftwareUpdater
             SyncLock PluginUpdateQueue
                 PluginUpdateQueue.Clear()
                 'read local data and populate the queue
-                Dim j As String = String.Empty
+                Dim json As String = String.Empty
                 If My.Computer.FileSystem.FileExists(_intelliUpdateQueueFile) Then
-                    j = My.Computer.FileSystem.ReadAllText(_intelliUpdateQueueFile)
-                    If Not String.IsNullOrEmpty(j) Then
+                    json = My.Computer.FileSystem.ReadAllText(_intelliUpdateQueueFile)
+                    If Not String.IsNullOrEmpty(json) Then
                         If _encryptConfig Then
-                            j = Encoding.UTF8.GetString(Convert.FromBase64String(j))
+                            json = Encoding.UTF8.GetString(Convert.FromBase64String(json))
                         End If
                     End If
                 Else
-                    j = "[]" ' initialize an empty json collection
+                    json = "[]" ' initialize an empty json collection
                 End If
 
-                If Not String.IsNullOrEmpty(j) Then
-                    Dim p As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(j)
-                    If p IsNot Nothing Then
-                        For Each pl In p
-                            PluginUpdateQueue.Add(pl)
+                If Not String.IsNullOrEmpty(json) Then
+                    Dim queuedPlugins As Plugin() = JsonConvert.DeserializeObject(Of Plugin())(json)
+                    If queuedPlugins IsNot Nothing Then
+                        For Each plugin In queuedPlugins
+                            PluginUpdateQueue.Add(plugin)
                         Next
                     End If
                 End If

@@ -11,7 +11,7 @@ Public Class MainWindow
     Private _appDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\ServiceNowRPA"
     Private WithEvents loadedHost As FrameworkHost = Nothing
     Dim splashUI As SplashScreenModel = New SplashScreenModel()
-    Private isInSync As Boolean = False
+    Private isLaunching As Boolean = False
     Private isRetryToSync As Boolean = False
     Public Sub New()
         InitializeComponent()
@@ -76,9 +76,9 @@ Public Class MainWindow
                         End If
                         Me.splashUI.InstanceDetails = $"Connecting to {currentHostUrl}"
 
-                        Dim localfile = FrameworkHost.GetConfigPath(currentHostUrl)
-                        If My.Computer.FileSystem.FileExists(localfile) Then
-                            Me.loadedHost = Serializers.JSONFileToObject(Of FrameworkHost)(localfile)
+                        Dim localConfigPath = FrameworkHost.GetConfigPath(currentHostUrl)
+                        If My.Computer.FileSystem.FileExists(localConfigPath) Then
+                            Me.loadedHost = Serializers.JSONFileToObject(Of FrameworkHost)(localConfigPath)
                         Else
                             Logger.Write("No local configuration found.", LogMsgType.Warning)
                         End If
@@ -238,7 +238,7 @@ Public Class MainWindow
                    End If
                    ' The window closes here unless a retry was confirmed above or the robot is
                    ' being launched; the launch worker's completed handler ends the launcher.
-                   If Not Me.isRetryToSync AndAlso Not Me.isInSync Then
+                   If Not Me.isRetryToSync AndAlso Not Me.isLaunching Then
                        Close()
                    End If
                End Sub
@@ -253,8 +253,8 @@ Public Class MainWindow
     Sub LaunchRDA(path As String)
         ' This guard keeps the robot from starting twice while a launch worker is still running.
         ' The completed handler clears it.
-        If Not Me.isInSync Then
-            Me.isInSync = True
+        If Not Me.isLaunching Then
+            Me.isLaunching = True
             Me.splashUI.ProgressMessage = $"Launching ServiceNow {My.Resources.RDATitle}...."
 
             Me.splashUI.IsIndeterminate = True
@@ -282,7 +282,7 @@ Public Class MainWindow
                 End Sub
             AddHandler cbw.RunWorkerCompleted,
                 Sub(s, e)
-                    Me.isInSync = False
+                    Me.isLaunching = False
                     Me.splashUI.ProgressMessage = ""
                     Me.splashUI.IsIndeterminate = False
                     Me.splashUI.ShowAnimation = False

@@ -47,8 +47,8 @@ Public Class Plugin
             IsBusy = True
             Dim _prev As List(Of Plugin) = SoftwareUpdater.Plugins.Where(Function(p) p.ID.Equals(ID)).ToList
             If _prev IsNot Nothing Then
-                For Each i In _prev
-                    SoftwareUpdater.Plugins.Remove(i)
+                For Each previousPlugin In _prev
+                    SoftwareUpdater.Plugins.Remove(previousPlugin)
                 Next
             End If
             SoftwareUpdater.Plugins.Add(Me)
@@ -117,8 +117,8 @@ Public Class Plugin
             IsBusy = True
             Dim _prev As List(Of Plugin) = SoftwareUpdater.Plugins.Where(Function(p) p.ID.Equals(ID)).ToList
             If _prev IsNot Nothing Then
-                For Each i In _prev
-                    SoftwareUpdater.Plugins.Remove(i)
+                For Each previousPlugin In _prev
+                    SoftwareUpdater.Plugins.Remove(previousPlugin)
                 Next
                 SoftwareUpdater.SaveConfig()
                 SoftwareUpdater.RefreshLocalConfig()

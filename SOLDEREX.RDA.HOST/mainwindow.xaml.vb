@@ -60,8 +60,8 @@ Public Class MainWindow
             ' The local file is read first. A non-null remote configuration then replaces it, so
             ' the local copy is used only when the network is unavailable or the remote query
             ' returns nothing.
-            Dim bw = New BackgroundWorker()
-            AddHandler bw.DoWork,
+            Dim loadWorker = New BackgroundWorker()
+            AddHandler loadWorker.DoWork,
                 Sub(s1, e1)
                     Try
                         ' A retry may have picked another profile, so the previous host is dropped.
@@ -100,7 +100,7 @@ Public Class MainWindow
                     End Try
                 End Sub
 
-            AddHandler bw.RunWorkerCompleted,
+            AddHandler loadWorker.RunWorkerCompleted,
                Sub(s2, e2)
                    Me.splashUI.ShowAnimation = False
                    If Me.loadedHost Is Nothing Then
@@ -128,7 +128,7 @@ Public Class MainWindow
                    End If
                End Sub
 
-            bw.RunWorkerAsync()
+            loadWorker.RunWorkerAsync()
         Catch ex As Exception
             Logger.Write(ex, "An exception in runtime load dialog.")
             MessageBox.Show("An error while trying to load configuration. " + ex.Message, "ERROR", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -172,8 +172,8 @@ Public Class MainWindow
                 AddHandler rda.OnMessage, AddressOf On_Message
             End If
 
-            Dim bw = New BackgroundWorker()
-            AddHandler bw.DoWork,
+            Dim syncWorker = New BackgroundWorker()
+            AddHandler syncWorker.DoWork,
                 Sub(s1, e1)
                     Try
                         If rda IsNot Nothing Then
@@ -188,7 +188,7 @@ Public Class MainWindow
                         Logger.Write(ex, "An exception occured while checking for remote updates.")
                     End Try
                 End Sub
-            AddHandler bw.RunWorkerCompleted,
+            AddHandler syncWorker.RunWorkerCompleted,
                Sub(s, e)
                    Me.splashUI.ProgressMessage = ""
                    Me.splashUI.ShowAnimation = False
@@ -242,7 +242,7 @@ Public Class MainWindow
                        Close()
                    End If
                End Sub
-            bw.RunWorkerAsync()
+            syncWorker.RunWorkerAsync()
 
         Else
             MessageBox.Show("An error creating environment folder.", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -259,10 +259,10 @@ Public Class MainWindow
 
             Me.splashUI.IsIndeterminate = True
 
-            Dim cbw = New BackgroundWorker()
+            Dim launchWorker = New BackgroundWorker()
 
 
-            AddHandler cbw.DoWork,
+            AddHandler launchWorker.DoWork,
                 Sub(s, e)
                     Try
                         ' The robot executable has to sit directly inside the plugin version
@@ -280,7 +280,7 @@ Public Class MainWindow
 
                     End Try
                 End Sub
-            AddHandler cbw.RunWorkerCompleted,
+            AddHandler launchWorker.RunWorkerCompleted,
                 Sub(s, e)
                     Me.isLaunching = False
                     Me.splashUI.ProgressMessage = ""
@@ -294,7 +294,7 @@ Public Class MainWindow
                         Close()
                     End If
                 End Sub
-            cbw.RunWorkerAsync()
+            launchWorker.RunWorkerAsync()
         End If
     End Sub
 

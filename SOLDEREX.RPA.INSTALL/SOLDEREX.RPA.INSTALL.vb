@@ -117,25 +117,25 @@ Public Class SoftwareUpdater
             Return False
         End If
 
-        Dim dwnloadPlugin As New List(Of Plugin)
+        Dim pluginsToDownload As New List(Of Plugin)
 
         If PluginUpdateQueue IsNot Nothing Then
             'download queued updates that are not yet downloaded
-            dwnloadPlugin.AddRange(PluginUpdateQueue.Where(Function(p) Not IsDownloaded(p)).ToList)
+            pluginsToDownload.AddRange(PluginUpdateQueue.Where(Function(p) Not IsDownloaded(p)).ToList)
         End If
 
         If Plugins IsNot Nothing Then
             For Each intelliPlugin In Plugins
                 If Not IsDownloaded(intelliPlugin) Then
                     If PluginUpdateQueue.Where(Function(p) p.ID.Equals(intelliPlugin.ID)).FirstOrDefault Is Nothing Then
-                        dwnloadPlugin.Add(intelliPlugin)
+                        pluginsToDownload.Add(intelliPlugin)
                     End If
                 End If
             Next
         End If
 
-        If dwnloadPlugin.Count > 0 Then
-            For Each plugin In dwnloadPlugin
+        If pluginsToDownload.Count > 0 Then
+            For Each plugin In pluginsToDownload
                 RaiseEvent OnProgressMessage($"Downloading '{plugin.Name}' update version {plugin.Version}")
                 Download(plugin)
             Next
@@ -185,24 +185,24 @@ Public Class SoftwareUpdater
     End Sub
 
     Public Shared Function GetUpdatesForDownload() As List(Of Plugin)
-        Dim dwnloadPlugin As New List(Of Plugin)
+        Dim pluginsToDownload As New List(Of Plugin)
         If My.Computer.Network.IsAvailable Then
             If PluginUpdateQueue IsNot Nothing Then
                 'queued updates that are not yet downloaded
-                dwnloadPlugin.AddRange(PluginUpdateQueue.Where(Function(plugin) Not IsDownloaded(plugin)).ToList)
+                pluginsToDownload.AddRange(PluginUpdateQueue.Where(Function(plugin) Not IsDownloaded(plugin)).ToList)
             End If
 
             If Plugins IsNot Nothing Then
                 For Each intelliPlugin In Plugins
                     If Not IsDownloaded(intelliPlugin) Then
                         If PluginUpdateQueue.Where(Function(p) p.ID.Equals(intelliPlugin.ID)).FirstOrDefault Is Nothing Then
-                            dwnloadPlugin.Add(intelliPlugin)
+                            pluginsToDownload.Add(intelliPlugin)
                         End If
                     End If
                 Next
             End If
         End If
-        Return dwnloadPlugin
+        Return pluginsToDownload
     End Function
 
     Public Shared Function GetUpdatesForInstall() As List(Of Object)

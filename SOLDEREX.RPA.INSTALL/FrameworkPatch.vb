@@ -98,11 +98,11 @@ Public Class FrameworkPatch
         End If
 
         If Not Me.IsInstalled(pluginVersionPath) Then
-            Dim cancel_installation = False
+            Dim installationCanceled = False
             ' Prompting only happens when a marker already mentions this ID, which is the update
             ' case. A fresh folder goes straight to Install. Contains is a plain substring match
             ' on the ID.
-            While My.Computer.FileSystem.FileExists(pluginVersionPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(pluginVersionPath & "\_plugin.install").Contains(Me.ID) AndAlso cancel_installation = False
+            While My.Computer.FileSystem.FileExists(pluginVersionPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(pluginVersionPath & "\_plugin.install").Contains(Me.ID) AndAlso installationCanceled = False
                 ' In the host process the user is asked every second until the studio and robot
                 ' are closed or Cancel is pressed. The studio shows one notice and continues. Any
                 ' other process continues without asking.
@@ -110,7 +110,7 @@ Public Class FrameworkPatch
                     If SoftwareUpdater.IsApplicationOpen() Then
                         Dim dResult = MessageBox.Show("An update is found for the current runtime. Please close existing instances of STUDIO/ROBOT to proceed with update process.", "Installation Warning", MessageBoxButtons.RetryCancel, MessageBoxIcon.Information)
                         If dResult = DialogResult.Cancel Then
-                            cancel_installation = True
+                            installationCanceled = True
                         End If
                     Else
                         Exit While
@@ -124,7 +124,7 @@ Public Class FrameworkPatch
                 ' One-second pause between retries, so the Retry/Cancel prompt does not spin.
                 System.Threading.Thread.Sleep(1000)
             End While
-            If cancel_installation Then
+            If installationCanceled Then
                 Throw New Exception("Installation was canceled.")
             End If
             Me.Install(pluginVersionPath)

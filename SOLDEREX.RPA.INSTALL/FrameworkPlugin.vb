@@ -147,13 +147,13 @@ Public Class FrameworkPlugin
         End If
 
         If Not Me.IsInstalled(runtimePath, pluginVersion) Then
-            Dim cancel_installation = False
-            While My.Computer.FileSystem.FileExists(localPluginVersionInstallPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(localPluginVersionInstallPath & "\_plugin.install").Contains(Me.ID) AndAlso cancel_installation = False
+            Dim installationCanceled = False
+            While My.Computer.FileSystem.FileExists(localPluginVersionInstallPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(localPluginVersionInstallPath & "\_plugin.install").Contains(Me.ID) AndAlso installationCanceled = False
                 If Process.GetCurrentProcess().ProcessName.Equals("SOLDEREX.RPA.HOST") Then
                     If SoftwareUpdater.IsApplicationOpen() Then
                         Dim dResult = MessageBox.Show("An update is found for the current runtime. Please close existing instances of STUDIO/ROBOT to proceed with update process.", "Installation Warning", MessageBoxButtons.RetryCancel, MessageBoxIcon.Information)
                         If dResult = DialogResult.Cancel Then
-                            cancel_installation = True
+                            installationCanceled = True
                         End If
                     Else
                         Exit While
@@ -167,7 +167,7 @@ Public Class FrameworkPlugin
                 System.Threading.Thread.Sleep(1000)
             End While
 
-            If cancel_installation Then
+            If installationCanceled Then
                 Throw New Exception("Installation was canceled.")
             End If
 

@@ -11,7 +11,7 @@ Public Class MainWindow
     Private _appDataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\ServiceNowRPA"
     Private WithEvents loadedHost As FrameworkHost = Nothing
     Dim splashUI As SplashScreenModel = New SplashScreenModel()
-    Private isInSync As Boolean = False
+    Private isLaunching As Boolean = False
     Private isRetryToSync As Boolean = False
     Public Sub New()
         InitializeComponent()
@@ -60,8 +60,8 @@ Public Class MainWindow
             ' The local file is read first. A non-null remote configuration then replaces it, so
             ' the local copy is used only when the network is unavailable or the remote query
             ' returns nothing.
-            Dim bw = New BackgroundWorker()
-            AddHandler bw.DoWork,
+            Dim loadWorker = New BackgroundWorker()
+            AddHandler loadWorker.DoWork,
                 Sub(s1, e1)
                     Try
                         ' A retry may have picked another profile, so the previous host is dropped.
@@ -76,9 +76,9 @@ Public Class MainWindow
                         End If
                         Me.splashUI.InstanceDetails = $"Connecting to {currentHostUrl}"
 
-                        Dim localfile = FrameworkHost.GetConfigPath(currentHostUrl)
-                        If My.Computer.FileSystem.FileExists(localfile) Then
-                            Me.loadedHost = Serializers.JSONFileToObject(Of FrameworkHost)(localfile)
+                        Dim localConfigPath = FrameworkHost.GetConfigPath(currentHostUrl)
+                        If My.Computer.FileSystem.FileExists(localConfigPath) Then
+                            Me.loadedHost = Serializers.JSONFileToObject(Of FrameworkHost)(localConfigPath)
                         Else
                             Logger.Write("No local configuration found.", LogMsgType.Warning)
                         End If
@@ -100,7 +100,7 @@ Public Class MainWindow
                     End Try
                 End Sub
 
-            AddHandler bw.RunWorkerCompleted,
+            AddHandler loadWorker.RunWorkerCompleted,
                Sub(s2, e2)
                    Me.splashUI.ShowAnimation = False
                    If Me.loadedHost Is Nothing Then
@@ -128,7 +128,7 @@ Public Class MainWindow
                    End If
                End Sub
 
-            bw.RunWorkerAsync()
+            loadWorker.RunWorkerAsync()
         Catch ex As Exception
             Logger.Write(ex, "An exception in runtime load dialog.")
             MessageBox.Show("An error while trying to load configuration. " + ex.Message, "ERROR", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -172,8 +172,8 @@ Public Class MainWindow
                 AddHandler rda.OnMessage, AddressOf On_Message
             End If
 
-            Dim bw = New BackgroundWorker()
-            AddHandler bw.DoWork,
+            Dim syncWorker = New BackgroundWorker()
+            AddHandler syncWorker.DoWork,
                 Sub(s1, e1)
                     Try
                         If rda IsNot Nothing Then
@@ -188,7 +188,7 @@ Public Class MainWindow
                         Logger.Write(ex, "An exception occured while checking for remote updates.")
                     End Try
                 End Sub
-            AddHandler bw.RunWorkerCompleted,
+            AddHandler syncWorker.RunWorkerCompleted,
                Sub(s, e)
                    Me.splashUI.ProgressMessage = ""
                    Me.splashUI.ShowAnimation = False
@@ -238,11 +238,11 @@ Public Class MainWindow
                    End If
                    ' The window closes here unless a retry was confirmed above or the robot is
                    ' being launched; the launch worker's completed handler ends the launcher.
-                   If Not Me.isRetryToSync AndAlso Not Me.isInSync Then
+                   If Not Me.isRetryToSync AndAlso Not Me.isLaunching Then
                        Close()
                    End If
                End Sub
-            bw.RunWorkerAsync()
+            syncWorker.RunWorkerAsync()
 
         Else
             MessageBox.Show("An error creating environment folder.", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -253,16 +253,16 @@ Public Class MainWindow
     Sub LaunchRDA(path As String)
         ' This guard keeps the robot from starting twice while a launch worker is still running.
         ' The completed handler clears it.
-        If Not Me.isInSync Then
-            Me.isInSync = True
+        If Not Me.isLaunching Then
+            Me.isLaunching = True
             Me.splashUI.ProgressMessage = $"Launching ServiceNow {My.Resources.RDATitle}...."
 
             Me.splashUI.IsIndeterminate = True
 
-            Dim cbw = New BackgroundWorker()
+            Dim launchWorker = New BackgroundWorker()
 
 
-            AddHandler cbw.DoWork,
+            AddHandler launchWorker.DoWork,
                 Sub(s, e)
                     Try
                         ' The robot executable has to sit directly inside the plugin version
@@ -280,9 +280,9 @@ Public Class MainWindow
 
                     End Try
                 End Sub
-            AddHandler cbw.RunWorkerCompleted,
+            AddHandler launchWorker.RunWorkerCompleted,
                 Sub(s, e)
-                    Me.isInSync = False
+                    Me.isLaunching = False
                     Me.splashUI.ProgressMessage = ""
                     Me.splashUI.IsIndeterminate = False
                     Me.splashUI.ShowAnimation = False
@@ -294,7 +294,7 @@ Public Class MainWindow
                         Close()
                     End If
                 End Sub
-            cbw.RunWorkerAsync()
+            launchWorker.RunWorkerAsync()
         End If
     End Sub
 

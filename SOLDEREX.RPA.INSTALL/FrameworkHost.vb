@@ -106,8 +106,7 @@ Public Class FrameworkHost
     <JsonIgnore>
     Public ReadOnly Property RuntimePath() As String
         Get
-            Dim fullPath As String = IO.Path.Combine(FrameworkHost.Path, GetHostFromUrl(EndPoint), "Runtime")
-            Return fullPath
+            Return IO.Path.Combine(FrameworkHost.Path, GetHostFromUrl(EndPoint), "Runtime")
         End Get
     End Property
 
@@ -175,8 +174,7 @@ Public Class FrameworkHost
     Public Function FindPluginById(PluginId As String) As FrameworkPlugin
         If Me.Plugins IsNot Nothing Then
             ' Case-sensitive match. With duplicate IDs the first in collection order wins.
-            Dim plugin = Me.Plugins.Where(Function(p) p.ID.Equals(PluginId)).FirstOrDefault
-            Return plugin
+            Return Me.Plugins.Where(Function(p) p.ID.Equals(PluginId)).FirstOrDefault
         Else
             Return Nothing
         End If
@@ -236,11 +234,11 @@ Public Class FrameworkHost
     ''' </summary>
     Private Sub PreReqToSync()
         Try
-            Dim processes As String() = New String() {"SOLDEREX.RPA.ChromeNativeMessaging", "SOLDEREX.RPA.EdgeNativeMessaging"}
-            For Each p As String In processes
-                Dim running = Process.GetProcessesByName(p)
-                For Each plugin In running
-                    plugin.Kill()
+            Dim processNames As String() = New String() {"SOLDEREX.RPA.ChromeNativeMessaging", "SOLDEREX.RPA.EdgeNativeMessaging"}
+            For Each processName As String In processNames
+                Dim running = Process.GetProcessesByName(processName)
+                For Each runningProcess In running
+                    runningProcess.Kill()
                 Next
             Next
         Catch ex As Exception
@@ -279,13 +277,13 @@ Public Class FrameworkHost
                     Throw New Exception("Response was empty.")
                 End If
 
-                Dim jsonSO = JsonConvert.DeserializeObject(Of JObject)(responseContent)
-                If jsonSO Is Nothing Then
+                Dim responseJson = JsonConvert.DeserializeObject(Of JObject)(responseContent)
+                If responseJson Is Nothing Then
                     Throw New Exception("Response content has invalid json.")
                 End If
 
                 ' An "error" without a "message" falls through to the "result" check.
-                Dim errors = jsonSO.SelectToken("error")
+                Dim errors = responseJson.SelectToken("error")
                 If errors IsNot Nothing Then
                     Dim message = errors.SelectToken("message")
                     If message IsNot Nothing Then
@@ -293,7 +291,7 @@ Public Class FrameworkHost
                     End If
                 End If
 
-                Dim resultContentToken = jsonSO.SelectToken("result")
+                Dim resultContentToken = responseJson.SelectToken("result")
                 If resultContentToken Is Nothing Then
                     Throw New Exception("Result key was not found.")
                 End If

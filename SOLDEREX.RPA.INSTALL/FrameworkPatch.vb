@@ -98,11 +98,11 @@ Public Class FrameworkPatch
         End If
 
         If Not Me.IsInstalled(pluginVersionPath) Then
-            Dim cancel_installation = False
+            Dim installationCanceled = False
             ' Prompting only happens when a marker already mentions this ID, which is the update
             ' case. A fresh folder goes straight to Install. Contains is a plain substring match
             ' on the ID.
-            While My.Computer.FileSystem.FileExists(pluginVersionPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(pluginVersionPath & "\_plugin.install").Contains(Me.ID) AndAlso cancel_installation = False
+            While My.Computer.FileSystem.FileExists(pluginVersionPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(pluginVersionPath & "\_plugin.install").Contains(Me.ID) AndAlso installationCanceled = False
                 ' In the host process the user is asked every second until the studio and robot
                 ' are closed or Cancel is pressed. The studio shows one notice and continues. Any
                 ' other process continues without asking.
@@ -110,13 +110,13 @@ Public Class FrameworkPatch
                     If SoftwareUpdater.IsApplicationOpen() Then
                         Dim dResult = MessageBox.Show("An update is found for the current runtime. Please close existing instances of STUDIO/ROBOT to proceed with update process.", "Installation Warning", MessageBoxButtons.RetryCancel, MessageBoxIcon.Information)
                         If dResult = DialogResult.Cancel Then
-                            cancel_installation = True
+                            installationCanceled = True
                         End If
                     Else
                         Exit While
                     End If
                 ElseIf Process.GetCurrentProcess().ProcessName.Equals("SOLDEREX.RPA.STUDIO") Then
-                    Dim dResult = MessageBox.Show("Patch has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    MessageBox.Show("Patch has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Exit While
                 Else
                     Exit While
@@ -124,7 +124,7 @@ Public Class FrameworkPatch
                 ' One-second pause between retries, so the Retry/Cancel prompt does not spin.
                 System.Threading.Thread.Sleep(1000)
             End While
-            If cancel_installation Then
+            If installationCanceled Then
                 Throw New Exception("Installation was canceled.")
             End If
             Me.Install(pluginVersionPath)
@@ -164,17 +164,15 @@ Public Class FrameworkPatch
         End If
 
         Using zip As SOLDEREX.RPA.LIB.ZIP.ZipFile = New SOLDEREX.RPA.LIB.ZIP.ZipFile(asset)
-            Dim options As SOLDEREX.RPA.LIB.ZIP.ZipFile = zip
             ' Files already present under the same names are replaced without asking.
-            options.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
-            options.ExtractAll(destination)
+            zip.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
+            zip.ExtractAll(destination)
         End Using
         ' The marker is appended to, never rewritten, so the lines of earlier installs stay.
         ' IsInstalled later looks for "ID:Signature", so the install only counts when the written
         ' checksum text matches the signature.
         My.Computer.FileSystem.WriteAllText(pluginVersionPath & "\_plugin.install", Me.ID & ":" & Utils.GetChecksumBuffered(asset) & Environment.NewLine, True)
-        Dim result = Me.IsInstalled(pluginVersionPath)
-        Return result
+        Return Me.IsInstalled(pluginVersionPath)
     End Function
 
     Protected Friend Function IsInstalled(pluginVersionPath As String) As Boolean

@@ -147,19 +147,19 @@ Public Class FrameworkPlugin
         End If
 
         If Not Me.IsInstalled(runtimePath, pluginVersion) Then
-            Dim cancel_installation = False
-            While My.Computer.FileSystem.FileExists(localPluginVersionInstallPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(localPluginVersionInstallPath & "\_plugin.install").Contains(Me.ID) AndAlso cancel_installation = False
+            Dim installationCanceled = False
+            While My.Computer.FileSystem.FileExists(localPluginVersionInstallPath & "\_plugin.install") AndAlso My.Computer.FileSystem.ReadAllText(localPluginVersionInstallPath & "\_plugin.install").Contains(Me.ID) AndAlso installationCanceled = False
                 If Process.GetCurrentProcess().ProcessName.Equals("SOLDEREX.RPA.HOST") Then
                     If SoftwareUpdater.IsApplicationOpen() Then
                         Dim dResult = MessageBox.Show("An update is found for the current runtime. Please close existing instances of STUDIO/ROBOT to proceed with update process.", "Installation Warning", MessageBoxButtons.RetryCancel, MessageBoxIcon.Information)
                         If dResult = DialogResult.Cancel Then
-                            cancel_installation = True
+                            installationCanceled = True
                         End If
                     Else
                         Exit While
                     End If
                 ElseIf Process.GetCurrentProcess().ProcessName.Equals("SOLDEREX.RPA.STUDIO") Then
-                    Dim dResult = MessageBox.Show("Plugin has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    MessageBox.Show("Plugin has been downloaded. Please close all your STUDIO/ROBOT instances for it to continue with installation.", "Installation Alert", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Exit While
                 Else
                     Exit While
@@ -167,7 +167,7 @@ Public Class FrameworkPlugin
                 System.Threading.Thread.Sleep(1000)
             End While
 
-            If cancel_installation Then
+            If installationCanceled Then
                 Throw New Exception("Installation was canceled.")
             End If
 
@@ -256,9 +256,8 @@ Public Class FrameworkPlugin
             End If
             If dInfo.Exists Then
                 Using zip As SOLDEREX.RPA.LIB.ZIP.ZipFile = New SOLDEREX.RPA.LIB.ZIP.ZipFile(asset)
-                    Dim options As SOLDEREX.RPA.LIB.ZIP.ZipFile = zip
-                    options.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
-                    options.ExtractAll(destination)
+                    zip.ExtractExistingFile = SOLDEREX.RPA.LIB.ZIP.ExtractExistingFileAction.OverwriteSilently
+                    zip.ExtractAll(destination)
                 End Using
                 ' The marker gets an "ID:checksum" line, and IsInstalled then checks it against
                 ' the signature.

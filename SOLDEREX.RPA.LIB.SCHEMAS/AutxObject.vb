@@ -231,10 +231,10 @@ Public MustInherit Class AutxObject
         If itemToSearchUnder IsNot Nothing Then
             Dim foundItems As List(Of IToolboxItem) = IToolBoxItemUtilities.GetAllDescendantsOfType(itemToSearchUnder, GetType(AutxObject))
 
-            If foundItems IsNot Nothing AndAlso foundItems.Any(Function(i)
-                                                                   Return GetType(AutxObject).IsAssignableFrom(i.GetType()) AndAlso
-                                                               i.Name.ToLower = name.ToLower AndAlso
-                                                               CType(i, AutxObject).ID <> Me.ID
+            If foundItems IsNot Nothing AndAlso foundItems.Any(Function(foundItem)
+                                                                   Return GetType(AutxObject).IsAssignableFrom(foundItem.GetType()) AndAlso
+                                                               foundItem.Name.ToLower = name.ToLower AndAlso
+                                                               CType(foundItem, AutxObject).ID <> Me.ID
                                                                End Function) Then Return False
 
         End If
@@ -344,8 +344,8 @@ Public MustInherit Class AutxObject
 
             'Adding context menu
             If item.ContextCommands IsNot Nothing Then
-                For Each cc In item.ContextCommands
-                    Dim menuCommand As Command = cc
+                For Each contextCommand In item.ContextCommands
+                    Dim menuCommand As Command = contextCommand
                     If Not String.IsNullOrEmpty(menuCommand.Name) Then
                         item.MenuItems.Add(New MenuItem With {.Header = menuCommand.Name,
                                                                  .Command = menuCommand})
@@ -669,11 +669,11 @@ Public MustInherit Class AutxObject
                 End If
             End If
 
-            Dim inParam As New List(Of RemoteMethodParamInfo)
+            Dim inParams As New List(Of RemoteMethodParamInfo)
 
             If inParameterArray IsNot Nothing Then
                 For Each param In inParameterArray
-                    inParam.Add(New RemoteMethodParamInfo() With {.Name = param.Name, .Value = param.Value})
+                    inParams.Add(New RemoteMethodParamInfo() With {.Name = param.Name, .Value = param.Value})
                 Next
             End If
 
@@ -683,7 +683,7 @@ Public MustInherit Class AutxObject
             Dim convertableTypes As New List(Of Type) From {GetType(String()), GetType(List(Of String))}
 
             Dim assembly As Assembly = rootobj.GetType().Assembly
-            convertableTypes.AddRange(GetConnnectorTypes(assembly, Value.GetType(), methodName).Where(Function(t)
+            convertableTypes.AddRange(GetConnectorTypes(assembly, Value.GetType(), methodName).Where(Function(t)
                                                                                                           Return Not convertableTypes.Contains(t)
                                                                                                       End Function))
 
@@ -692,15 +692,15 @@ Public MustInherit Class AutxObject
             Dim Serializer = RemoteSerializers.GetOrAdd(String.Join(";", convertableTypes.Prepend(rootobj.GetType()).Select(Function(t) t.AssemblyQualifiedName)), Function(key) New XmlSerializer(rootobj.GetType(), convertableTypes.ToArray()))
             ' The whole root object is serialized as the context, not only this object.
             ' ObjectId and RootObjectId below let the helper find this object inside it.
-            Dim uctx = ObjectToXML(Serializer, rootobj)
+            Dim contextXml = ObjectToXML(Serializer, rootobj)
 
             Dim params As New RemoteMethodInfo With {
-                .Context = uctx,
+                .Context = contextXml,
                 .MethodName = methodName,
                 .PluginFolder = IO.Path.GetDirectoryName(Type.ToDotNetType().Assembly.Location),
                 .AssemblyName = Type.ToDotNetType().Assembly.GetName().Name,
                 .GlobalObjectType = rootobj.Type.ToDotNetType().ToString(),
-                .InputParams = inParam,
+                .InputParams = inParams,
                 .ObjectId = ID,
                 .RootObjectType = rootobj.GetType().ToString(),
                 .RootObjectId = rootobj.ID,
@@ -766,13 +766,13 @@ Public MustInherit Class AutxObject
     ''' DefaultBaseClass or MatchRule, added only when asm references the assembly of
     ''' ReflectionHelper.
     ''' </summary>
-    Private Function GetConnnectorTypes(asm As Assembly, _type As Type, methodName As String) As List(Of Type)
+    Private Function GetConnectorTypes(asm As Assembly, valueType As Type, methodName As String) As List(Of Type)
         Dim convertableTypes As New List(Of Type)
 
         Dim assembly As Assembly = GetType(ReflectionHelper).Assembly
         Dim targetAssemblyName = GetType(ReflectionHelper).Assembly.GetName().Name
 
-        Dim method = _type.GetMethods().FirstOrDefault(Function(m)
+        Dim method = valueType.GetMethods().FirstOrDefault(Function(m)
                                                            Return m.Name = methodName AndAlso m.GetCustomAttributes(GetType(ObsoleteAttribute), True).Count = 0
                                                        End Function)
 

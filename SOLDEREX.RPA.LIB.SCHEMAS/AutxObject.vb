@@ -519,11 +519,9 @@ Public MustInherit Class AutxObject
     Dim _descendants As New ObservableCollection(Of IToolboxItem)
 
     Private Function IsCriteriaMatched(criteria As String) As Boolean
-        Dim matchCriteria = criteria
+        If String.IsNullOrEmpty(criteria) Then Return True
 
-        If String.IsNullOrEmpty(matchCriteria) Then Return True
-
-        Return Name.ToLower().Contains(matchCriteria.ToLower())
+        Return Name.ToLower().Contains(criteria.ToLower())
     End Function
 
     ''' <summary>
@@ -677,33 +675,32 @@ Public MustInherit Class AutxObject
                 Next
             End If
 
-            Dim rootobj = GetRootObject()
             ' These types go both to the XmlSerializer and to CallService, so the context and
             ' the parameters use the same set of known types.
             Dim convertableTypes As New List(Of Type) From {GetType(String()), GetType(List(Of String))}
 
-            Dim assembly As Assembly = rootobj.GetType().Assembly
+            Dim assembly As Assembly = rootObject.GetType().Assembly
             convertableTypes.AddRange(GetConnectorTypes(assembly, Value.GetType(), methodName).Where(Function(t)
                                                                                                           Return Not convertableTypes.Contains(t)
                                                                                                       End Function))
 
             ' Built once for each root type and set of types and then reused, because a serializer
             ' with extra types generates an assembly that is never unloaded.
-            Dim Serializer = RemoteSerializers.GetOrAdd(String.Join(";", convertableTypes.Prepend(rootobj.GetType()).Select(Function(t) t.AssemblyQualifiedName)), Function(key) New XmlSerializer(rootobj.GetType(), convertableTypes.ToArray()))
+            Dim Serializer = RemoteSerializers.GetOrAdd(String.Join(";", convertableTypes.Prepend(rootObject.GetType()).Select(Function(t) t.AssemblyQualifiedName)), Function(key) New XmlSerializer(rootObject.GetType(), convertableTypes.ToArray()))
             ' The whole root object is serialized as the context, not only this object.
             ' ObjectId and RootObjectId below let the helper find this object inside it.
-            Dim contextXml = ObjectToXML(Serializer, rootobj)
+            Dim contextXml = ObjectToXML(Serializer, rootObject)
 
             Dim params As New RemoteMethodInfo With {
                 .Context = contextXml,
                 .MethodName = methodName,
                 .PluginFolder = IO.Path.GetDirectoryName(Type.ToDotNetType().Assembly.Location),
                 .AssemblyName = Type.ToDotNetType().Assembly.GetName().Name,
-                .GlobalObjectType = rootobj.Type.ToDotNetType().ToString(),
+                .GlobalObjectType = rootObject.Type.ToDotNetType().ToString(),
                 .InputParams = inParams,
                 .ObjectId = ID,
-                .RootObjectType = rootobj.GetType().ToString(),
-                .RootObjectId = rootobj.ID,
+                .RootObjectType = rootObject.GetType().ToString(),
+                .RootObjectId = rootObject.ID,
                 .OverrideContext = overrideContext
                 }
 
@@ -769,7 +766,6 @@ Public MustInherit Class AutxObject
     Private Function GetConnectorTypes(asm As Assembly, valueType As Type, methodName As String) As List(Of Type)
         Dim convertableTypes As New List(Of Type)
 
-        Dim assembly As Assembly = GetType(ReflectionHelper).Assembly
         Dim targetAssemblyName = GetType(ReflectionHelper).Assembly.GetName().Name
 
         Dim method = valueType.GetMethods().FirstOrDefault(Function(m)

@@ -146,14 +146,14 @@ Inherits DefaultBaseClass
     ''' adds create ports with the same name.
     ''' </summary>
     Public Overridable Sub OnAddInputPortCommand(param As Object) Handles pCmdAddInputPort.OnCommand
-        Dim _Name As String = String.Empty
+        Dim portName As String = String.Empty
         If Not IsNothing(param) Then
-            _Name = CType(param, String)
+            portName = CType(param, String)
         Else
-            _Name = "Name"
+            portName = "Name"
         End If
         ' New ports are typed Object, so any value is accepted until the type is changed.
-        Me.InputPorts.Add(New MethodEditorDataTypeParam With {.Name = _Name, .Type = GetType(Object).ToXType})
+        Me.InputPorts.Add(New MethodEditorDataTypeParam With {.Name = portName, .Type = GetType(Object).ToXType})
     End Sub
 #End Region
 #Region "Delete Port"
@@ -167,13 +167,13 @@ Inherits DefaultBaseClass
 
 #Region "Add Port"
     Public Overridable Sub OnAddOutputPortCommand(param As Object) Handles pCmdAddOutputPort.OnCommand
-        Dim _Name As String = String.Empty
+        Dim portName As String = String.Empty
         If Not IsNothing(param) Then
-            _Name = CType(param, String)
+            portName = CType(param, String)
         Else
-            _Name = "Name"
+            portName = "Name"
         End If
-        Me.OutputPorts.Add(New MethodEditorDataTypeParam With {.Name = _Name, .Type = GetType(Object).ToXType})
+        Me.OutputPorts.Add(New MethodEditorDataTypeParam With {.Name = portName, .Type = GetType(Object).ToXType})
     End Sub
 #End Region
 #Region "Delete Port"
@@ -186,14 +186,14 @@ Inherits DefaultBaseClass
 
 #Region "Add Port"
     Public Overridable Sub OnAddControlOutPortCommand(param As Object) Handles pCmdAddControlOutPort.OnCommand
-        Dim _Name As String = String.Empty
+        Dim portName As String = String.Empty
         If Not IsNothing(param) Then
-            _Name = CType(param, String)
+            portName = CType(param, String)
         Else
-            _Name = "Name"
+            portName = "Name"
         End If
         ' Control ports carry only a name, no type.
-        Me.ControlOutPorts.Add(New MethodEditorControlTypeParam With {.Name = _Name})
+        Me.ControlOutPorts.Add(New MethodEditorControlTypeParam With {.Name = portName})
     End Sub
 #End Region
 #Region "Delete Port"

@@ -140,7 +140,7 @@ Inherits DefaultBaseClass
 
 #Region "COMMANDS"
 
-#Region "Add Port"
+#Region "Add Input Port"
     ''' <summary>
     ''' The command parameter becomes the port name; without one the port is called "Name". Repeated
     ''' adds create ports with the same name.
@@ -156,7 +156,7 @@ Inherits DefaultBaseClass
         Me.InputPorts.Add(New MethodEditorDataTypeParam With {.Name = portName, .Type = GetType(Object).ToXType})
     End Sub
 #End Region
-#Region "Delete Port"
+#Region "Delete Input Port"
     Public Overridable Sub OnDeleteInputPortCommand(param As Object) Handles pCmdDeleteInputPort.OnCommand
         If Not IsNothing(param) Then
             ' Removes by reference; a port not in the list leaves it unchanged.
@@ -165,7 +165,7 @@ Inherits DefaultBaseClass
     End Sub
 #End Region
 
-#Region "Add Port"
+#Region "Add Output Port"
     Public Overridable Sub OnAddOutputPortCommand(param As Object) Handles pCmdAddOutputPort.OnCommand
         Dim portName As String = String.Empty
         If Not IsNothing(param) Then
@@ -176,7 +176,7 @@ Inherits DefaultBaseClass
         Me.OutputPorts.Add(New MethodEditorDataTypeParam With {.Name = portName, .Type = GetType(Object).ToXType})
     End Sub
 #End Region
-#Region "Delete Port"
+#Region "Delete Output Port"
     Public Overridable Sub OnDeleteOutputPortCommand(param As Object) Handles pCmdDeleteOutputPort.OnCommand
         If Not IsNothing(param) Then
             Me.OutputPorts.Remove(CType(param, MethodEditorDataTypeParam))
@@ -184,7 +184,7 @@ Inherits DefaultBaseClass
     End Sub
 #End Region
 
-#Region "Add Port"
+#Region "Add ControlOut Port"
     Public Overridable Sub OnAddControlOutPortCommand(param As Object) Handles pCmdAddControlOutPort.OnCommand
         Dim portName As String = String.Empty
         If Not IsNothing(param) Then
@@ -196,7 +196,7 @@ Inherits DefaultBaseClass
         Me.ControlOutPorts.Add(New MethodEditorControlTypeParam With {.Name = portName})
     End Sub
 #End Region
-#Region "Delete Port"
+#Region "Delete ControlOut Port"
     Public Overridable Sub OnDeleteControlOutPortCommand(param As Object) Handles pCmdDeleteControlOutputPort.OnCommand
         If Not IsNothing(param) Then
             Me.ControlOutPorts.Remove(CType(param, MethodEditorControlTypeParam))

@@ -70,9 +70,9 @@ Public Class RemoteMethodInvokeClient
 
     Public Function Ping() As Boolean
         ' When the host can't be reached the reply is Nothing, so this gives False.
-        Dim ret = CallService(New RemoteMethodInfo With {.MethodName = "PING"}, Nothing)
-        If ret IsNot Nothing Then
-            Return ret.ReturnParam.Value
+        Dim reply = CallService(New RemoteMethodInfo With {.MethodName = "PING"}, Nothing)
+        If reply IsNot Nothing Then
+            Return reply.ReturnParam.Value
         Else
             Return False
         End If
@@ -82,8 +82,8 @@ Public Class RemoteMethodInvokeClient
         ' Sends one clear call for each IsolatedPlatforms member, using the postfix "<current
         ' session id>_<member name>" that ExecuteRemotely gives the helper it starts. The postfix
         ' stays set to the last member afterwards. Returns True whatever the individual calls return.
-        For Each val As Integer In System.Enum.GetValues(GetType(AutxObject.IsolatedPlatforms))
-            SetServiceNamePostfix($"{Process.GetCurrentProcess.SessionId}_{System.Enum.GetName(GetType(AutxObject.IsolatedPlatforms), val)}")
+        For Each platform As Integer In System.Enum.GetValues(GetType(AutxObject.IsolatedPlatforms))
+            SetServiceNamePostfix($"{Process.GetCurrentProcess.SessionId}_{System.Enum.GetName(GetType(AutxObject.IsolatedPlatforms), platform)}")
             CallService(New RemoteMethodInfo With {.MethodName = "CLEAREXECUTIONCONTEXT"})
         Next
         Return True
@@ -94,18 +94,18 @@ Public Class RemoteMethodInvokeClient
     ''' writer isn't disposed, because disposing it closes the pipe before the reply is read.
     ''' </summary>
     Private Sub WriteMessage(ByVal data As RemoteMethodInfo, ByVal stream As PipeStream)
-        Dim swWrite As StreamWriter = New StreamWriter(stream)
-        swWrite.AutoFlush = True
+        Dim writer As StreamWriter = New StreamWriter(stream)
+        writer.AutoFlush = True
 
         Using ms = New MemoryStream
             serializer.Serialize(ms, data)
             Logger.Write("Successfully serialized data", LogMsgType.Error)
             ms.Position = 0
-            swWrite.WriteLine(Encoding.UTF8.GetString(ms.ToArray))
+            writer.WriteLine(Encoding.UTF8.GetString(ms.ToArray))
             stream.WaitForPipeDrain()
             Logger.Write("Successfully wrote data to host", LogMsgType.Error)
         End Using
-        swWrite = Nothing
+        writer = Nothing
     End Sub
 
     ''' <summary>
@@ -115,31 +115,31 @@ Public Class RemoteMethodInvokeClient
     ''' </summary>
     Private Function ReadMessage(ByVal stream As PipeStream) As RemoteMethodInfo
         Dim response As String = String.Empty
-        Dim resp As RemoteMethodInfo = Nothing
+        Dim reply As RemoteMethodInfo = Nothing
 
         Using ms = New MemoryStream
 
             Dim line As String = String.Empty
-            Dim swRead As StreamReader = New StreamReader(stream)
+            Dim reader As StreamReader = New StreamReader(stream)
             Do
-                line = swRead.ReadLine
+                line = reader.ReadLine
                 If Not line Is Nothing Then
                     response &= line & vbLf
                     If line.Contains("</RemoteMethodInfo>") Then Exit Do
                 End If
             Loop Until line Is Nothing
-            swRead = Nothing
+            reader = Nothing
         End Using
         Logger.Write(response, LogMsgType.Verbose)
         ' An empty reply gives Nothing.
         If Not String.IsNullOrEmpty(response) Then
-            Using msm = New MemoryStream(Encoding.UTF8.GetBytes(response))
-                resp = serializer.Deserialize(msm)
+            Using replyStream = New MemoryStream(Encoding.UTF8.GetBytes(response))
+                reply = serializer.Deserialize(replyStream)
             End Using
         End If
         Logger.Write("Successfully deserialized data", LogMsgType.Error)
 
-        Return resp
+        Return reply
     End Function
 
     ''' <summary>
@@ -147,22 +147,22 @@ Public Class RemoteMethodInvokeClient
     ''' about 3 seconds.
     ''' </summary>
     Private Function Connect() As Boolean
-        Dim strPipe As String = $"{PIPE_REMOTE_EXEC}_{serverPipenamePostfix}"
+        Dim pipeName As String = $"{PIPE_REMOTE_EXEC}_{serverPipenamePostfix}"
         If _pcs IsNot Nothing Then
             _pcs.Dispose()
             _pcs = Nothing
         End If
-        _pcs = New NamedPipeClientStream(strPipe)
+        _pcs = New NamedPipeClientStream(pipeName)
         Dim retry As Integer = 3
         Dim count As Integer = 0
 
         ' The stream was just created, so it is never connected here and the loop always runs.
         If Not _pcs.IsConnected Then
             Do
-                Logger.Write("Connecting to Host on " & strPipe, LogMsgType.Error)
+                Logger.Write("Connecting to Host on " & pipeName, LogMsgType.Error)
                 Try
                     _pcs.Connect(1000)
-                    Logger.Write("Connected to Host on " & strPipe, LogMsgType.Error)
+                    Logger.Write("Connected to Host on " & pipeName, LogMsgType.Error)
                     Return True
                 Catch ex As Exception
                     count += 1
@@ -268,28 +268,28 @@ Public Class SessionInfoModel
         ' Result is not blank
         If Not String.IsNullOrEmpty(output) Then
             ' Split each lines
-            Dim Values As List(Of String) = output.Split(Environment.NewLine).ToList()
+            Dim lines As List(Of String) = output.Split(Environment.NewLine).ToList()
             ' Remove first line
-            Values.RemoveAt(0)
+            lines.RemoveAt(0)
 
-            If Values.Count > 0 Then
+            If lines.Count > 0 Then
                 ' Initialize a list of users sessions
                 Dim sessions As List(Of SessionInfoModel) = New List(Of SessionInfoModel)()
-                For Each line In Values
+                For Each line In lines
                     ' The ID is the first number with whitespace on both sides. For example, "
                     ' rdp-tcp#0  USER  2  Active" gives ID "2" and first part " rdp-tcp#0  USER",
                     ' so the user is "USER".
                     Dim matchedSessionId As String = Regex.Match(line, "\s\d+\s").Value?.Trim()
                     ' Split By Session ID
-                    Dim splitted As String() = Regex.Split(line, "\s\d+\s")
+                    Dim parts As String() = Regex.Split(line, "\s\d+\s")
 
                     ' Split the first part by spaces, we will get : USERNAME, SESSIONNAME
-                    If splitted.Length > 0 Then
-                        Dim sourceData As String() = splitted(0).Trim().Split(" "c)
+                    If parts.Length > 0 Then
+                        Dim nameTokens As String() = parts(0).Trim().Split(" "c)
                         ' Get the last value of the list
                         ' Because if the username and sessionname were given, then we will have a list of two values.
                         ' But if the username is too long the console won't provide the session name, we only get one value.
-                        Dim sessionUser As String = sourceData.Where(Function(s) Not String.IsNullOrEmpty(s)).LastOrDefault()?.Trim()
+                        Dim sessionUser As String = nameTokens.Where(Function(s) Not String.IsNullOrEmpty(s)).LastOrDefault()?.Trim()
                         sessions.Add(New SessionInfoModel With {
                             .MachineName = Environment.MachineName,
                             .Username = sessionUser,
@@ -389,10 +389,10 @@ Public Class SessionInfoModel
             pSessionAgent = Marshal.BindToMoniker($"Session:{sessionID}!clsid:{CLSID_SESSIONAGENT:D}")
 
             If pSessionAgent IsNot Nothing Then
-                Dim obj = New Object
-                pSessionAgent.CreateInstance(Nothing, iid, obj)
-                If obj IsNot Nothing Then
-                    pChildSession = obj
+                Dim instance = New Object
+                pSessionAgent.CreateInstance(Nothing, iid, instance)
+                If instance IsNot Nothing Then
+                    pChildSession = instance
 
                     ' Execute the program in the session.
                     pChildSession.StartProgram(exePath, params)

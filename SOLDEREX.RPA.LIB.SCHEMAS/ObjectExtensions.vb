@@ -63,12 +63,12 @@ Public Module ObjectExtensions
 
             If _property.CanWrite AndAlso _property.PropertyType.IsSerializable Then
                 Try
-                    Dim text As String = Convert.ChangeType(_property.GetValue(source), GetType(String))
-                    If Not String.IsNullOrEmpty(text) Then
+                    Dim valueText As String = Convert.ChangeType(_property.GetValue(source), GetType(String))
+                    If Not String.IsNullOrEmpty(valueText) Then
                         result.Add(New xPropertyInfo() With {
                                              .Name = _property.Name,
                                              .Type = _property.PropertyType.ToXType,
-                                             .Value = text
+                                             .Value = valueText
                                        })
                     End If
                 Catch ex As Exception

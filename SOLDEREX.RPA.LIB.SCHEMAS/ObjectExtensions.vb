@@ -57,7 +57,7 @@ Public Module ObjectExtensions
     Public Function Serialize(source As Object, Optional bindingAttr As BindingFlags = BindingFlags.DeclaredOnly Or BindingFlags.Instance Or BindingFlags.Public) As IEnumerable(Of xPropertyInfo)
         Dim result As New List(Of xPropertyInfo)
 
-        Dim props As PropertyInfo() = source.[GetType]().GetProperties(bindingAttr)
+        Dim props As PropertyInfo() = source.GetType().GetProperties(bindingAttr)
 
         For Each _property As PropertyInfo In props
 
@@ -140,8 +140,7 @@ Public Module ObjectExtensions
         Dim bf As New BinaryFormatter()
         ms.Write(arrBytes, 0, arrBytes.Length())
         ms.Seek(0, SeekOrigin.Begin)
-        Dim obj As [Object] = bf.Deserialize(ms)
-        Return obj
+        Return bf.Deserialize(ms)
     End Function
 
 #End Region

@@ -28,8 +28,7 @@ Public Class ReflectionHelper
     End Function
 
     Public Shared Function FindAssembly(FullName As String) As Assembly
-        Dim asm As Assembly = AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) assembly.GetName.FullName.Equals(FullName))
-        Return asm
+        Return AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) assembly.GetName.FullName.Equals(FullName))
     End Function
 
     Public Shared Function LoadAssembly(strFilePath As String) As Assembly

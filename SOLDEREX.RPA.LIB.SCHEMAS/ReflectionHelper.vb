@@ -2,7 +2,7 @@ Imports System.Reflection
 
 Public Class ReflectionHelper
 
-#Region " Propertyes "
+#Region " Properties "
 
     Public Shared Property RuntimeTypes As New List(Of Type)
 
@@ -75,12 +75,12 @@ Public Class ReflectionHelper
 
     Public Shared Function FindTypesFromAppDomain(ParamArray baseType() As Type)
         Dim list As New List(Of Type)
-        Dim aList = System.AppDomain.CurrentDomain.GetAssemblies
-        If aList Is Nothing Then Return list
-        For Each assembly In aList
-            Dim tList = FindDerivedTypes(assembly, baseType)
-            If tList IsNot Nothing Then
-                list.AddRange(tList)
+        Dim assemblies = System.AppDomain.CurrentDomain.GetAssemblies
+        If assemblies Is Nothing Then Return list
+        For Each assembly In assemblies
+            Dim derivedTypes = FindDerivedTypes(assembly, baseType)
+            If derivedTypes IsNot Nothing Then
+                list.AddRange(derivedTypes)
             End If
         Next
         Return list

@@ -29,9 +29,9 @@ Public Class ParentedObservableCollection(Of T) : Inherits ObservableCollection(
 
     Protected Overrides Sub InsertItem(index As Integer, item As T)
         If (Not IsNothing(item)) Then
-            Dim _ParentProperty = item.GetType.GetProperty("Parent")
-            If Not (IsNothing(_ParentProperty)) Then
-                _ParentProperty.SetValue(item, Me.Parent)
+            Dim parentProperty = item.GetType.GetProperty("Parent")
+            If Not (IsNothing(parentProperty)) Then
+                parentProperty.SetValue(item, Me.Parent)
             End If
         End If
         MyBase.InsertItem(index, item)
@@ -47,11 +47,11 @@ Public Class ParentedObservableCollection(Of T) : Inherits ObservableCollection(
         End If
         MyBase.OnCollectionChanged(e)
     End Sub
-    Private Sub UpdateParent(_item As Object)
-        If IsNothing(_item) Then Return
-        Dim _ParentProperty = _item.GetType.GetProperty("Parent")
-        If Not (IsNothing(_ParentProperty)) Then
-            _ParentProperty.SetValue(_item, Me.Parent)
+    Private Sub UpdateParent(item As Object)
+        If IsNothing(item) Then Return
+        Dim parentProperty = item.GetType.GetProperty("Parent")
+        If Not (IsNothing(parentProperty)) Then
+            parentProperty.SetValue(item, Me.Parent)
         End If
     End Sub
 
@@ -60,9 +60,9 @@ Public Class ParentedObservableCollection(Of T) : Inherits ObservableCollection(
     ''' </summary>
     Protected Overrides Sub SetItem(index As Integer, item As T)
         If (Not IsNothing(item)) Then
-            Dim _ParentProperty = item.GetType.GetProperty("Parent")
-            If Not (IsNothing(_ParentProperty)) Then
-                _ParentProperty.SetValue(item, Me.Parent)
+            Dim parentProperty = item.GetType.GetProperty("Parent")
+            If Not (IsNothing(parentProperty)) Then
+                parentProperty.SetValue(item, Me.Parent)
             End If
         End If
         MyBase.SetItem(index, item)

@@ -80,7 +80,7 @@ Public Module Utilities
     Public Function ConvertListToDataTable(Data As IEnumerable, Optional HeadersIncluded As Boolean = False)
         ' Nothing or an empty sequence returns Nothing rather than an empty table. The column
         ' count comes from the first row only.
-        Dim rows = CType(Data, IEnumerable)?.Cast(Of Object)()
+        Dim rows = Data?.Cast(Of Object)()
         If rows IsNot Nothing AndAlso rows.Count > 0 Then
             Dim table As New DataTable
             table.TableName = "Table"

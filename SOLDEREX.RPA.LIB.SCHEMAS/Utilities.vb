@@ -88,27 +88,27 @@ Public Module Utilities
             ' "1","2". Without headers, the columns are "Column 0" and "Column 1" with two
             ' rows.
             If HeadersIncluded Then
-                Dim rowD As IEnumerable(Of Object) = ParseDataRow(rows(0))
-                If rowD IsNot Nothing AndAlso rowD.Count > 0 Then
-                    For o As Integer = 0 To rowD.Count - 1
-                        table.Columns.Add(New DataColumn(CStr(rowD(o))))
+                Dim firstRow As IEnumerable(Of Object) = ParseDataRow(rows(0))
+                If firstRow IsNot Nothing AndAlso firstRow.Count > 0 Then
+                    For o As Integer = 0 To firstRow.Count - 1
+                        table.Columns.Add(New DataColumn(CStr(firstRow(o))))
                     Next
                 End If
                 For x As Integer = 1 To rows.Count - 1
-                    Dim _row As IEnumerable(Of Object) = ParseDataRow(rows(x))
+                    Dim row As IEnumerable(Of Object) = ParseDataRow(rows(x))
                     ' Every cell is stored as a string, and Nothing becomes an empty string.
-                    table.Rows.Add(_row.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray())
+                    table.Rows.Add(row.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray())
                 Next
             Else
-                Dim rowD As IEnumerable(Of Object) = ParseDataRow(rows(0))
-                If rowD IsNot Nothing AndAlso rowD.Count > 0 Then
-                    For o As Integer = 0 To rowD.Count - 1
+                Dim firstRow As IEnumerable(Of Object) = ParseDataRow(rows(0))
+                If firstRow IsNot Nothing AndAlso firstRow.Count > 0 Then
+                    For o As Integer = 0 To firstRow.Count - 1
                         table.Columns.Add(New DataColumn("Column " & o))
                     Next
                 End If
                 For x As Integer = 0 To rows.Count - 1
-                    Dim _row As IEnumerable(Of Object) = ParseDataRow(rows(x))
-                    table.Rows.Add(_row.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray())
+                    Dim row As IEnumerable(Of Object) = ParseDataRow(rows(x))
+                    table.Rows.Add(row.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray())
                 Next
             End If
             Return table
@@ -122,8 +122,8 @@ Public Module Utilities
         ' Strings are enumerable as characters, so they are excluded here and kept as a single
         ' cell.
         If Not t.Equals(GetType(String)) AndAlso GetType(IEnumerable).IsAssignableFrom(t) Then
-            Dim rr = CType(data, IEnumerable).Cast(Of Object)()
-            Return rr.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray()
+            Dim cells = CType(data, IEnumerable).Cast(Of Object)()
+            Return cells.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray()
         Else
             ' Any other non-enumerable value becomes a one-cell row.
             Return {data}
@@ -155,18 +155,18 @@ Public Module Utilities
                         .GenerateExecutable = False,
                         .OutputAssembly = LibFullPath
                     }
-            Dim res = Provider.CompileAssemblyFromSource(Options, Code)
+            Dim results = Provider.CompileAssemblyFromSource(Options, Code)
             ' Errors also holds warnings, so only HasErrors aborts the load, and then every
             ' message goes into the exception text.
-            If res.Errors.HasErrors Then
+            If results.Errors.HasErrors Then
                 Dim sb = New StringBuilder
                 sb.AppendLine("WSDL Assembly compilation failed.")
-                For Each ex As CompilerError In res.Errors
-                    sb.AppendLine(ex.ToString)
+                For Each compileError As CompilerError In results.Errors
+                    sb.AppendLine(compileError.ToString)
                 Next
                 Throw New Exception(sb.ToString)
             End If
-            Return res.CompiledAssembly
+            Return results.CompiledAssembly
         Else
             Return Nothing
         End If

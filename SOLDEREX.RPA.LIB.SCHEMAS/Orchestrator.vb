@@ -10,10 +10,10 @@ Public Class Orchestrator
     ''' <summary>
     ''' Created once, when the type is first initialized.
     ''' </summary>
-    Private Shared _this As Orchestrator = New Orchestrator
+    Private Shared _current As Orchestrator = New Orchestrator
     Public Shared ReadOnly Property Current As Orchestrator
         Get
-            Return _this
+            Return _current
         End Get
     End Property
 

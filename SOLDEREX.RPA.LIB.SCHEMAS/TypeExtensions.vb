@@ -31,9 +31,9 @@ Public Module TypeExtensions
     <System.Runtime.CompilerServices.Extension()>
     Public Function ToDotNetType(type As xTypeInfo) As Type
         If type Is Nothing Then Return Nothing
-        Dim ID = (type.Name & type.FullName & type.Assembly).GetHashCode
-        Dim LibType As Type = If(xTypeInfo.TypesCache.ContainsKey(ID),
-                                xTypeInfo.TypesCache.Item(ID),
+        Dim cacheKey = (type.Name & type.FullName & type.Assembly).GetHashCode
+        Dim LibType As Type = If(xTypeInfo.TypesCache.ContainsKey(cacheKey),
+                                xTypeInfo.TypesCache.Item(cacheKey),
                                 Nothing)
         If LibType IsNot Nothing Then
             Return LibType
@@ -42,7 +42,7 @@ Public Module TypeExtensions
         If Asm IsNot Nothing Then
             LibType = Asm.GetType(type.FullName)
             If LibType IsNot Nothing Then
-                xTypeInfo.TypesCache(ID) = LibType
+                xTypeInfo.TypesCache(cacheKey) = LibType
                 Return LibType
             Else
                 Return GetType(Object)

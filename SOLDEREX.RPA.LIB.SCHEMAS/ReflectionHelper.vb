@@ -43,13 +43,13 @@ Public Class ReflectionHelper
 
     Public Shared Function FindDerivedTypes(assembly As Assembly, ParamArray baseType() As Type) As List(Of Type)
         Dim list As New List(Of Type)
-        For Each item In baseType
-            Dim collection = From t In assembly.GetTypes
-                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(item)
-            If collection IsNot Nothing AndAlso collection.Count > 0 Then
-                For Each _type As Type In collection
-                    If Not list.Contains(_type) Then
-                        list.Add(_type)
+        For Each baseClass In baseType
+            Dim subclasses = From t In assembly.GetTypes
+                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(baseClass)
+            If subclasses IsNot Nothing AndAlso subclasses.Count > 0 Then
+                For Each subclass As Type In subclasses
+                    If Not list.Contains(subclass) Then
+                        list.Add(subclass)
                     End If
                 Next
             End If
@@ -59,13 +59,13 @@ Public Class ReflectionHelper
 
     Public Shared Function FindDerivedTypes(types As IEnumerable(Of Type), ParamArray baseType() As Type) As List(Of Type)
         Dim list As New List(Of Type)
-        For Each item In baseType
-            Dim collection = From t In types
-                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(item)
-            If collection IsNot Nothing AndAlso collection.Count > 0 Then
-                For Each _type As Type In collection
-                    If Not list.Contains(_type) Then
-                        list.Add(_type)
+        For Each baseClass In baseType
+            Dim subclasses = From t In types
+                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(baseClass)
+            If subclasses IsNot Nothing AndAlso subclasses.Count > 0 Then
+                For Each subclass As Type In subclasses
+                    If Not list.Contains(subclass) Then
+                        list.Add(subclass)
                     End If
                 Next
             End If

@@ -90,24 +90,24 @@ Public Module Utilities
             If HeadersIncluded Then
                 Dim firstRow As IEnumerable(Of Object) = ParseDataRow(rows(0))
                 If firstRow IsNot Nothing AndAlso firstRow.Count > 0 Then
-                    For o As Integer = 0 To firstRow.Count - 1
-                        table.Columns.Add(New DataColumn(CStr(firstRow(o))))
+                    For column As Integer = 0 To firstRow.Count - 1
+                        table.Columns.Add(New DataColumn(CStr(firstRow(column))))
                     Next
                 End If
-                For x As Integer = 1 To rows.Count - 1
-                    Dim row As IEnumerable(Of Object) = ParseDataRow(rows(x))
+                For rowIndex As Integer = 1 To rows.Count - 1
+                    Dim row As IEnumerable(Of Object) = ParseDataRow(rows(rowIndex))
                     ' Every cell is stored as a string, and Nothing becomes an empty string.
                     table.Rows.Add(row.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray())
                 Next
             Else
                 Dim firstRow As IEnumerable(Of Object) = ParseDataRow(rows(0))
                 If firstRow IsNot Nothing AndAlso firstRow.Count > 0 Then
-                    For o As Integer = 0 To firstRow.Count - 1
-                        table.Columns.Add(New DataColumn("Column " & o))
+                    For column As Integer = 0 To firstRow.Count - 1
+                        table.Columns.Add(New DataColumn("Column " & column))
                     Next
                 End If
-                For x As Integer = 0 To rows.Count - 1
-                    Dim row As IEnumerable(Of Object) = ParseDataRow(rows(x))
+                For rowIndex As Integer = 0 To rows.Count - 1
+                    Dim row As IEnumerable(Of Object) = ParseDataRow(rows(rowIndex))
                     table.Rows.Add(row.Select(Function(c) If(c Is Nothing, "", c.ToString)).ToArray())
                 Next
             End If

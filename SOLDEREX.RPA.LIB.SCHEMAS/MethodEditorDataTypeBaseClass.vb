@@ -140,23 +140,23 @@ Inherits DefaultBaseClass
 
 #Region "COMMANDS"
 
-#Region "Add Port"
+#Region "Add Input Port"
     ''' <summary>
     ''' The command parameter becomes the port name; without one the port is called "Name". Repeated
     ''' adds create ports with the same name.
     ''' </summary>
     Public Overridable Sub OnAddInputPortCommand(param As Object) Handles pCmdAddInputPort.OnCommand
-        Dim _Name As String = String.Empty
+        Dim portName As String = String.Empty
         If Not IsNothing(param) Then
-            _Name = CType(param, String)
+            portName = CType(param, String)
         Else
-            _Name = "Name"
+            portName = "Name"
         End If
         ' New ports are typed Object, so any value is accepted until the type is changed.
-        Me.InputPorts.Add(New MethodEditorDataTypeParam With {.Name = _Name, .Type = GetType(Object).ToXType})
+        Me.InputPorts.Add(New MethodEditorDataTypeParam With {.Name = portName, .Type = GetType(Object).ToXType})
     End Sub
 #End Region
-#Region "Delete Port"
+#Region "Delete Input Port"
     Public Overridable Sub OnDeleteInputPortCommand(param As Object) Handles pCmdDeleteInputPort.OnCommand
         If Not IsNothing(param) Then
             ' Removes by reference; a port not in the list leaves it unchanged.
@@ -165,18 +165,18 @@ Inherits DefaultBaseClass
     End Sub
 #End Region
 
-#Region "Add Port"
+#Region "Add Output Port"
     Public Overridable Sub OnAddOutputPortCommand(param As Object) Handles pCmdAddOutputPort.OnCommand
-        Dim _Name As String = String.Empty
+        Dim portName As String = String.Empty
         If Not IsNothing(param) Then
-            _Name = CType(param, String)
+            portName = CType(param, String)
         Else
-            _Name = "Name"
+            portName = "Name"
         End If
-        Me.OutputPorts.Add(New MethodEditorDataTypeParam With {.Name = _Name, .Type = GetType(Object).ToXType})
+        Me.OutputPorts.Add(New MethodEditorDataTypeParam With {.Name = portName, .Type = GetType(Object).ToXType})
     End Sub
 #End Region
-#Region "Delete Port"
+#Region "Delete Output Port"
     Public Overridable Sub OnDeleteOutputPortCommand(param As Object) Handles pCmdDeleteOutputPort.OnCommand
         If Not IsNothing(param) Then
             Me.OutputPorts.Remove(CType(param, MethodEditorDataTypeParam))
@@ -184,19 +184,19 @@ Inherits DefaultBaseClass
     End Sub
 #End Region
 
-#Region "Add Port"
+#Region "Add ControlOut Port"
     Public Overridable Sub OnAddControlOutPortCommand(param As Object) Handles pCmdAddControlOutPort.OnCommand
-        Dim _Name As String = String.Empty
+        Dim portName As String = String.Empty
         If Not IsNothing(param) Then
-            _Name = CType(param, String)
+            portName = CType(param, String)
         Else
-            _Name = "Name"
+            portName = "Name"
         End If
         ' Control ports carry only a name, no type.
-        Me.ControlOutPorts.Add(New MethodEditorControlTypeParam With {.Name = _Name})
+        Me.ControlOutPorts.Add(New MethodEditorControlTypeParam With {.Name = portName})
     End Sub
 #End Region
-#Region "Delete Port"
+#Region "Delete ControlOut Port"
     Public Overridable Sub OnDeleteControlOutPortCommand(param As Object) Handles pCmdDeleteControlOutputPort.OnCommand
         If Not IsNothing(param) Then
             Me.ControlOutPorts.Remove(CType(param, MethodEditorControlTypeParam))

@@ -2,7 +2,7 @@ Imports System.Reflection
 
 Public Class ReflectionHelper
 
-#Region " Propertyes "
+#Region " Properties "
 
     Public Shared Property RuntimeTypes As New List(Of Type)
 
@@ -28,8 +28,7 @@ Public Class ReflectionHelper
     End Function
 
     Public Shared Function FindAssembly(FullName As String) As Assembly
-        Dim asm As Assembly = AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) assembly.GetName.FullName.Equals(FullName))
-        Return asm
+        Return AppDomain.CurrentDomain.GetAssemblies.FirstOrDefault(Function(assembly As System.Reflection.Assembly) assembly.GetName.FullName.Equals(FullName))
     End Function
 
     Public Shared Function LoadAssembly(strFilePath As String) As Assembly
@@ -44,13 +43,13 @@ Public Class ReflectionHelper
 
     Public Shared Function FindDerivedTypes(assembly As Assembly, ParamArray baseType() As Type) As List(Of Type)
         Dim list As New List(Of Type)
-        For Each item In baseType
-            Dim collection = From t In assembly.GetTypes
-                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(item)
-            If collection IsNot Nothing AndAlso collection.Count > 0 Then
-                For Each _type As Type In collection
-                    If Not list.Contains(_type) Then
-                        list.Add(_type)
+        For Each baseClass In baseType
+            Dim subclasses = From t In assembly.GetTypes
+                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(baseClass)
+            If subclasses IsNot Nothing AndAlso subclasses.Count > 0 Then
+                For Each subclass As Type In subclasses
+                    If Not list.Contains(subclass) Then
+                        list.Add(subclass)
                     End If
                 Next
             End If
@@ -60,13 +59,13 @@ Public Class ReflectionHelper
 
     Public Shared Function FindDerivedTypes(types As IEnumerable(Of Type), ParamArray baseType() As Type) As List(Of Type)
         Dim list As New List(Of Type)
-        For Each item In baseType
-            Dim collection = From t In types
-                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(item)
-            If collection IsNot Nothing AndAlso collection.Count > 0 Then
-                For Each _type As Type In collection
-                    If Not list.Contains(_type) Then
-                        list.Add(_type)
+        For Each baseClass In baseType
+            Dim subclasses = From t In types
+                             Where t.IsClass AndAlso Not t.IsAbstract AndAlso t.IsSubclassOf(baseClass)
+            If subclasses IsNot Nothing AndAlso subclasses.Count > 0 Then
+                For Each subclass As Type In subclasses
+                    If Not list.Contains(subclass) Then
+                        list.Add(subclass)
                     End If
                 Next
             End If
@@ -76,12 +75,12 @@ Public Class ReflectionHelper
 
     Public Shared Function FindTypesFromAppDomain(ParamArray baseType() As Type)
         Dim list As New List(Of Type)
-        Dim aList = System.AppDomain.CurrentDomain.GetAssemblies
-        If aList Is Nothing Then Return list
-        For Each assembly In aList
-            Dim tList = FindDerivedTypes(assembly, baseType)
-            If tList IsNot Nothing Then
-                list.AddRange(tList)
+        Dim assemblies = System.AppDomain.CurrentDomain.GetAssemblies
+        If assemblies Is Nothing Then Return list
+        For Each assembly In assemblies
+            Dim derivedTypes = FindDerivedTypes(assembly, baseType)
+            If derivedTypes IsNot Nothing Then
+                list.AddRange(derivedTypes)
             End If
         Next
         Return list
